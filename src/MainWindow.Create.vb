@@ -1,0 +1,429 @@
+Imports System.IO
+
+Partial Public Class MainWindow
+    Inherits System.Windows.Window
+
+    ''' <summary>
+    ''' Fills Template.Records.LaTeX from the assets folder for student S and writes the result to
+    ''' ESCVrecords in the temporary folder. Returns "OK" on success; template errors and caught
+    ''' exceptions come back as message text instead.
+    ''' </summary>
+    Private Function CreateRecords(ByVal S As StudentData, ByVal Subject As String, ByVal Year As String) As String
+        Dim Frase As String = ""
+        Dim ParenthesisPosition As Integer
+        Dim UseParagraph As Boolean = False
+        Dim Text As String
+        Dim PosE As Integer
+        Dim Suffix As String
+        Dim LineCount As Integer = 0
+        Dim Paragraph As New List(Of String)
+        Dim PathAnswers As String
+        Dim Test As TestData
+        Dim IsSubmitted As Boolean '  The test has been submitted.
+        Dim Submitted As Integer = 0 ' Number of TAKEN tests
+        Dim DefaultSizeOfAnswersPicture As String = ""
+
+        Try
+            Dim Template As StreamReader = New StreamReader(Options.PathAssets & "Template.Records.LaTeX")
+            Do While Not Template.EndOfStream
+                ' Escaped percents are parked as \RALMEVANPercent so that cutting each line at its
+                ' first "%" (a LaTeX comment) keeps them; they turn back into "\%" on output.
+                ' "%RALMEVAN" turns commented-out metacommands into live ones.
+                Text = Template.ReadLine().Replace("\%", "\RALMEVANPercent").Replace("%RALMEVAN", "\RALMEVAN")
+                If String.IsNullOrEmpty(Text) Then
+                    ' A placeholder keeps a genuine blank line from being dropped by the
+                    ' empty-line filter. It is emptied on output, leaving just the line break.
+                    ' Lines emptied by a condition vanish entirely.
+                    Text = "RALMEVAN-EmptyLine"
+                End If
+                If Text.Contains("\newcommand{\RALMEVAN}") Then
+                    Text = "" ' Escaping \RALMEVAN macro definition.
+                End If
+                ' InStr is 1-based, so subtracting 1 gives the indent width. The whole line is
+                ' rebuilt with forward slashes and no trailing slash, so anything after the macro
+                ' on that line is lost.
+                ParenthesisPosition = InStr(Text, "\newcommand{\RALMEVANPathAssets}") - 1
+                If ParenthesisPosition >= 0 Then
+                    Text = Space(ParenthesisPosition) & "\newcommand{\RALMEVANPathAssets}{" & Options.PathAssets.Replace("\", "/")
+                    If Text.EndsWith("/") Then
+                        Text = Strings.Left(Text, Len(Text) - 1)
+                    End If
+                    Text = Text & "}"
+                End If
+
+                If UseParagraph Then
+                    ' The end marker is checked before any substitution. Its line is discarded,
+                    ' and the collected lines are expanded once per matching entry.
+                    If Text.Contains("\RALMEVAN{EndTestDetails}") Then
+                        UseParagraph = False
+                        Text = ""
+                        ' Each "?" matches exactly one character, so only folders named like
+                        ' "ESCVtest 1.23" are read. Folders without TestData.xml are skipped.
+                        For Each TestDirectory In IO.Directory.EnumerateDirectories(Options.PathCourse, "ESCVtest ?.??")
+                            If Not TestDirectory.EndsWith("\") Then
+                                TestDirectory &= "\"
+                            End If
+
+                            If File.Exists(TestDirectory & "TestData.xml") Then
+                                Test = LoadAndConvertTestData(TestDirectory & "TestData.xml", "OK")
+
+                                For Each Question As QuestionnaireContents In Test.Contents
+                                    ' Entries are matched by name, and only when the test uses
+                                    ' names. Every matching entry, even a repeated one in the same
+                                    ' test, adds one to the total and gets its own copy of the
+                                    ' block.
+                                    If Test.UseNames AndAlso ActualFamilyName(Question.ID, Test, "") = S.FamilyName AndAlso ActualGivenName(Question.ID, Test, "") = S.GivenName Then
+                                        ' An entry counts as taken when it has one given answer
+                                        ' per question or has been marked by hand.
+                                        IsSubmitted = (Len(Question.GivenAnswers) = Test.NumberOfQuestions) Or Question.ManualMark
+                                        If IsSubmitted Then
+                                            Submitted += 1
+                                        End If
+                                        LineCount += 1
+
+                                        ' Reassigning DetailLine changes only the loop copy.
+                                        ' Paragraph keeps the raw template lines and is expanded
+                                        ' afresh for every matching test entry.
+                                        For Each DetailLine In Paragraph
+                                            If DetailLine.Contains("\RALMEVAN{EN}") Then
+                                                If L = 0 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{EN}", "")
+                                                Else
+                                                    DetailLine = ""
+                                                End If
+                                            End If
+                                            If DetailLine.Contains("\RALMEVAN{IT}") Then
+                                                If L = 1 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IT}", "")
+                                                Else
+                                                    DetailLine = ""
+                                                End If
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfCompensation}")
+                                            If ParenthesisPosition > 0 Then
+                                                If S.Compensation > 0 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfCompensation}", "")
+                                                Else
+                                                    ' When the condition fails, only the text before the
+                                                    ' marker survives. The marker governs the rest of
+                                                    ' its line, not the whole line. The same holds for
+                                                    ' the three markers below.
+                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                End If
+                                            End If
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfNoCompensation}")
+                                            If ParenthesisPosition > 0 Then
+                                                If S.Compensation <= 0 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfNoCompensation}", "")
+                                                Else
+                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                End If
+                                            End If
+
+                                            '   IfNoDispensation
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfNoDispensation}")
+                                            If ParenthesisPosition > 0 Then
+                                                ' The dispensation markers test the entry's
+                                                ' ActualCompensation, not the student-level
+                                                ' Compensation used above.
+                                                If Question.ActualCompensation = 0 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfNoDispensation}", "")
+                                                Else
+                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                End If
+                                            End If
+                                            '   IfDispensation
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfDispensation}")
+                                            If ParenthesisPosition > 0 Then
+                                                If Question.ActualCompensation > 0 Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfDispensation}", "")
+                                                Else
+                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                End If
+                                            End If
+
+                                            ' Unlike the compensation markers, these drop the
+                                            ' whole line.
+                                            If DetailLine.Contains("\RALMEVAN{IfTestNotTaken}") Then
+                                                If IsSubmitted Then
+                                                    DetailLine = ""
+                                                Else
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfTestNotTaken}", "")
+                                                End If
+                                            End If
+                                            If DetailLine.Contains("\RALMEVAN{IfTestTaken}") Then
+                                                If IsSubmitted Then
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{IfTestTaken}", "")
+                                                Else
+                                                    DetailLine = ""
+                                                End If
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfUsedBy[")
+                                            If ParenthesisPosition >= 1 Then
+                                                PosE = InStr(ParenthesisPosition, DetailLine, "]}")
+                                                ' 15 is the length of "\RALMEVAN{IfUsedBy[". For
+                                                ' "a\RALMEVAN{IfUsedBy[x]}b", position 2 and PosE 18
+                                                ' give "axb" when the entry is used as ID, and "ab"
+                                                ' otherwise. Without a closing "]}" the line is left
+                                                ' as it is, and only the first occurrence is
+                                                ' handled.
+                                                If PosE >= ParenthesisPosition + 15 Then
+                                                    If Question.UseAsID > 0 Then
+                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Mid(DetailLine, ParenthesisPosition + 15, PosE - ParenthesisPosition - 15) &
+                                                                         Right(DetailLine, Len(DetailLine) - PosE - 1)
+                                                    Else
+                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Right(DetailLine, Len(DetailLine) - PosE - 1)
+                                                    End If
+                                                End If
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{Assessments") - 1
+                                            If ParenthesisPosition >= 0 Then
+                                                ' The flag is true when the marker found is
+                                                ' \RALMEVAN{AssessmentsAndStatistics}. The line is
+                                                ' replaced entirely by what CreateAssessment
+                                                ' returns, and the marker's 0-based offset is passed
+                                                ' along.
+                                                DetailLine = CreateAssessment(InStr(DetailLine, "\RALMEVAN{AssessmentsAndStatistics}") - 1 = ParenthesisPosition,
+                                                                    ParenthesisPosition, Test, Question)
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{BeginTestDetails") Then
+                                                Template.Close()
+                                                Return D("The file ""$$$"" contains nested instances of the metacommand ""BeginTestDetails"".", -1).Replace("$$$", Options.PathAssets & "Template.Records.LaTeX")
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{Compensation}") Then
+                                                ' The percent sign is written as \RALMEVANPercent so
+                                                ' that the "%" cut below does not truncate it. The
+                                                ' value is clamped to 0..100.
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Compensation}", Math.Max(0, Math.Min(S.Compensation, 100)).ToString & "\RALMEVANPercent")
+                                            End If
+                                            If DetailLine.Contains("\RALMEVAN{Course}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Course}", DirectoryName(Options.PathCourse))
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{PointsAndMarksSettings}") - 1
+                                            If ParenthesisPosition >= 0 Then
+                                                DetailLine = CreatePointsAndMarksSettings(ParenthesisPosition, Test, Question)
+                                            End If
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{PointsToMarksGraph}") - 1
+                                            If ParenthesisPosition >= 0 Then
+                                                DetailLine = CreatePointsToMarksGraph(ParenthesisPosition, Test, Question)
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{StudentsAnswers[")
+                                            If ParenthesisPosition >= 1 Then
+                                                PathAnswers = ""
+                                                ' Scans are looked up as "ID" plus the three-digit
+                                                ' ID, so ID 7 gives "ID007.png". A .png file is
+                                                ' chosen over a .jpg file, and a .jpg over a .jpeg.
+                                                ' The extension stays outside the quoted, braced
+                                                ' base name.
+                                                For Each Extension In {".png", ".jpg", ".jpeg"}
+                                                    If File.Exists(TestDirectory & "ID" & Format(Question.ID, "000") & Extension) Then
+                                                        PathAnswers = "{""" & TestDirectory.Replace("\", "/") & "ID" & Format(Question.ID, "000") & """}" & Extension
+                                                        Exit For
+                                                    End If
+                                                Next
+                                                If String.IsNullOrEmpty(DefaultSizeOfAnswersPicture) Then
+                                                    PosE = InStr(ParenthesisPosition, DetailLine, "]}")
+                                                    ' 22 is the length of "\RALMEVAN{StudentsAnswers[". The
+                                                    ' width is taken once, from the first occurrence,
+                                                    ' and kept for all later tests. The replacements
+                                                    ' below match only markers that carry that same text
+                                                    ' between the brackets.
+                                                    If PosE >= ParenthesisPosition + 22 Then
+                                                        DefaultSizeOfAnswersPicture = Mid(DetailLine, ParenthesisPosition + 22, PosE - ParenthesisPosition - 22)
+                                                    End If
+                                                End If
+                                                If String.IsNullOrEmpty(PathAnswers) Then
+                                                    ' A decimal comma in the width becomes a point, so
+                                                    ' "0,8" yields a width of 0.8\textwidth.
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{StudentsAnswers[" & DefaultSizeOfAnswersPicture & "]}",
+                                                                    "\begin{minipage}{" & Trim(DefaultSizeOfAnswersPicture.Replace(",", ".")) & "\textwidth}\begin{center}~\\" & D("Image of answers' sheet missing!", -1) &
+                                                                    "\\\vspace{-1.666ex}~\end{center}\end{minipage}")
+                                                Else
+                                                    DetailLine = DetailLine.Replace("\RALMEVAN{StudentsAnswers[" & DefaultSizeOfAnswersPicture & "]}",
+                                                                    "\includegraphics[width=" & Trim(DefaultSizeOfAnswersPicture.Replace(",", ".")) & "\textwidth]{" & PathAnswers & "}")
+                                                End If
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{StudentsName}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{StudentsName}", "\textbf{" & ActualFamilyName(Question.ID, Test, "$\rightarrow$") & "}, " & ActualGivenName(Question.ID, Test, D("N/A", -1)))
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{Subject}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Subject}", Subject)
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{Dispensation}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Dispensation}", Format(Question.ActualCompensation, "") & " " & D("Points", -1))
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{TestLabel}") Then
+                                                Suffix = ""
+                                                If Question.UseAsID > 0 Then
+                                                    Suffix = "-" & D("ID:", -1).Replace(":", "") & Format(Question.ID, "000")
+                                                End If
+                                                ' The directory already ends in "\", so for
+                                                ' "...\ESCVtest 1.23\" the four characters before it
+                                                ' give the label "1.23".
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{TestLabel}", Mid(TestDirectory, Len(TestDirectory) - 4, 4) & Suffix)
+                                            End If
+
+                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{TestOptions}") - 1
+                                            If ParenthesisPosition >= 0 Then
+                                                DetailLine = CreateTestOptions(ParenthesisPosition, False, Test)
+                                            End If
+                                            If DetailLine.Contains("\RALMEVAN{TestTitle}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{TestTitle}", Test.Title)
+                                            End If
+
+                                            If DetailLine.Contains("\RALMEVAN{Version}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Version}", My.Application.Version)
+                                            End If
+                                            If DetailLine.Contains("\RALMEVAN{Year}") Then
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Year}", Year)
+                                            End If
+
+                                            ' Everything from the first "%" on is dropped as a
+                                            ' LaTeX comment. Escaped percents were parked earlier
+                                            ' and survive.
+                                            ParenthesisPosition = InStr(DetailLine, "%")
+                                            If ParenthesisPosition > 0 Then
+                                                DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                            End If
+                                            If Not String.IsNullOrEmpty(DetailLine) Then
+                                                Text = Text & DetailLine & vbCrLf
+                                            End If
+                                        Next
+                                    End If
+                                Next
+                            End If
+
+                        Next
+                        ' One break is trimmed because the block is appended below with its own
+                        ' trailing break. When no entry matches, nothing is emitted for the block.
+                        If Text.EndsWith(vbCrLf) Then
+                            ' Removes the last newline breaking sequence.
+                            Text = Strings.Left(Text, Len(Text) - Len(vbCrLf))
+                        End If
+                        If Not String.IsNullOrEmpty(Text) Then
+                            Frase &= Text.Replace("RALMEVAN-EmptyLine", "").Replace("\RALMEVANPercent", "\%") & vbCrLf
+                        End If
+                    Else
+                        Paragraph.Add(Text)
+                    End If
+                Else ' If UseParagraph Then
+                    If Text.Contains("\RALMEVAN{EN}") Then
+                        If L = 0 Then
+                            Text = Text.Replace("\RALMEVAN{EN}", "")
+                        Else
+                            Text = ""
+                        End If
+                    End If
+                    If Text.Contains("\RALMEVAN{IT}") Then
+                        If L = 1 Then
+                            Text = Text.Replace("\RALMEVAN{IT}", "")
+                        Else
+                            Text = ""
+                        End If
+                    End If
+
+                    ParenthesisPosition = InStr(Text, "\RALMEVAN{IfCompensation}")
+                    If ParenthesisPosition > 0 Then
+                        If S.Compensation > 0 Then
+                            Text = Text.Replace("\RALMEVAN{IfCompensation}", "")
+                        Else
+                            Text = Strings.Left(Text, ParenthesisPosition - 1)
+                        End If
+                    End If
+                    ParenthesisPosition = InStr(Text, "\RALMEVAN{IfNoCompensation}")
+                    If ParenthesisPosition > 0 Then
+                        If S.Compensation <= 0 Then
+                            Text = Text.Replace("\RALMEVAN{IfNoCompensation}", "")
+                        Else
+                            Text = Strings.Left(Text, ParenthesisPosition - 1)
+                        End If
+                    End If
+
+                    If Text.Contains("\RALMEVAN{BeginTestDetails") Then
+                        If UseParagraph Then
+                            Template.Close()
+                            Return D("The file ""$$$"" contains nested instances of the metacommand ""BeginTestDetails"".", -1).Replace("$$$", Options.PathAssets & "Template.Records.LaTeX")
+                        Else
+                            ' The begin line itself emits nothing. The lines that follow are
+                            ' collected until the end marker.
+                            Text = ""
+                            UseParagraph = True
+                        End If
+                    End If
+
+                    If S.Compensation > 0 Then
+                        If Text.Contains("\RALMEVAN{Compensation}") Then
+                            ' This is reached only for a positive compensation, so the upper bound
+                            ' alone keeps the value within 100.
+                            Text = Text.Replace("\RALMEVAN{Compensation}", Math.Min(S.Compensation, 100).ToString & "\RALMEVANPercent")
+                        End If
+                    End If
+                    If Text.Contains("\RALMEVAN{Course}") Then
+                        Text = Text.Replace("\RALMEVAN{Course}", DirectoryName(Options.PathCourse))
+                    End If
+
+                    If Text.Contains("\RALMEVAN{EndTestDetails}") Then
+                        Template.Close()
+                        Return D("The file ""$$$"" contains an instance of the metacommand ""EndTestDetails"" not preceded by ""BeginTestDetails"".", -1).Replace("$$$", Options.PathAssets & "Template.Records.LaTeX")
+                    End If
+
+                    If Text.Contains("\RALMEVAN{StudentsName}") Then
+                        Text = Text.Replace("\RALMEVAN{StudentsName}", "\textbf{" & S.FamilyName & "}, " & S.GivenName)
+                    End If
+
+                    If Text.Contains("\RALMEVAN{Subject}") Then
+                        Text = Text.Replace("\RALMEVAN{Subject}", Subject)
+                    End If
+
+                    If Text.Contains("\RALMEVAN{Version}") Then
+                        Text = Text.Replace("\RALMEVAN{Version}", My.Application.Version)
+                    End If
+                    If Text.Contains("\RALMEVAN{Year}") Then
+                        Text = Text.Replace("\RALMEVAN{Year}", Year)
+                    End If
+
+                    ParenthesisPosition = InStr(Text, "%")
+                    If ParenthesisPosition > 0 Then
+                        Text = Strings.Left(Text, ParenthesisPosition - 1)
+                    End If
+
+                    If Not String.IsNullOrEmpty(Text) Then
+                        Frase &= Text.Replace("RALMEVAN-EmptyLine", "").Replace("\RALMEVANPercent", "\%") & vbCrLf
+                    End If
+                End If ' If UseParagraph Then
+            Loop
+            ' The counts are known only once the whole template has been read, so these markers
+            ' are filled last. They may stand anywhere in the template, even before the block.
+            Frase = Frase.Replace("\RALMEVAN{TakenTests}", Format(Submitted, "")).Replace("\RALMEVAN{TotalTests}", Format(LineCount, ""))
+
+            If UseParagraph Then
+                Template.Close()
+                Return D("The file ""$$$"" contains an instance of the metacommand ""BeginTestDetails"" not followed by ""EndTestDetails"".", -1).Replace("$$$", Options.PathAssets & "Template.Records.LaTeX")
+            End If
+            Template.Close()
+
+            ' The output name is fixed, so each call overwrites the previous file in the temporary
+            ' folder.
+            Dim LaTeXFile As StreamWriter = File.CreateText(IO.Path.GetTempPath & "ESCVrecords" & Options.LaTeXExtension)
+            LaTeXFile.Write(Frase)
+            LaTeXFile.Close()
+            Return "OK"
+        Catch ex As Exception
+            Beep()
+            ' Callers can tell success from failure only by comparing the result with "OK", since
+            ' any exception message is returned the same way.
+            Return ex.Message
+        End Try
+    End Function
+End Class
