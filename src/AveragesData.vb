@@ -11,7 +11,7 @@ Public Class AveragesData
         ' Guards Log10(0), which is negative infinity; zero or one mark keeps "0".
         If Me.Marks.Count > 1 Then
             ' Width matches the highest index's digits: 11 marks give index 10, pattern "00".
-            PadIndex = StrDup(1 + Math.Floor(Math.Log10(Me.Marks.Count - 1)), "0")
+            PadIndex = StrDup(1 + CInt(Math.Floor(Math.Log10(Me.Marks.Count - 1))), "0")
         End If
         For I As Integer = 0 To Me.Marks.Count - 1
             sb &= "  " & Format(I, PadIndex) & ": " & Me.Marks(I) & vbCrLf

@@ -121,8 +121,8 @@ Public Class ProgramOptions
 		If IsNothing(Me.LevelsFilter) Then
 			text &= "*"
 		Else
-			For Each l In Me.LevelsFilter
-				text = text & Format(l, "") & ", "
+			For Each lv As Integer In Me.LevelsFilter
+				text = text & Format(lv, "") & ", "
 			Next
 
 			' Drops the trailing separator, so {2, 5} gives "2, 5". An empty list leaves the

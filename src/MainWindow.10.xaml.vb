@@ -34,13 +34,11 @@ Partial Public Class MainWindow
         If Averages.Count = 0 Then
             If File.Exists(Options.PathCourse & "Averages.csv") Then
                 Try
-                    With FileIO.FileSystem
-                        ' UICancelOption.DoNothing keeps a cancelled deletion from throwing.
-                        .DeleteFile(Options.PathCourse & "Averages.csv",
-                            FileIO.UIOption.OnlyErrorDialogs,
-                            FileIO.RecycleOption.SendToRecycleBin,
-                            FileIO.UICancelOption.DoNothing)
-                    End With
+                    ' UICancelOption.DoNothing keeps a cancelled deletion from throwing.
+                    FileIO.FileSystem.DeleteFile(Options.PathCourse & "Averages.csv",
+                        FileIO.UIOption.OnlyErrorDialogs,
+                        FileIO.RecycleOption.SendToRecycleBin,
+                        FileIO.UICancelOption.DoNothing)
                 Catch ex As Exception
                     SendStatusMessage(D("Error deleting file ""$$$"": ").Replace("$$$", Options.PathCourse & "Averages.csv") & ex.Message, True, True)
                     Return ex.Message
@@ -531,13 +529,13 @@ Partial Public Class MainWindow
                 fEndOfCourse1 = InStr(Line, "<!-- RALMEVAN Index Name [")
                 If fEndOfCourse1 > 0 Then
                     fEndOfCourse2 = InStr(Line, "] -->")
-                    If fEndOfCourse2 > fEndOfCourse1 + 22 Then
-                        ' The marker prefix is 22 characters long, so the name starts right after
+                    If fEndOfCourse2 > fEndOfCourse1 + 26 Then
+                        ' The marker prefix is 26 characters long, so the name starts right after
                         ' "[". For "<!-- RALMEVAN Index Name [index.html] -->" at column 1, the name
-                        ' starts at 23 and "] -->" is at 33, giving a length of 33 - 1 - 22 = 10.
+                        ' starts at 27 and "] -->" is at 37, giving a length of 37 - 1 - 26 = 10.
                         ' An empty name leaves the option unchanged, and the marker line is
                         ' dropped either way.
-                        Options.HTMLindex = Mid(Line, fEndOfCourse1 + 22, fEndOfCourse2 - fEndOfCourse1 - 22)
+                        Options.HTMLindex = Mid(Line, fEndOfCourse1 + 26, fEndOfCourse2 - fEndOfCourse1 - 26)
                     End If
                     Line = ""
                 End If
@@ -641,12 +639,10 @@ Partial Public Class MainWindow
                 SaveTestDataJson(FileNameJSON)
             Else
                 If File.Exists(FileNameJSON) Then
-                    With FileIO.FileSystem
-                        .DeleteFile(FileNameJSON,
-                            FileIO.UIOption.OnlyErrorDialogs,
-                            FileIO.RecycleOption.SendToRecycleBin,
-                            FileIO.UICancelOption.DoNothing)
-                    End With
+                    FileIO.FileSystem.DeleteFile(FileNameJSON,
+                        FileIO.UIOption.OnlyErrorDialogs,
+                        FileIO.RecycleOption.SendToRecycleBin,
+                        FileIO.UICancelOption.DoNothing)
                 End If
             End If
         Catch ex As Exception

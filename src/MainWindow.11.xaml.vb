@@ -330,7 +330,7 @@ Partial Public Class MainWindow
             End If
         End If
     End Sub
-    Public Sub SendStatusMessage(Message As String, IsRedAlert As Boolean, Optional MakeNoise As Boolean = False, Optional OnlyForLog As Boolean = False)
+    Public Sub SendStatusMessage(Message As String, Optional IsRedAlert As Boolean = False, Optional MakeNoise As Boolean = False, Optional OnlyForLog As Boolean = False)
         Dim FitMessage As String = Message
         Dim LenMess As Integer = Len(Message) - 1
         ' An empty message acts as a timer tick and is not logged.

@@ -264,10 +264,10 @@ Out:
     End Sub
 
     Private Sub PrintQuestionnaires_Click(sender As Object, e As RoutedEventArgs) Handles mnuPrintQuestionnaires.Click, cmdPrintQuestionnaires.Click
-        Dim WinChoices As New Choices With {.Owner = Me, .Tag = T_Label}
+        Dim WinChoices As New WinPrintQuestionnaires With {.Owner = Me, .Tag = T_Label}
         If WinChoices.ShowDialog = True Then
             ' The error flag depends on ResultString starting with this exact prefix, so it has to
-            ' stay in step with the text Choices produces.
+            ' stay in step with the text WinPrintQuestionnaires produces.
             SendStatusMessage(WinChoices.ResultString, WinChoices.ResultString.StartsWith(D("Error printing questionnaires: ", -1)), True, False)
         End If
     End Sub

@@ -249,9 +249,9 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub SearchNextQDB_Click(sender As Object, e As RoutedEventArgs) Handles mnuSearchNextQDB.Click, popSearchNextQDB.Click
-        ' The search window opens only when there is no search text, or when a subtree search has
-        ' no selected category. Otherwise this does nothing.
-        If String.IsNullOrEmpty(SearchCatOpt.Text) Or (SearchCatOpt.Subtree And IsNothing(DB_LastSelectedCat)) Then Search_Click(mnuSearchQDB, Nothing)
+        ' An enabled menu item means a previous archive search exists to continue. Otherwise the
+        ' search window opens.
+        If mnuSearchNextQDB.IsEnabled Then SearchQDB(False) Else Search_Click(mnuSearchQDB, Nothing)
     End Sub
 
     Private Sub SearchNextQTest_Click(sender As Object, e As RoutedEventArgs) Handles mnuSearchNextQTest.Click, popSearchNextQTest.Click, popSearchNextQTestQs.Click

@@ -61,7 +61,7 @@ Partial Public Class MainWindow
             ' The default mode averages the marks. Marks 6 and 8 give 7, while the lowest-mark
             ' mode gives 6 and the highest-mark mode gives 8.
             Case Else : x = 0
-                For Each d In M : x += d
+                For Each xM In M : x += xM
                 Next : Return FormatMark(x / M.Count, T.MarksStep, "0")
         End Select
     End Function

@@ -87,7 +87,7 @@ Partial Public Class MainWindow
 
     End Sub
 
-    Private Sub ShowAverages(ResetTestList As Boolean, PreSort As Boolean)
+    Private Sub ShowAverages(ResetTestList As Boolean, Optional PreSort As Boolean = False)
         Dim dStyle, fStyle, hStyle As New Style()
         Dim cTcols As List(Of String) = CreateAveragesColumnsList()
         CreateAverages(ResetTestList, cTcols)

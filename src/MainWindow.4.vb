@@ -213,7 +213,7 @@ Partial Public Class MainWindow
                     If e.Key = Key.D Then If mnuOpenManager.IsChecked Then If mnuSaveDB.IsEnabled Then SaveDB_Click(mnuSaveDB, Nothing)
                     If e.Key = Key.D Then If mnuOpenAssessment.IsChecked Then If mnuTrashRawScans.IsEnabled Then mnuTrashRawScans.IsChecked = Not mnuTrashRawScans.IsChecked
                     If e.Key = Key.E Then If mnuOpenManager.IsChecked Then If mnuModifyQ.IsEnabled Then ModifyQ_Click(mnuModifyQ, Nothing)
-                    If e.Key = Key.E Then If mnuOpenAssessment.IsChecked Then If mnuShowJPEG.IsEnabled Then ShowSelectedQuestionnaire_Click(mnuShowJPEG, Nothing)
+                    If e.Key = Key.E Then If mnuOpenAssessment.IsChecked Then If mnuShowJPEG.IsEnabled Then EditAnswers_Click(mnuShowJPEG, Nothing)
                     If e.Key = Key.F Then If mnuOpenManager.IsChecked Then If mnuLevelsFilter.IsEnabled Then LevelsFilter_Click(mnuLevelsFilter, Nothing)
                     If e.Key = Key.F Then If mnuOpenAssessment.IsChecked Then If mnuPublishTest.IsEnabled Then PublishTest_Click(mnuPublishTest, Nothing)
                     If e.Key = Key.F Then If mnuOpenAverages.IsChecked Then If mnuPublishAverages.IsEnabled Then PublishAverages_Click(mnuPublishAverages, Nothing)
@@ -221,7 +221,7 @@ Partial Public Class MainWindow
                     If e.Key = Key.H Then If mnuOpenManager.IsChecked Then If mnuShowQuestions.IsEnabled Then mnuShowQuestions.IsChecked = Not mnuShowQuestions.IsChecked
                     If e.Key = Key.I Then If mnuOpenAssessment.IsChecked Then If mnuImportAnswers.IsEnabled Then ImportAnswers_Click(mnuImportAnswers, Nothing)
                     If e.Key = Key.I Then If mnuOpenAverages.IsChecked Then If mnuTermsAveragesIncludeLast.IsEnabled Then mnuTermsAveragesIncludeLast.IsChecked = Not mnuTermsAveragesIncludeLast.IsChecked
-                    If e.Key = Key.J Then If mnuOpenAssessment.IsChecked Then If mnuShowJPG.IsEnabled Then ShowSelectedQuestionnaire_Click(mnuShowJPG, Nothing)
+                    If e.Key = Key.J Then If mnuOpenAssessment.IsChecked Then If mnuShowJPG.IsEnabled Then EditAnswers_Click(mnuShowJPG, Nothing)
                     If e.Key = Key.L Then If mnuOpenManager.IsChecked Then If mnuShowStudents.IsEnabled Then ShowStudents_Click(mnuShowStudents, Nothing)
                     If e.Key = Key.M Then If mnuOpenMain.IsEnabled Then Open_Click(mnuOpenMain, Nothing)
                     If e.Key = Key.N Then If mnuOpenManager.IsChecked Then If mnuNewCatDB.IsEnabled Then NewCatDB_Click(mnuNewCatDB, Nothing)
@@ -229,7 +229,7 @@ Partial Public Class MainWindow
                     If e.Key = Key.O Then If mnuOpenAssessment.IsChecked Then If mnuPublishAssessedOnly.IsEnabled Then mnuPublishAssessedOnly.IsChecked = Not mnuPublishAssessedOnly.IsChecked
                     If e.Key = Key.O Then If mnuOpenAverages.IsChecked Then If mnuTermsAveragesOnly.IsEnabled Then mnuTermsAveragesOnly.IsChecked = Not mnuTermsAveragesOnly.IsChecked
                     If e.Key = Key.P Then If mnuOpenManager.IsChecked Then If mnuPrintQuestionnaires.IsEnabled Then PrintQuestionnaires_Click(mnuPrintQuestionnaires, Nothing)
-                    If e.Key = Key.P Then If mnuOpenAssessment.IsChecked Then If mnuShowPNG.IsEnabled Then ShowSelectedQuestionnaire_Click(mnuShowPNG, Nothing)
+                    If e.Key = Key.P Then If mnuOpenAssessment.IsChecked Then If mnuShowPNG.IsEnabled Then EditAnswers_Click(mnuShowPNG, Nothing)
                     If e.Key = Key.P Then If mnuOpenAverages.IsChecked Then If mnuPrintAverages.IsEnabled Then PrintAverages_Click(mnuPrintAverages, Nothing)
                     If e.Key = Key.Q Then If mnuOpenManager.IsChecked Then If mnuNewQ.IsEnabled Then NewAndPasteQ_Click(mnuNewQ, Nothing)
                     If e.Key = Key.Q Then If mnuOpenAssessment.IsChecked Then If mnuShowPDF.IsEnabled Then ShowSelectedQuestionnaire_Click(mnuShowPDF, Nothing)
@@ -334,9 +334,9 @@ Partial Public Class MainWindow
             'Load file!
             Dim fileName = FileDialog.FileName 'This will be the source of Categories AND Questions to be imported.
             If Not String.IsNullOrEmpty(fileName) AndAlso IO.File.Exists(fileName) Then
-                ' The file path reaches the CheckOptions dialog through Tag, and its outcome comes
+                ' The file path reaches the WinAddDB dialog through Tag, and its outcome comes
                 ' back in ResultString.
-                Dim CheckDB As New CheckOptions With {.Owner = Me, .Tag = fileName}
+                Dim CheckDB As New WinAddDB With {.Owner = Me, .Tag = fileName}
 
                 If CheckDB.ShowDialog Then
                     ' A refused import is detected by comparing the text with the demo-limit

@@ -551,7 +551,7 @@ Partial Public Class MainWindow
     ''' FileNames is a wildcard pattern. Files go to the recycle bin, and any failure ends the work
     ''' with a beep.
     ''' </summary>
-    Private Sub FileCleaner(DirPath As String, FileNames As String, RemoveDir As Boolean)
+    Private Sub FileCleaner(DirPath As String, FileNames As String, Optional RemoveDir As Boolean = False)
 
         If String.IsNullOrEmpty(DirPath) Or String.IsNullOrEmpty(FileNames) Then
             Exit Sub

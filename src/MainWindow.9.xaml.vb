@@ -104,15 +104,15 @@ Partial Public Class MainWindow
         Loop
 
         'Getting the ID:
-        QD.IDForSerialisation = Left(LaTeX, T_MaxArchivedStatusMessages)
+        QD.IDForSerialisation = Strings.Left(LaTeX, T_MaxArchivedStatusMessages)
 
         'Getting the level of difficulty:
-        QuestionStart = InStr(LaTeX.ToLowerInvariant, "% \escvbeginquestion \textit{[" & D("Level", -1).ToLowerInvariant & ":")
+        QuestionStart = InStr(LaTeX.ToLowerInvariant, "% \ralmevanbeginquestion \textit{[" & D("Level", -1).ToLowerInvariant & ":")
         ' InStr needs a start of at least 1, so a missing level marker (0) makes the search begin
         ' at the start of the text.
         QuestionStop = InStr(Math.Max(QuestionStart, 1), LaTeX, "]}")
         If QuestionStart > 0 Then
-            QuestionStart += Len("% \escvbeginquestion \textit{[" & D("Level", -1) & ":")
+            QuestionStart += Len("% \RALMEVANBeginQuestion \textit{[" & D("Level", -1) & ":")
             If QuestionStop > 0 Then
                 ' Val reads only the leading number and ignores trailing text, so "3 easy" gives
                 ' 3. Without both markers, Level keeps its default.
@@ -225,8 +225,8 @@ Partial Public Class MainWindow
             txtGivenAnswers.Inlines.Clear()
             ' Given answers are padded with spaces and cut to NumberOfQuestions. With 20
             ' questions, "ABC" becomes "ABC" plus 17 spaces.
-            For i = 0 To ColouredGivenAnswers(Left(QC.GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), QC.AnswersOrder).Inlines.Count - 1
-                Inl = ColouredGivenAnswers(Left(QC.GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), QC.AnswersOrder).Inlines.ElementAtOrDefault(i)
+            For i = 0 To ColouredGivenAnswers(Strings.Left(QC.GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), QC.AnswersOrder).Inlines.Count - 1
+                Inl = ColouredGivenAnswers(Strings.Left(QC.GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), QC.AnswersOrder).Inlines.ElementAtOrDefault(i)
                 Inl.Background = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromArgb(255, 240, 240, 240))
                 txtGivenAnswers.Inlines.Add(Inl)
             Next
@@ -275,7 +275,7 @@ Partial Public Class MainWindow
         If x.ToLowerInvariant.StartsWith("https://") Then x = Mid(x, 9)
         Dim i As Integer = InStr(x, "/")
         If i > 1 Then
-            mnuFTPSettings.Header = D("FTP settings", -1) & " [" & Left(x, i - 1) & "]..."
+            mnuFTPSettings.Header = D("FTP settings", -1) & " [" & Strings.Left(x, i - 1) & "]..."
         Else
             mnuFTPSettings.Header = D("FTP settings", -1) & "..."
         End If
@@ -488,7 +488,7 @@ Partial Public Class MainWindow
         End If
 
         'Removing the term & specific test entry, if no more test is present:
-        tID = Left(tID, 2)
+        tID = Strings.Left(tID, 2)
         If Not TestOrTermInAvData(tID) Then
             If T_AvData.ContainsKey(tID) Then
                 T_AvData.Remove(tID)

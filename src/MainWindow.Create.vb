@@ -163,15 +163,15 @@ Partial Public Class MainWindow
                                             ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfUsedBy[")
                                             If ParenthesisPosition >= 1 Then
                                                 PosE = InStr(ParenthesisPosition, DetailLine, "]}")
-                                                ' 15 is the length of "\RALMEVAN{IfUsedBy[". For
-                                                ' "a\RALMEVAN{IfUsedBy[x]}b", position 2 and PosE 18
+                                                ' 19 is the length of "\RALMEVAN{IfUsedBy[". For
+                                                ' "a\RALMEVAN{IfUsedBy[x]}b", position 2 and PosE 22
                                                 ' give "axb" when the entry is used as ID, and "ab"
                                                 ' otherwise. Without a closing "]}" the line is left
                                                 ' as it is, and only the first occurrence is
                                                 ' handled.
-                                                If PosE >= ParenthesisPosition + 15 Then
+                                                If PosE >= ParenthesisPosition + 19 Then
                                                     If Question.UseAsID > 0 Then
-                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Mid(DetailLine, ParenthesisPosition + 15, PosE - ParenthesisPosition - 15) &
+                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Mid(DetailLine, ParenthesisPosition + 19, PosE - ParenthesisPosition - 19) &
                                                                          Right(DetailLine, Len(DetailLine) - PosE - 1)
                                                     Else
                                                         DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Right(DetailLine, Len(DetailLine) - PosE - 1)
@@ -230,13 +230,13 @@ Partial Public Class MainWindow
                                                 Next
                                                 If String.IsNullOrEmpty(DefaultSizeOfAnswersPicture) Then
                                                     PosE = InStr(ParenthesisPosition, DetailLine, "]}")
-                                                    ' 22 is the length of "\RALMEVAN{StudentsAnswers[". The
+                                                    ' 26 is the length of "\RALMEVAN{StudentsAnswers[". The
                                                     ' width is taken once, from the first occurrence,
                                                     ' and kept for all later tests. The replacements
                                                     ' below match only markers that carry that same text
                                                     ' between the brackets.
-                                                    If PosE >= ParenthesisPosition + 22 Then
-                                                        DefaultSizeOfAnswersPicture = Mid(DetailLine, ParenthesisPosition + 22, PosE - ParenthesisPosition - 22)
+                                                    If PosE >= ParenthesisPosition + 26 Then
+                                                        DefaultSizeOfAnswersPicture = Mid(DetailLine, ParenthesisPosition + 26, PosE - ParenthesisPosition - 26)
                                                     End If
                                                 End If
                                                 If String.IsNullOrEmpty(PathAnswers) Then

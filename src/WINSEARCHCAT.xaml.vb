@@ -2,7 +2,7 @@ Option Strict On
 Imports System.Windows
 Imports System.Windows.Controls
 
-Partial Public Class SearchCatWindow
+Partial Public Class winSearchCat
     Private Categories As New List(Of String)
 
 
@@ -24,8 +24,8 @@ Partial Public Class SearchCatWindow
         ' The text box and check boxes bind to SearchCatOpt.
         DataContext = SearchCatOpt
 
-        For Each it In ESCVbase
-            For Each cat In it.Value.Category
+        For Each kvp In ESCVbase
+            For Each cat In kvp.Value.Category
                 ' Each category is listed once, however many questions carry it.
                 If Not Categories.Contains(cat) Then Categories.Add(cat)
             Next

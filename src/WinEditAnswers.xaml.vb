@@ -220,7 +220,7 @@ Public Class winEditAnswers
         ' The binding updates on every keystroke, so the typed text is already here. It is padded
         ' or cut to NumberOfQuestions, so with 5 questions "AB" becomes "AB   ". Empty text is
         ' left as is.
-        If Not String.IsNullOrEmpty(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers) Then TC(dgvQuestionnaires.SelectedIndex).GivenAnswers = GAPublicConverter(Left(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), TC(dgvQuestionnaires.SelectedIndex).AnswersOrder).Replace("|", "").Replace("×", "0").Replace(" ", "_")
+        If Not String.IsNullOrEmpty(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers) Then TC(dgvQuestionnaires.SelectedIndex).GivenAnswers = GAPublicConverter(Strings.Left(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers & StrDup(Test.NumberOfQuestions, " "), Test.NumberOfQuestions), TC(dgvQuestionnaires.SelectedIndex).AnswersOrder).Replace("|", "").Replace("×", "0").Replace(" ", "_")
         ButtonEnabler()
         ShowQuestionnaire(TC(dgvQuestionnaires.SelectedIndex).ID)
     End Sub

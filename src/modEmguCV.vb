@@ -898,7 +898,7 @@ Public Module modEmguCV
         End If
 
         ' Search all lines already found for a similar one: if found, return True, else return False
-        For Each L In Lines
+        For Each L As HoughSpacePoint In Lines
             ' A line is a duplicate of one already kept when it has the same orientation, lies
             ' within π/32 in angle and is within 6.35/297 ≈ 0.021 in relative position.
             If Horizontal = L.Horizontal AndAlso Abs(RawLine.Y - L.P.Y) < PI / 32 AndAlso Abs(RC - L.Z) < 6.35 / Max(T_TotalHeight, T_TotalWidth) Then
@@ -1166,7 +1166,7 @@ Public Module modEmguCV
                 Try
                     ' This lets the preview windows and other UI code run, including a change of
                     ' T_CameraStatus. Any exception it raises is ignored.
-                    Application.DoEvents()
+                    System.Windows.Forms.Application.DoEvents()
                 Catch ex As Exception
                 End Try
 

@@ -38,6 +38,19 @@ Public Module modRALMEVAN
         Everywhere
     End Enum
     '
+    Public Enum MergingModes As Integer
+        LowestMark = -1
+        AverageMark = 0
+        HighestMark = 1
+    End Enum
+    '
+    Public Enum StudentStatus As Integer
+        Normal = 0
+        Different
+        Withdrawn
+        Incorrect
+    End Enum
+    '
     Public Const AddNewRegistration As Boolean = False
     Public Const CSVHeader As String = """Withdrawn [X]"";""Family name"";""Given name"";""Compensation [n%]"";""UseAlternativeFont [X]"""
     Public Const DemoMaxQsESCVbase As Integer = 100
@@ -1069,7 +1082,7 @@ Public Module modRALMEVAN
         '
     End Function
     '
-    Public Function FormatStatusMessage(ByVal Message As String, ByVal IsRedAlert As Boolean, ByVal AddTimeStamp As Boolean) As String
+    Public Function FormatStatusMessage(ByVal Message As String, Optional ByVal IsRedAlert As Boolean = False, Optional ByVal AddTimeStamp As Boolean = False) As String
         '
         If IsRedAlert Then
             Message = "RALMEVAN warning! " & Message

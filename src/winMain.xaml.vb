@@ -157,7 +157,7 @@ Partial Public Class MainWindow
 
                             Next
 
-                            Using T_Bitmap As Drawing.Bitmap = CreateMarksDistribution(T_DistributionColSpanNumeric, CInt(ActualWidth - 346), T_MarksDistribution)
+                            Using T_Bitmap As System.Drawing.Bitmap = CreateMarksDistribution(T_DistributionColSpanNumeric, CInt(ActualWidth - 346), T_MarksDistribution)
                                 imgMarksDistribution.Source = Imaging.CreateBitmapSourceFromHBitmap(T_Bitmap.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, Windows.Media.Imaging.BitmapSizeOptions.FromWidthAndHeight(T_Bitmap.Width, T_Bitmap.Height))
                             End Using
 
@@ -234,7 +234,7 @@ Partial Public Class MainWindow
 
                             End Try
 
-                            Threading.Thread.Sleep(149)
+                            System.Threading.Thread.Sleep(149)
 
                         Loop
                     End With

@@ -89,7 +89,7 @@ Public Class winQInQuestionnaires
         ' With no categories nothing was appended, so the label falls back to the plain
         ' "Question:" text.
         If s.EndsWith("/") Then
-            s = Left(s, Len(s) - 1) & "]:"
+            s = Strings.Left(s, Len(s) - 1) & "]:"
         Else
             s = D("Question:", -1)
         End If
@@ -126,8 +126,8 @@ Public Class winQInQuestionnaires
                                     ' "cab" and given "B" read position 2, "a", so n = 0, which is
                                     ' Answers(0), counted as the right answer.
                                     n = AscW(Mid(q.AnswersOrder(q.QuestionsID.IndexOf(sQ)),
-                                                 AscW(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) - AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1)) + 1, 1)) -
-                                        AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant, 1))
+                                                 AscW(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) - AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1)) + 1, 1)) -
+                                        AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant, 1))
                                     If n = 0 Then
                                         fO.Assessment = "✓"
                                         fO.Answer = Test.Questions(i).Answers(0)

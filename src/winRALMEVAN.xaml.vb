@@ -176,7 +176,7 @@ Partial Public Class MainWindow
         ' new subtree setting.
         CatListDB_SelectedItemChanged(trvCatListDB, New RoutedPropertyChangedEventArgs(Of Object)(Nothing, trvCatListDB.SelectedItem))
         If IsNothing(trvCatListDB.SelectedItem) Then
-            mnuAddAllToTest.IsChecked = False
+            mnuAddAllToTest.IsEnabled = False
         Else
             ' Add-all needs a node whose Tag is a positive number and subtree mode off.
             mnuAddAllToTest.IsEnabled = CInt(Val(CType(trvCatListDB.SelectedItem, TreeViewItem).Tag)) > 0 And Not mnuShowQInSubtree.IsChecked

@@ -38,7 +38,7 @@ Public Class winRegister
                 Options.UserAddress = txtAddress.Text
                 Options.UserPassword = txtPasswordHide.Password
                 ' Drops the trailing four characters, so "2.1demo" becomes "2.1".
-                If My.Application.Version.EndsWith("demo") Then My.Application.Version = Left(My.Application.Version, Len(My.Application.Version) - 4)
+                If My.Application.Version.EndsWith("demo") Then My.Application.Version = Strings.Left(My.Application.Version, Len(My.Application.Version) - 4)
                 MsgBox(D("RALMEVAN is now unrestricted!", -1), MsgBoxStyle.Information, D("Thanks!", -1) & " - RALMEVAN by Alex Rivera")
             Else
                 MsgBox(D("Sorry, registration data are not valid.", -1), MsgBoxStyle.Exclamation, "RALMEVAN by Alex Rivera")

@@ -72,7 +72,7 @@ Partial Public Class winSetBeginningOfYear
     Private Sub OK_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles cmdOK.Click
 
         'save date
-        Options.BeginningOfYear = New Drawing.Point(cboMonth.SelectedIndex + 1, cboDay.SelectedIndex + 1)
+        Options.BeginningOfYear = New System.Drawing.Point(cboMonth.SelectedIndex + 1, cboDay.SelectedIndex + 1)
         'close form
         Me.DialogResult = True
         Me.Close()

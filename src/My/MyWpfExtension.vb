@@ -86,7 +86,7 @@ Namespace My
         '''<summary>
         ''' Contains types that provide access to WPF windows defined in this project.
         ''' </summary>
-        <Global.System.Runtime.CompilerServices.CompilerGenerated(), Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
+        <Global.System.Runtime.CompilerServices.CompilerGenerated()> _
         <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")> _
         <EditorBrowsable(EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
@@ -522,3 +522,16 @@ Namespace My
         End Class
     End Module
 End Namespace
+Partial Class Application
+    Inherits Global.System.Windows.Application
+    ''' <summary>
+    ''' Returns the assembly's version, copyright and other information.
+    ''' </summary>
+    <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+    Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        <Global.System.Diagnostics.DebuggerHidden()> _
+        Get
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+End Class
