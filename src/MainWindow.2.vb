@@ -3,17 +3,6 @@ Imports System.IO
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents lblStatistics As System.Windows.Controls.Label
-
-    Friend WithEvents txtPointsEmpty As System.Windows.Controls.TextBox
-    Friend WithEvents txtPointsPass As System.Windows.Controls.TextBox
-    Friend WithEvents txtPointsMax As System.Windows.Controls.TextBox
-
-    Friend WithEvents txtMarkMin As System.Windows.Controls.TextBox
-    Friend WithEvents txtMarkEmpty As System.Windows.Controls.TextBox
-    Friend WithEvents txtMarkPass As System.Windows.Controls.TextBox
-    Friend WithEvents txtMarkMax As System.Windows.Controls.TextBox
-
     ''' <summary>
     ''' Fills the LaTeX template one line at a time and writes the result to the temp folder.
     ''' Returns "OK" on success, otherwise the exception message.

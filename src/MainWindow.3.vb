@@ -12,25 +12,6 @@ Partial Public Class MainWindow
 
 #Region "Variables"
 
-    Friend WithEvents mnuRemoveCatsFromTest As MenuItem
-    Friend WithEvents mnuAddSelToTest As MenuItem
-    Friend WithEvents mnuAddAllToTest As MenuItem
-    Friend WithEvents mnuRemoveQsFromTest As MenuItem
-    Friend WithEvents mnuCreateQuestionnaires As MenuItem
-    Friend WithEvents mnuCopyQsWithNames As MenuItem
-    Friend WithEvents mnuDeleteTest As MenuItem
-    Friend WithEvents mnuPrintQuestionnaires As MenuItem
-    Friend WithEvents dgvQuestionsDB As DataGrid
-    Friend WithEvents cmdDeleteTest As Button
-    Friend WithEvents clmUsed As DataGridTextColumn
-    Friend WithEvents grdTestOptions As Grid
-    Friend WithEvents cboTestAnswers As ComboBox
-    Friend WithEvents chkTestNames As CheckBox
-    Friend WithEvents txtUnnamedCompensatedQuestionnaires As TextBox
-    Friend WithEvents txtUnnamedCompensation As TextBox
-    Friend WithEvents chkTestIgnoreLevels As CheckBox
-    Friend WithEvents dgvAverages As DataGrid
-
 #End Region
 
 #Region "Subs"

@@ -8,24 +8,6 @@ Imports System.Windows.Threading
 Partial Public Class MainWindow
     Inherits Window
 
-    Friend WithEvents mnuNewQ As MenuItem
-    Friend WithEvents mnuPasteQ As MenuItem
-    Friend WithEvents mnuSaveDB As MenuItem
-    Friend WithEvents mnuSaveTestData As MenuItem
-    Friend WithEvents mnuMergingMode As MenuItem
-    Friend WithEvents cmdNewQ As Button
-    Friend WithEvents trvCatListDB As TreeView
-    Friend WithEvents mnuMoveHere As MenuItem
-    Friend WithEvents popPasteQ As MenuItem
-    Friend WithEvents lstAnswersDB As ListBox
-    Friend WithEvents txtNumberOfQuestionnairesToBeCreated As TextBox
-    Friend WithEvents dgvAssess As DataGrid
-    Friend WithEvents lblPassQuestions As Label
-    Friend WithEvents txtPointsMin As TextBox
-    Friend WithEvents cboMarksStep As ComboBox
-    Friend WithEvents cboMarksDistributionColumnsSpan As ComboBox
-    Friend WithEvents imgMarksDistribution As Image
-
     Private Sub MarksDistributionColumnsSpan_SelectionChanged(sender As Object, e As Object) Handles txtPointsPass.TextChanged, txtMarkMin.TextChanged, txtMarkEmpty.TextChanged, txtMarkPass.TextChanged, txtMarkMax.TextChanged
 
         Dim T_DistributionColSpanNumeric As Double

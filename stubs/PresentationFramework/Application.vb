@@ -1,6 +1,7 @@
 ' Stand-in for System.Windows.Application of WPF, which Mono lacks. It holds only what the
 ' program's modules reach when its logic runs under Mono in the tests: the current application
-' and the events that Application.xaml.vb handles. No window is ever shown.
+' and the events that Application.xaml.vb handles, and Window, which My.Windows names. No window
+' is ever shown.
 Namespace System.Windows
 
     Public Class Application
@@ -11,6 +12,9 @@ Namespace System.Windows
         Public Sub New()
             Current = Me
         End Sub
+    End Class
+
+    Public Class Window
     End Class
 
     Public Delegate Sub StartupEventHandler(sender As Object, e As StartupEventArgs)
