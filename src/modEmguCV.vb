@@ -1406,7 +1406,7 @@ Public Module modEmguCV
         Dim prob(255) As Single
         Dim qrob(255) As Single
 
-        qrob(0) = 0.0F
+        qrob(0) = h(0) / total
         psum(0) = 0.0F
 
         For k = 0 To 255

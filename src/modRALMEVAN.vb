@@ -1254,7 +1254,7 @@ Public Module modRALMEVAN
         '
         If MaxLen < 3 Then MaxLen = 3
         If Len(LongString) > MaxLen Then
-            Return Left(LongString, MaxLen - 2) & "..."
+            Return Left(LongString, MaxLen - 3) & "..."
         Else
             Return LongString
         End If
