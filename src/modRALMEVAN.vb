@@ -891,8 +891,8 @@ Public Module modRALMEVAN
     Private Function IsInsideFolder(ByVal BasePath As String, ByVal FullPath As String) As Boolean
         '
         Try
-            Dim B As String = Path.GetFullPath(BasePath).TrimEnd("\"c) & "\"
-            Dim F As String = Path.GetFullPath(FullPath).TrimEnd("\"c) & "\"
+            Dim B As String = Path.GetFullPath(BasePath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            Dim F As String = Path.GetFullPath(FullPath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Return F.StartsWith(B, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
