@@ -159,18 +159,23 @@ Partial Public Class MainWindow
             mnuSearchQDB.Tag = -1
         End If
         tWGI = Val(mnuSearchQDB.Tag) ' tWGI: index of select catecory
+        ' Count is added before Mod because VB's Mod keeps the sign of the dividend. With no
+        ' current item the loop visits every position; otherwise it visits Count - 1 positions
+        ' and never returns to the cursor itself.
+        Dim LastI As Integer = If(tWGI = -1, DB_SearchQSorted.Count, DB_SearchQSorted.Count - 1)
         ' The cursor -1 means no current item. Forward then starts at index 0, and backward is set
         ' to Count so it starts at Count - 1. With Count 5: (5 - 1 + 1) Mod 5 = 0 and (5 + 5 - 1)
         ' Mod 5 = 4.
         If tWGI = -1 And SearchQDBOpt.Backward Then tWGI = DB_SearchQSorted.Count
-        ' Count is added before Mod because VB's Mod keeps the sign of the dividend. The loop
-        ' visits Count - 1 positions and never returns to the cursor itself.
-        For i = 1 To DB_SearchQSorted.Count - 1
+        For i = 1 To LastI
             If SearchQDBOpt.Backward Then
                 Item = DB_SearchQSorted(((DB_SearchQSorted.Count + tWGI - i) Mod DB_SearchQSorted.Count))
             Else
                 Item = DB_SearchQSorted(((DB_SearchQSorted.Count + tWGI + i) Mod DB_SearchQSorted.Count))
             End If
+            ' A question deleted, cut or reloaded away since the candidates were gathered is
+            ' skipped.
+            If Not ESCVbase.ContainsKey(Item) Then Continue For
 
             tQstr = ""
             Select Case SearchQDBOpt.Where
@@ -232,8 +237,9 @@ Partial Public Class MainWindow
         Me.Cursor = Cursors.Wait
         WGI = Val(mnuSearchQTest.Tag) ' WGI: index of select catecory
         ' Same cursor scheme as SearchQDB, kept in mnuSearchQTest.Tag over T_SelQs.
+        Dim LastI As Integer = If(WGI = -1, T_SelQs.Count, T_SelQs.Count - 1)
         If WGI = -1 And SearchQInQOpt.Backward Then WGI = T_SelQs.Count
-        For i = 1 To T_SelQs.Count - 1
+        For i = 1 To LastI
             If SearchQInQOpt.Backward Then
                 tIndex = ((T_SelQs.Count + WGI - i) Mod T_SelQs.Count)
             Else
@@ -280,7 +286,7 @@ Partial Public Class MainWindow
             End If
         Next i
         If Found And Not CountAll And Not IsNothing(tIndex) Then
-            dgvQuestionsTest.SelectedIndex = tIndex
+            dgvQuestionsTest.SelectedItem = T_SelQs(tIndex)
         Else
             SendStatusMessage(D("Search question in test contents", -1) & ": " & D("No items found.", -1), False, True)
         End If

@@ -224,7 +224,9 @@ Partial Public Class MainWindow
     Private Sub Assets_Click(sender As Object, e As RoutedEventArgs) Handles mnuAssets.Click
         Dim SelectedPath As String
 
-        LoadDB(True, True)
+        ' Cancelling the save prompt changes nothing. Otherwise the archive of the new or unchanged
+        ' assets folder is loaded again, whatever the dialog's outcome.
+        If LoadDB(True, True) <> "OK" Then Exit Sub
 
         Using FBD As Forms.FolderBrowserDialog = New Forms.FolderBrowserDialog With {.Description = D("Folder containing RALMEVAN assets:"), .SelectedPath = Options.PathAssets, .ShowNewFolderButton = True}
             If FBD.ShowDialog() = Forms.DialogResult.OK Then
@@ -238,10 +240,10 @@ Partial Public Class MainWindow
                     mnuAssets.Header = D("Assets") & " [" & ShortenString(Options.PathAssets, 66) & "]..."
                     ' A missing bank file is only reported, and LoadDB still runs.
                     If Not File.Exists(Options.PathAssets & "ESCVbase." & Options.Language & ".xml") Then SendStatusMessage(D("File ""$$$"" not found.").Replace("$$$", Options.PathAssets & "ESCVbase." & Options.Language & ".xml"), True, True, False)
-                    LoadDB(False, False)
                 End If
             End If
         End Using
+        LoadDB(False, False)
     End Sub
 
     Private Sub Averages_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles dgvAverages.MouseDown

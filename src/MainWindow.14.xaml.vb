@@ -333,7 +333,7 @@ Partial Public Class MainWindow
                 Category = CategoryListSerialise(QD.Category)
                 ' The key is built in the same form as CategoryWithLevel so the lookup finds the
                 ' Used count. Q stays 0 when no entry matches.
-                If Not Test.IgnoreLevels Then Category &= " / " & Format(QD.Level)
+                If Not Test.IgnoreLevels Then Category &= " / " & Format(QD.Level, fmtLevels)
                 Q = 0
                 For Each Qs As QuestionsInCategory In Test.CategoryList
                     If Qs.CategoryWithLevel = Category Then

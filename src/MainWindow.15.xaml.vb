@@ -233,7 +233,7 @@ Partial Public Class MainWindow
         ' is being enumerated.
         For Each Qitem In ESCVbase
             X = CategoryListSerialise(Qitem.Value.Category)
-            If X.StartsWith(DB_SelCatsSubtree(0)) Then KsToDelete.Add(Qitem.Key)
+            If X = DB_SelCatsSubtree(0) OrElse X.StartsWith(DB_SelCatsSubtree(0) & " / ") Then KsToDelete.Add(Qitem.Key)
         Next
         For Each X In KsToDelete
             ESCVbase.Remove(X)
