@@ -766,126 +766,128 @@ Public Module modRALMEVAN
         Dim Command As String
         Dim Argument As String
         Dim TCPListener As TcpListener = Nothing
-        Try
-            TCPListener = New TcpListener(IPAddress.Parse(Options.TCPIPAddress), Options.TCPPort)
-            TCPListener.Start()
-            Dim Bytes(1024) As Byte
-            Dim Data As String = Nothing
-            Dim TCPClient As TcpClient = TCPListener.AcceptTcpClient()
-            Dim NetworkStream As NetworkStream = TCPClient.GetStream()
-            Dim HomePath As String
-            While TCPClient.Connected
-                Data = Nothing
-                i = NetworkStream.Read(Bytes, 0, Bytes.Length)
-                While i <> 0
-                    Data = Encoding.ASCII.GetString(Bytes, 0, i)
-                    HomePath = GetHTMLindexPath()
-                    If Data <> vbCrLf And HomePath <> "" AndAlso Directory.Exists(HomePath) = True Then
-                        SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Command received: """ & Data & """.", False, True), "", True)
-                        Argument = ""
-                        Command = ""
-                        Dim SpacePos As Integer = InStr(Data, " ")
-                        If SpacePos = 0 Then Command = Data.ToLowerInvariant
-                        If SpacePos > 1 Then
-                            Command = Left(Data, SpacePos - 1).ToLowerInvariant
-                            Argument = Mid(Data, SpacePos + 1)
-                        End If
-                        If Command <> "" Then
-                            Response = ""
-                            Select Case Command
-                                Case "getaverages"
-                                    If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\Averages.html") AndAlso File.Exists(HomePath & "\" & Argument & "\Averages.html") Then Response = File.OpenText(HomePath & "\" & Argument & "\Averages.html").ReadToEnd
-                                    If Response = "" Then Response = "Error: no Averages.html in """ & Argument & """."
-                                Case "getimage"
-                                    If Argument.EndsWith(".png") Or Argument.EndsWith(".jpg") Or Argument.EndsWith(".jpeg") Then
-                                        If IsInsideFolder(HomePath, HomePath & "\" & Argument) AndAlso File.Exists(HomePath & "\" & Argument) Then
-                                            Dim ImageBytes() As Byte = File.ReadAllBytes(HomePath & "\" & Argument)
-                                            NetworkStream.Write(ImageBytes, 0, ImageBytes.Length)
-                                            SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Bytes sent: " & ImageBytes.Length.ToString & ".", False, True), "", True)
-                                            TCPClient.Client.Disconnect(False)
-                                            Exit While
+        ' After each connection the server listens again, in a loop.
+        Do
+            Try
+                TCPListener = New TcpListener(IPAddress.Parse(Options.TCPIPAddress), Options.TCPPort)
+                TCPListener.Start()
+                Dim Bytes(1024) As Byte
+                Dim Data As String = Nothing
+                Dim TCPClient As TcpClient = TCPListener.AcceptTcpClient()
+                Dim NetworkStream As NetworkStream = TCPClient.GetStream()
+                Dim HomePath As String
+                While TCPClient.Connected
+                    Data = Nothing
+                    i = NetworkStream.Read(Bytes, 0, Bytes.Length)
+                    While i <> 0
+                        Data = Encoding.ASCII.GetString(Bytes, 0, i)
+                        HomePath = GetHTMLindexPath()
+                        If Data <> vbCrLf And HomePath <> "" AndAlso Directory.Exists(HomePath) = True Then
+                            SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Command received: """ & Data & """.", False, True), "", True)
+                            Argument = ""
+                            Command = ""
+                            Dim SpacePos As Integer = InStr(Data, " ")
+                            If SpacePos = 0 Then Command = Data.ToLowerInvariant
+                            If SpacePos > 1 Then
+                                Command = Left(Data, SpacePos - 1).ToLowerInvariant
+                                Argument = Mid(Data, SpacePos + 1)
+                            End If
+                            If Command <> "" Then
+                                Response = ""
+                                Select Case Command
+                                    Case "getaverages"
+                                        If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\Averages.html") AndAlso File.Exists(HomePath & "\" & Argument & "\Averages.html") Then Response = File.OpenText(HomePath & "\" & Argument & "\Averages.html").ReadToEnd
+                                        If Response = "" Then Response = "Error: no Averages.html in """ & Argument & """."
+                                    Case "getimage"
+                                        If Argument.EndsWith(".png") Or Argument.EndsWith(".jpg") Or Argument.EndsWith(".jpeg") Then
+                                            If IsInsideFolder(HomePath, HomePath & "\" & Argument) AndAlso File.Exists(HomePath & "\" & Argument) Then
+                                                Dim ImageBytes() As Byte = File.ReadAllBytes(HomePath & "\" & Argument)
+                                                NetworkStream.Write(ImageBytes, 0, ImageBytes.Length)
+                                                SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Bytes sent: " & ImageBytes.Length.ToString & ".", False, True), "", True)
+                                                TCPClient.Client.Disconnect(False)
+                                                Exit While
+                                            Else
+                                                Response = "Error: file """ & Argument & """ not found."
+                                            End If
                                         Else
-                                            Response = "Error: file """ & Argument & """ not found."
+                                            Response = "Error: """ & Argument & """ is not an image managed by RALMEVAN."
                                         End If
-                                    Else
-                                        Response = "Error: """ & Argument & """ is not an image managed by RALMEVAN."
-                                    End If
-                                Case "gettestdata"
-                                    If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\TestData.json") AndAlso File.Exists(HomePath & "\" & Argument & "\TestData.json") Then Response = File.OpenText(HomePath & "\" & Argument & "\TestData.json").ReadToEnd
-                                    If Response = "" Then Response = "Error: no TestData.json in """ & Argument & """."
-                                Case "gettesttitle"
-                                    If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\TestData.xml") AndAlso File.Exists(HomePath & "\" & Argument & "\TestData.xml") Then
-                                        Dim TestFileName As String = HomePath & "\" & Argument & "\TestData.xml"
-                                        Dim LoadResult As String = "OK"
-                                        Dim TD As TestData = LoadAndConvertTestData(TestFileName, LoadResult)
-                                        If Not IsNothing(TD) Then Response = TD.Title
-                                    End If
-                                    If Response = "" Then Response = "Error: no TestData.xml in """ & Argument & """."
-                                Case "info"
-                                    Response = "ESCVserver@" & Options.TCPIPAddress & ":" & Options.TCPPort.ToString
-                                Case "ls"
-                                    If Argument = "" Then
-                                        For Each C As String In Directory.EnumerateDirectories(HomePath)
-                                            Dim j As Integer = InStrRev(C, "\")
-                                            If j > 0 Then
-                                                If File.Exists(C & "\" & Mid(C, j + 1) & ".csv") Then
-                                                    If Response <> "" Then Response += "|"
-                                                    Response += Mid(C, j + 1)
+                                    Case "gettestdata"
+                                        If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\TestData.json") AndAlso File.Exists(HomePath & "\" & Argument & "\TestData.json") Then Response = File.OpenText(HomePath & "\" & Argument & "\TestData.json").ReadToEnd
+                                        If Response = "" Then Response = "Error: no TestData.json in """ & Argument & """."
+                                    Case "gettesttitle"
+                                        If Argument <> "" AndAlso IsInsideFolder(HomePath, HomePath & "\" & Argument & "\TestData.xml") AndAlso File.Exists(HomePath & "\" & Argument & "\TestData.xml") Then
+                                            Dim TestFileName As String = HomePath & "\" & Argument & "\TestData.xml"
+                                            Dim LoadResult As String = "OK"
+                                            Dim TD As TestData = LoadAndConvertTestData(TestFileName, LoadResult)
+                                            If Not IsNothing(TD) Then Response = TD.Title
+                                        End If
+                                        If Response = "" Then Response = "Error: no TestData.xml in """ & Argument & """."
+                                    Case "info"
+                                        Response = "ESCVserver@" & Options.TCPIPAddress & ":" & Options.TCPPort.ToString
+                                    Case "ls"
+                                        If Argument = "" Then
+                                            For Each C As String In Directory.EnumerateDirectories(HomePath)
+                                                Dim j As Integer = InStrRev(C, "\")
+                                                If j > 0 Then
+                                                    If File.Exists(C & "\" & Mid(C, j + 1) & ".csv") Then
+                                                        If Response <> "" Then Response += "|"
+                                                        Response += Mid(C, j + 1)
+                                                    End If
+                                                End If
+                                            Next C
+                                            If Response = "" Then Response = "Error: no courses available."
+                                        Else
+                                            Dim P As String = HomePath & "\" & Argument
+                                            If InStr(Argument, "\") = 0 Then
+                                                If IsInsideFolder(HomePath, P) AndAlso Directory.Exists(P) Then
+                                                    For Each T As String In Directory.EnumerateDirectories(P, "ESCVtest ?.??")
+                                                        If Response <> "" Then Response += "|"
+                                                        Response += Microsoft.VisualBasic.Right(T, 13)
+                                                    Next T
+                                                End If
+                                            Else
+                                                If IsInsideFolder(HomePath, P) AndAlso Directory.Exists(P) Then
+                                                    For Each G As String In Directory.EnumerateFiles(P, "ID???.png")
+                                                        If Response <> "" Then Response += "|"
+                                                        Response += Microsoft.VisualBasic.Right(G, 9)
+                                                    Next G
+                                                    For Each G As String In Directory.EnumerateFiles(P, "ID???.jpg")
+                                                        If Response <> "" Then Response += "|"
+                                                        Response += Microsoft.VisualBasic.Right(G, 9)
+                                                    Next G
+                                                    For Each G As String In Directory.EnumerateFiles(P, "ID???.jpeg")
+                                                        If Response <> "" Then Response += "|"
+                                                        Response += Microsoft.VisualBasic.Right(G, 10)
+                                                    Next G
                                                 End If
                                             End If
-                                        Next C
-                                        If Response = "" Then Response = "Error: no courses available."
-                                    Else
-                                        Dim P As String = HomePath & "\" & Argument
-                                        If InStr(Argument, "\") = 0 Then
-                                            If IsInsideFolder(HomePath, P) AndAlso Directory.Exists(P) Then
-                                                For Each T As String In Directory.EnumerateDirectories(P, "ESCVtest ?.??")
-                                                    If Response <> "" Then Response += "|"
-                                                    Response += Microsoft.VisualBasic.Right(T, 13)
-                                                Next T
-                                            End If
-                                        Else
-                                            If IsInsideFolder(HomePath, P) AndAlso Directory.Exists(P) Then
-                                                For Each G As String In Directory.EnumerateFiles(P, "ID???.png")
-                                                    If Response <> "" Then Response += "|"
-                                                    Response += Microsoft.VisualBasic.Right(G, 9)
-                                                Next G
-                                                For Each G As String In Directory.EnumerateFiles(P, "ID???.jpg")
-                                                    If Response <> "" Then Response += "|"
-                                                    Response += Microsoft.VisualBasic.Right(G, 9)
-                                                Next G
-                                                For Each G As String In Directory.EnumerateFiles(P, "ID???.jpeg")
-                                                    If Response <> "" Then Response += "|"
-                                                    Response += Microsoft.VisualBasic.Right(G, 10)
-                                                Next G
-                                            End If
+                                            If Response = "" Then Response = "Error: no data in """ & Argument & """."
                                         End If
-                                        If Response = "" Then Response = "Error: no data in """ & Argument & """."
-                                    End If
-                                Case Else
-                                    Response = "Error: unknown command."
-                            End Select
-                            If Response <> "" Then
-                                Dim ResponseToBeSent As Byte() = System.Text.Encoding.ASCII.GetBytes(Response & vbCrLf)
-                                NetworkStream.Write(ResponseToBeSent, 0, ResponseToBeSent.Length)
-                                SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Bytes sent: " & ResponseToBeSent.Length.ToString & ".", False, True), "", True)
-                                TCPClient.Client.Disconnect(False)
-                                Exit While
+                                    Case Else
+                                        Response = "Error: unknown command."
+                                End Select
+                                If Response <> "" Then
+                                    Dim ResponseToBeSent As Byte() = System.Text.Encoding.ASCII.GetBytes(Response & vbCrLf)
+                                    NetworkStream.Write(ResponseToBeSent, 0, ResponseToBeSent.Length)
+                                    SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Bytes sent: " & ResponseToBeSent.Length.ToString & ".", False, True), "", True)
+                                    TCPClient.Client.Disconnect(False)
+                                    Exit While
+                                End If
                             End If
                         End If
-                    End If
-                    i = NetworkStream.Read(Bytes, 0, Bytes.Length)
+                        i = NetworkStream.Read(Bytes, 0, Bytes.Length)
+                    End While
                 End While
-            End While
-            TCPClient.Close()
-        Catch ex As SocketException
-            SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("SocketException: " & ex.ToString, True, True), "", True)
-        Catch ex As IOException
-            SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("IOException: " & ex.ToString, True, True), "", True)
-        Finally
-            TCPListener.Stop()
-        End Try
-        ESCVserver()
+                TCPClient.Close()
+            Catch ex As SocketException
+                SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("SocketException: " & ex.ToString, True, True), "", True)
+            Catch ex As IOException
+                SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("IOException: " & ex.ToString, True, True), "", True)
+            Finally
+                TCPListener.Stop()
+            End Try
+        Loop
     End Sub
     '
     Private Function IsInsideFolder(ByVal BasePath As String, ByVal FullPath As String) As Boolean
@@ -900,11 +902,11 @@ Public Module modRALMEVAN
         '
     End Function
     '
-    Public Function FTPdel(ByVal FileName As String) As String
+    Public Function FTPdel(ByVal FileName As String, Optional ByVal Login As NetworkCredential = Nothing) As String
         '
         Try
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(FileName)
-            FTPreq.Credentials = New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword)
+            FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
             FTPreq.Timeout = 15000
             Dim FTPresp As FtpWebResponse = FTPreq.GetResponse
@@ -915,12 +917,12 @@ Public Module modRALMEVAN
         '
     End Function
     '
-    Public Function FTPget(ByVal FileName As String, ByVal Binary As Boolean) As String()
+    Public Function FTPget(ByVal FileName As String, ByVal Binary As Boolean, Optional ByVal Login As NetworkCredential = Nothing) As String()
         '
         Dim content As String = ""
         Try
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(FileName)
-            FTPreq.Credentials = New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword)
+            FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.UseBinary = Binary
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
             FTPreq.Timeout = 15000
@@ -955,11 +957,11 @@ Public Module modRALMEVAN
         '
     End Function
     '
-    Public Function FTPput(ByVal FileName As String, ByVal Destination As String, ByVal Binary As Boolean) As String
+    Public Function FTPput(ByVal FileName As String, ByVal Destination As String, ByVal Binary As Boolean, Optional ByVal Login As NetworkCredential = Nothing) As String
         '
         Try
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(Destination)
-            FTPreq.Credentials = New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword)
+            FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.UploadFile
             FTPreq.Timeout = 15000
             FTPreq.UseBinary = Binary

@@ -142,6 +142,8 @@ Partial Public Class winFTPSettings
         Try
 
             Verified = True
+            ' The check logs in with the typed user name and password, as it uses the typed path.
+            Dim Login As New System.Net.NetworkCredential(txtUsername.Text, txtPasswordHide.Password)
 
             Dim Info As IO.StreamWriter = IO.File.CreateText(IO.Path.GetTempPath & "RALMEVAN-FTPtrial.txt")
             Info.Write("RALMEVAN by Sam Sample")
@@ -150,14 +152,14 @@ Partial Public Class winFTPSettings
 
             lblVerifying.Content += " [OK]" + vbNewLine +
                                     D("Sending trial file...")
-            Dim PutStatus As String = FTPput(IO.Path.GetTempPath & "RALMEVAN-FTPtrial.txt", FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt", True)
+            Dim PutStatus As String = FTPput(IO.Path.GetTempPath & "RALMEVAN-FTPtrial.txt", FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt", True, Login)
             ' Each step ANDs into Verified, so one failure keeps it false while later steps,
             ' including the delete, still run.
             Verified = Verified And (PutStatus = "OK")
 
             lblVerifying.Content += " [" + PutStatus + "]" + vbNewLine +
                                     D("Retrieving trial file...")
-            Dim Response As String() = FTPget(FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt", True)
+            Dim Response As String() = FTPget(FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt", True, Login)
             Verified = Verified And (Response(0) = "OK") And (Response(1) = "RALMEVAN by Sam Sample")
             ' "$$$" is replaced after translation so that any translated text still shows the
             ' path.
@@ -166,7 +168,7 @@ Partial Public Class winFTPSettings
 
             lblVerifying.Content += " [" + Response(0) + "]" + vbNewLine +
                                     D("Deleting trial file...")
-            PutStatus = FTPdel(FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt")
+            PutStatus = FTPdel(FormatPath(txtPath.Text) & "RALMEVAN-FTPtrial.txt", Login)
             Verified = Verified And (PutStatus = "OK")
 
             lblVerifying.Content += " [" + PutStatus + "]" + vbCrLf + vbCrLf + D("Click to close...")

@@ -80,5 +80,13 @@ Public Class FtpTests
         Assert.Equal("", Got(1))
         Assert.False(File.Exists(Served & "Copy.txt"))
         Assert.True(File.Exists(Served & "Trial.txt"))
+
+        ' The settings window's check (winFTPSettings.Verify_Click) logs in with the typed login,
+        ' not the saved one.
+        Dim Typed As New NetworkCredential("teacher", "s3cret")
+        Assert.Equal("OK", FTPput(Served & "Trial.txt", Options.FTPESCVPath & "Copy.txt", True, Typed))
+        Assert.Equal({"OK", "trial"}, FTPget(Options.FTPESCVPath & "Copy.txt", True, Typed))
+        Assert.Equal("OK", FTPdel(Options.FTPESCVPath & "Copy.txt", Typed))
+        Assert.False(File.Exists(Served & "Copy.txt"))
     End Sub
 End Class
