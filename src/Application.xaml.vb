@@ -32,9 +32,10 @@ Public Class Application
     ''' default options.
     ''' </summary>
     Private Function LoadOptions() As ProgramOptions
+        Dim MyStreamReader As StreamReader = Nothing
         Try
             Dim MyXmlSerializer As New XmlSerializer(GetType(ProgramOptions))
-            Dim MyStreamReader As New StreamReader(My.Application.HomePath & "RALMEVAN.ini")
+            MyStreamReader = New StreamReader(My.Application.HomePath & "RALMEVAN.ini")
             Dim MyObject As ProgramOptions
             MyObject = CType(MyXmlSerializer.Deserialize(MyStreamReader), ProgramOptions)
             MyStreamReader.Close()
@@ -42,6 +43,7 @@ Public Class Application
             MyObject.UserPassword = Decrypt(MyObject.UserPassword, "")
             Return MyObject
         Catch ex As Exception
+            If MyStreamReader IsNot Nothing Then MyStreamReader.Close()
             Beep()
             Return New ProgramOptions
         End Try
