@@ -12,6 +12,7 @@ Public Class CompensationConverter
         Dim myret As String = ""
         If IsNothing(values) Then Return myret
         If values.Count <> 2 Then Return myret
+        If IsNothing(values(0)) OrElse IsNothing(values(1)) Then Return myret
         If values(0).ToString <> "{DependencyProperty.UnsetValue}" AndAlso values(1).ToString <> "{DependencyProperty.UnsetValue}" AndAlso
                 Not String.IsNullOrEmpty(values(0).ToString) AndAlso
                 Not String.IsNullOrEmpty(values(1).ToString) Then
