@@ -101,7 +101,7 @@ Public Class ProgramOptions
 			If i < Me.DefaultMarks.Count - 1 Then text &= " - "
 		Next
 		text &= vbCrLf &
-			Format(Me.DefaultMarksStep, "0.000") & vbCrLf &
+			"DefaultMarksStep: " & Format(Me.DefaultMarksStep, "0.000") & vbCrLf &
 			"FTPESCVPath: " & Me.FTPESCVPath & vbCrLf &
 			"FTPPassword: " & Me.FTPPassword & vbCrLf &
 			"FTPUsername: " & Me.FTPUsername & vbCrLf &
