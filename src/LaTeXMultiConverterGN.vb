@@ -11,7 +11,7 @@ Public Class LaTeXMultiConverterGN
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
         If IsNothing(values) OrElse values.Count <> 2 Then Return Nothing
         Dim myret As String
-        If values(0).ToString <> "{DependencyProperty.UnsetValue}" AndAlso values(1).ToString <> "{DependencyProperty.UnsetValue}" Then
+        If values(0)?.ToString <> "{DependencyProperty.UnsetValue}" AndAlso values(1)?.ToString <> "{DependencyProperty.UnsetValue}" Then
             If CInt(values(1)) > 0 Then
                 myret = ""
             Else
