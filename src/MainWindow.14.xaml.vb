@@ -117,7 +117,7 @@ Partial Public Class MainWindow
                 iColon = InStrRev(qC.CategoryWithLevel, " / ")
                 If iColon > 0 Then
                     Dim Category As String = Mid(qC.CategoryWithLevel, iColon + 3)
-                    If Not CatList.Contains(Category) Then
+                    If Not ("|" & CatList).Contains("|" & Category & "|") Then
                         If Not String.IsNullOrEmpty(CatList) Then
                             ColsWithNumQs = True
                         End If
