@@ -233,11 +233,15 @@ Partial Public Class MainWindow
                 ' The clipboard is read into a field right away, so other applications cannot
                 ' replace its content before the paste is applied.
                 T_QsInCatsCopied = JsonSerializer.Deserialize(Of List(Of QsInCatsCopied))(Clipboard.GetText)
+            Else
+                SendStatusMessage(D("No categories found in clipboard.", -1), True, False, False)
+                ColorClipboard = True
             End If
         Catch Ex As Exception
             SendStatusMessage(D("No categories found in clipboard.", -1), True, False, False)
             ColorClipboard = True
         End Try
+        If ColorClipboard OrElse IsNothing(T_QsInCatsCopied) Then Exit Sub
 
         For Each QC As QsInCatsCopied In T_QsInCatsCopied ' processing is necessary to update the catalog of the questionnaire (if not existing)
             ' Skips questions already in the test and IDs missing from the question base, so
