@@ -117,6 +117,7 @@ Partial Public Class MainWindow
         ' A failed index upload is reported, but publishing goes on.
         If Res <> "OK" Then
             SendStatusMessage(D("Error sending file ""$$$"": ", -1).Replace("$$$", GetHTMLindexPath() & Options.HTMLindex) & Res, True, True, False)
+            Res = "OK"
         End If
 
         ' With names, there is one questionnaire per student. Otherwise the number created is
@@ -310,7 +311,13 @@ Partial Public Class MainWindow
         Next
         ' Activating is offered when at least one selected question is disabled.
         mnuActivateSelQs.IsEnabled = ind < dgvQuestionsDB.SelectedItems.Count
-        mnuActivateAllQs.IsEnabled = ind < DB_SelQs.Count
+        mnuActivateAllQs.IsEnabled = False
+        For Each KVP In DB_SelQs
+            If Not KVP.Value.Enabled Then
+                mnuActivateAllQs.IsEnabled = True
+                Exit For
+            End If
+        Next
 
         mnuInvertSelQs.IsEnabled = dgvQuestionsDB.SelectedItems.Count > 0
         mnuInvertAllQs.IsEnabled = DB_SelQs.Count > 0
