@@ -147,6 +147,7 @@ Partial Public Class MainWindow
                                             Try
                                                 System.IO.File.Copy(ZProgCourse & "ID" & Format$(Q.ID, "000") & ".pdf", ZFolder & D("Attachment #.##.pdf", -1).Replace("#.##", Mid$(ZProgCourse, Len(ZProgCourse) - 4, 4) & tr))
                                             Catch ex As Exception
+                                                SendStatusMessage(ex.Message, True, True, False)
                                             End Try
                                         End If
                                     End If
