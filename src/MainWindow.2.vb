@@ -9,7 +9,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function CreateReport() As String
         Dim SOld As String, FA As Boolean, Ind As Integer, S As String, cnt As Integer, MaxD As Integer
-        Dim SW As StreamWriter, SR As StreamReader
+        Dim SW As StreamWriter = Nothing, SR As StreamReader = Nothing
         Dim MinD As Integer = 1
 
         Try
@@ -83,7 +83,7 @@ Partial Public Class MainWindow
                     If Test.MarksDistributionColumnsSpan <= 0 Or Test.MarksDistributionColumnsSpan > Test.MarkMax Then SOld = SOld & vbNewLine & D("Column span must be a positive number not greater than ###.", -1).Replace("###", FormatMark(Test.MarkMax, Test.MarksStep, "#"))
                     ' Number of columns, e.g. MarkMin 2, MarkMax 10, span 1.5: 8 / 1.5 = 5.33, so
                     ' 6 columns.
-                    MaxD = CInt(Math.Ceiling((Test.MarkMax - Test.MarkMin) / Test.MarksDistributionColumnsSpan))
+                    If Test.MarksDistributionColumnsSpan > 0 Then MaxD = CInt(Math.Ceiling((Test.MarkMax - Test.MarkMin) / Test.MarksDistributionColumnsSpan))
                     If MaxD > 40 Then SOld = SOld & vbNewLine & D("Too many columns: please, increase column span.", -1)
                     If String.IsNullOrEmpty(SOld) Then
                         Dim MarkData(0 To MaxD - 1) As Integer
@@ -202,6 +202,9 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Beep()
             Return ex.Message
+        Finally
+            If SR IsNot Nothing Then SR.Close()
+            If SW IsNot Nothing Then SW.Close()
         End Try
     End Function
 
