@@ -207,12 +207,13 @@ Partial Public Class MainWindow
     Private Sub StartTCPServer()
 
         ' The port must be in 49152-65535 and the address must belong to this host. The empty
-        ' check comes first so IPAddress.Parse, which throws on malformed text, never sees an
-        ' empty string.
+        ' check comes first, and IPAddress.TryParse rejects malformed text without throwing.
+        Dim tcpAddress As IPAddress = Nothing
         If Not Options.TCPServerStarted _
             AndAlso Options.TCPIPAddress <> "" _
             AndAlso Options.TCPPort >= 49152 AndAlso Options.TCPPort <= 65535 _
-            AndAlso Dns.GetHostEntry(Dns.GetHostName).AddressList.Contains(IPAddress.Parse(Options.TCPIPAddress)) Then
+            AndAlso IPAddress.TryParse(Options.TCPIPAddress, tcpAddress) _
+            AndAlso Dns.GetHostEntry(Dns.GetHostName).AddressList.Contains(tcpAddress) Then
 
             SendStatusMessage(D("Server $$$ online on port: ###.").Replace("$$$", Options.TCPIPAddress).Replace("###", Options.TCPPort.ToString))
             SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage(D("ESCVserver@$$$:### online.").Replace("$$$", Options.TCPIPAddress).Replace("###", Options.TCPPort.ToString), , True), , True)
