@@ -285,7 +285,7 @@ Partial Public Class MainWindow
                 R &= V.Value.Marks(0) & "</td>" & vbNewLine
 
                 For j = 1 To V.Value.Marks.Count - 1
-                    If V.Key > 0 And V.Key <= 999 Then
+                    If V.Key > 0 And V.Key <= 999 AndAlso Not String.IsNullOrEmpty(V.Value.Marks(j)) Then
                         If Val(V.Value.Marks(j).Replace(",", ".")) < Test.MarkPass Then
                             R &= Space(Indentation + 4) & "<td class=""cno"">"
                         Else
