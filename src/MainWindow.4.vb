@@ -16,9 +16,6 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub MainWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
 
-        'Close the camera:
-        If T_CameraStatus <> 0 Then T_CameraStatus = 2 'Stop capture and release
-
         'Are we changing something?
         If mnuSaveDB.IsEnabled Or mnuSaveTestData.IsEnabled Then
             Dim Supplement As String
@@ -49,6 +46,8 @@ Partial Public Class MainWindow
 
         'Clean temporary files accumulatedd in the tempdir (if any):
         If Not e.Cancel Then
+            'Close the camera:
+            If T_CameraStatus <> 0 Then T_CameraStatus = 2 'Stop capture and release
             ' The same pattern is cleaned again at startup, so files left behind by a session that
             ' did not close cleanly are removed next time.
             FileCleaner(System.IO.Path.GetTempPath, "RALMEVAN*", False)
