@@ -438,107 +438,107 @@ Partial Public Class MainWindow
             If Not String.IsNullOrEmpty(FilePath) AndAlso File.Exists(FilePath) Then
                 Try
                     ' Read the selected file.
-                    Dim SR As New StreamReader(FilePath)
-                    Do While Not SR.EndOfStream
-                        ' Quotes are dropped and commas turned into dots so a decimal comma parses
-                        ' with Val ("7,5" gives 7.5). Fields are split on semicolons only.
-                        sTemp = SR.ReadLine.Replace(ControlChars.Quote, "").Replace(",", ".")
+                    Using SR As New StreamReader(FilePath)
+                        Do While Not SR.EndOfStream
+                            ' Quotes are dropped and commas turned into dots so a decimal comma parses
+                            ' with Val ("7,5" gives 7.5). Fields are split on semicolons only.
+                            sTemp = SR.ReadLine.Replace(ControlChars.Quote, "").Replace(",", ".")
 
-                        ' Blank lines are skipped and not counted, so the one-field form numbers
-                        ' students by non-blank lines only.
-                        If Not String.IsNullOrEmpty(sTemp.Replace(" ", "")) Then
+                            ' Blank lines are skipped and not counted, so the one-field form numbers
+                            ' students by non-blank lines only.
+                            If Not String.IsNullOrEmpty(sTemp.Replace(" ", "")) Then
 
-                            TotalLines = TotalLines + 1
-                            Lines = Split(sTemp, ";")
+                                TotalLines = TotalLines + 1
+                                Lines = Split(sTemp, ";")
 
-                            ' Trim each line field.
-                            For J = 0 To Lines.Count - 1
-                                Lines(J) = Trim(Lines(J)).ToLowerInvariant
-                            Next
+                                ' Trim each line field.
+                                For J = 0 To Lines.Count - 1
+                                    Lines(J) = Trim(Lines(J)).ToLowerInvariant
+                                Next
 
-                            ' Create data key.
-                            Select Case Lines.Count
-                                ' One field: the line's position picks the student, so the first
-                                ' non-blank line goes to student 1. Lines beyond the student count
-                                ' add to the wrong-ID total.
-                                Case 1
+                                ' Create data key.
+                                Select Case Lines.Count
+                                    ' One field: the line's position picks the student, so the first
+                                    ' non-blank line goes to student 1. Lines beyond the student count
+                                    ' add to the wrong-ID total.
+                                    Case 1
 
-                                    ' Line is made of one field (data only).
-                                    ' Check if the line number is not out of bounds.
-                                    If TotalLines < 1 Or TotalLines > Students.Count Then
-                                        SL0 = SL0 + 1
-                                    Else
-                                        ' Add this record to the common dictionary.
-                                        AveragesColumnsDictionary.Add(TotalLines, New AveragesColumn(
-                                            Students(TotalLines - 1).FamilyName,
-                                            Students(TotalLines - 1).GivenName,
-                                            FormatMark(Val(Lines(0)), Test.MarksStep, "0")))
-                                    End If
-
-                                ' Two fields: the first is the 1-based student number. Numbers out
-                                ' of range or already used count as wrong ID, so the first line
-                                ' for a student wins.
-                                Case 2 ' Line has two fields: ID number and data.
-
-                                    ' Check ID number.
-                                    If CInt(Val(Lines(0))) < 1 Or CInt(Val(Lines(0))) > Students.Count Then
-                                        SL0 = SL0 + 1
-                                    Else
-                                        ' Check that the line number is not already present.
-                                        If AveragesColumnsDictionary.ContainsKey(CInt(Val(Lines(0)))) Then
+                                        ' Line is made of one field (data only).
+                                        ' Check if the line number is not out of bounds.
+                                        If TotalLines < 1 Or TotalLines > Students.Count Then
                                             SL0 = SL0 + 1
                                         Else
                                             ' Add this record to the common dictionary.
-                                            AveragesColumnsDictionary.Add(CInt(Val(Lines(0))), New AveragesColumn(
-                                                Students(CInt(Val(Lines(0))) - 1).FamilyName,
-                                                Students(CInt(Val(Lines(0))) - 1).GivenName,
-                                                FormatMark(Val(Lines(1)), Test.MarksStep, "0")))
+                                            AveragesColumnsDictionary.Add(TotalLines, New AveragesColumn(
+                                                Students(TotalLines - 1).FamilyName,
+                                                Students(TotalLines - 1).GivenName,
+                                                FormatMark(Val(Lines(0)), Test.MarksStep, "0")))
                                         End If
-                                    End If
 
-                                ' Three fields: matched case-insensitively against family and
-                                ' given name, skipping withdrawn students. The first matching
-                                ' student is taken.
-                                Case 3 ' Line has three fields: family name, given name and data.
+                                    ' Two fields: the first is the 1-based student number. Numbers out
+                                    ' of range or already used count as wrong ID, so the first line
+                                    ' for a student wins.
+                                    Case 2 ' Line has two fields: ID number and data.
 
-                                    ' Check name.
-                                    Allocated = False
-                                    For J = 0 To Students.Count - 1
-                                        If Students(J).FamilyName.ToLowerInvariant = Lines(0) And
-                                            Students(J).GivenName.ToLowerInvariant = Lines(1) And
-                                            Not Students(J).Withdrawn Then
-
-                                            ' Check if this line is already present.
-                                            If AveragesColumnsDictionary.ContainsKey(J + 1) Then
+                                        ' Check ID number.
+                                        If CInt(Val(Lines(0))) < 1 Or CInt(Val(Lines(0))) > Students.Count Then
+                                            SL0 = SL0 + 1
+                                        Else
+                                            ' Check that the line number is not already present.
+                                            If AveragesColumnsDictionary.ContainsKey(CInt(Val(Lines(0)))) Then
                                                 SL0 = SL0 + 1
-                                                Exit For
+                                            Else
+                                                ' Add this record to the common dictionary.
+                                                AveragesColumnsDictionary.Add(CInt(Val(Lines(0))), New AveragesColumn(
+                                                    Students(CInt(Val(Lines(0))) - 1).FamilyName,
+                                                    Students(CInt(Val(Lines(0))) - 1).GivenName,
+                                                    FormatMark(Val(Lines(1)), Test.MarksStep, "0")))
                                             End If
-
-                                            ' Add this record to the common dictionary.
-                                            AveragesColumnsDictionary.Add(J + 1,
-                                                New AveragesColumn(Students(J).FamilyName,
-                                                Students(J).GivenName,
-                                                FormatMark(Val(Lines(2)), Test.MarksStep, "0")))
-                                            Allocated = True
-                                            Exit For
-
                                         End If
-                                    Next
 
-                                    ' Family name and given name not found?
-                                    If Not Allocated Then
-                                        SL2 = SL2 + 1
-                                    End If
+                                    ' Three fields: matched case-insensitively against family and
+                                    ' given name, skipping withdrawn students. The first matching
+                                    ' student is taken.
+                                    Case 3 ' Line has three fields: family name, given name and data.
 
-                                Case Else
+                                        ' Check name.
+                                        Allocated = False
+                                        For J = 0 To Students.Count - 1
+                                            If Students(J).FamilyName.ToLowerInvariant = Lines(0) And
+                                                Students(J).GivenName.ToLowerInvariant = Lines(1) And
+                                                Not Students(J).Withdrawn Then
 
-                                    ' Wrong number of fields.
-                                    SL1 = SL1 + 1
+                                                ' Check if this line is already present.
+                                                If AveragesColumnsDictionary.ContainsKey(J + 1) Then
+                                                    SL0 = SL0 + 1
+                                                    Exit For
+                                                End If
 
-                            End Select
-                        End If
-                    Loop
-                    SR.Close()
+                                                ' Add this record to the common dictionary.
+                                                AveragesColumnsDictionary.Add(J + 1,
+                                                    New AveragesColumn(Students(J).FamilyName,
+                                                    Students(J).GivenName,
+                                                    FormatMark(Val(Lines(2)), Test.MarksStep, "0")))
+                                                Allocated = True
+                                                Exit For
+
+                                            End If
+                                        Next
+
+                                        ' Family name and given name not found?
+                                        If Not Allocated Then
+                                            SL2 = SL2 + 1
+                                        End If
+
+                                    Case Else
+
+                                        ' Wrong number of fields.
+                                        SL1 = SL1 + 1
+
+                                End Select
+                            End If
+                        Loop
+                    End Using
 
                 Catch ex As Exception
 
