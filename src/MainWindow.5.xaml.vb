@@ -32,7 +32,7 @@ Partial Public Class MainWindow
         Dim MaxK As Integer = CInt((Math.Sqrt(81) - 1) / 2)
         Dim ix As Integer
         Dim IsInFrontMatter As Boolean = False
-        Dim Tout As System.IO.StreamWriter
+        Dim Tout As System.IO.StreamWriter = Nothing
         Dim LatexLine As String
         Dim LeTeX As LaTeXdata = InitialiseLaTeXData()
         Dim iQuestion, iAnswer, i As Integer
@@ -72,8 +72,9 @@ Partial Public Class MainWindow
             End If
         End If
 
+        Dim Tin As System.IO.StreamReader = Nothing
         Try
-            Dim Tin As New System.IO.StreamReader(Options.PathAssets & "Template.Questionnaire.LaTeX")
+            Tin = New System.IO.StreamReader(Options.PathAssets & "Template.Questionnaire.LaTeX")
 
             ' The output goes to the temp folder. For example, ID 7 writes RALMEVAN-ID007 with the
             ' LaTeX extension, replacing any existing file.
@@ -607,6 +608,8 @@ Partial Public Class MainWindow
 
         Catch ex As Exception
             Beep()
+            If Tin IsNot Nothing Then Tin.Close()
+            If Tout IsNot Nothing Then Tout.Close()
             Return ex.Message
         End Try
 
