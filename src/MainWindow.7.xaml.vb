@@ -142,92 +142,92 @@ Partial Public Class MainWindow
             Dim i As Integer
             Dim CS As String
             Const PercentLike As String = "\RALMEVANPercent"
-            Dim SR As New StreamReader(Options.PathAssets & "Template.Wrapper.LaTeX")
-            Dim SW As StreamWriter = File.CreateText(Path.GetTempPath() & "ESCVwrapper" & Options.LaTeXExtension)
-            While Not SR.EndOfStream
-                ' Escaped percent signs are parked as \RALMEVANPercent so the comment stripping
-                ' further down cannot cut at them; "%RALMEVAN" is turned into "\RALMEVAN" so placeholders
-                ' hidden behind a LaTeX comment sign still get substituted.
-                CS = SR.ReadLine.Replace("\%", PercentLike).Replace("%RALMEVAN", "\RALMEVAN")
+            Using SR As New StreamReader(Options.PathAssets & "Template.Wrapper.LaTeX")
+                Using SW As StreamWriter = File.CreateText(Path.GetTempPath() & "ESCVwrapper" & Options.LaTeXExtension)
+                    While Not SR.EndOfStream
+                        ' Escaped percent signs are parked as \RALMEVANPercent so the comment stripping
+                        ' further down cannot cut at them; "%RALMEVAN" is turned into "\RALMEVAN" so placeholders
+                        ' hidden behind a LaTeX comment sign still get substituted.
+                        CS = SR.ReadLine.Replace("\%", PercentLike).Replace("%RALMEVAN", "\RALMEVAN")
 
-                ' Blank template lines get a marker so they survive the empty-line check before
-                ' writing. This keeps LaTeX paragraph breaks. The marker is removed on output.
-                If String.IsNullOrEmpty(CS) Then
-                    CS = "RALMEVAN-EmptyLine"
-                End If
-                If CS.Contains("\newcommand{\RALMEVAN}") Then
-                    ' An emptied line is never written, so this drops the template's own
-                    ' definition of \RALMEVAN.
-                    CS = ""
-                End If
-                i = InStr(CS, A_V) - 1
-                If i >= 0 Then
-                    ' The whole line is rewritten to define the assets path with forward slashes
-                    ' and no trailing slash, keeping its original indentation.
-                    CS = Space(i) & A_N & Options.PathAssets.Replace("\", "/")
+                        ' Blank template lines get a marker so they survive the empty-line check before
+                        ' writing. This keeps LaTeX paragraph breaks. The marker is removed on output.
+                        If String.IsNullOrEmpty(CS) Then
+                            CS = "RALMEVAN-EmptyLine"
+                        End If
+                        If CS.Contains("\newcommand{\RALMEVAN}") Then
+                            ' An emptied line is never written, so this drops the template's own
+                            ' definition of \RALMEVAN.
+                            CS = ""
+                        End If
+                        i = InStr(CS, A_V) - 1
+                        If i >= 0 Then
+                            ' The whole line is rewritten to define the assets path with forward slashes
+                            ' and no trailing slash, keeping its original indentation.
+                            CS = Space(i) & A_N & Options.PathAssets.Replace("\", "/")
 
-                    If CS.EndsWith("/") Then
-                        CS = Strings.Left(CS, Len(CS) - 1)
-                    End If
-                    CS &= A_B
-                End If
-                If CS.Contains(EN & "}") Then
-                    ' A line tagged EN is kept only when L is 0 and one tagged IT only when L is
-                    ' 1; otherwise the whole line is dropped.
-                    If L = 0 Then
-                        CS = CS.Replace(EN & "}", "")
-                    Else
-                        CS = ""
-                    End If
-                End If
-                If CS.Contains(IT & "}") Then
-                    If L = 1 Then
-                        CS = CS.Replace(IT & "}", "")
-                    Else
-                        CS = ""
-                    End If
-                End If
-                If CS.Contains(RALMEVAN_Absentees) Then
-                    CS = CS.Replace(RALMEVAN_Absentees, CreateAbsenteesList())
-                End If
-                If CS.Contains(RALMEVAN_CourseName) Then
-                    CS = CS.Replace(RALMEVAN_CourseName, DirectoryName(Options.PathCourse))
-                End If
+                            If CS.EndsWith("/") Then
+                                CS = Strings.Left(CS, Len(CS) - 1)
+                            End If
+                            CS &= A_B
+                        End If
+                        If CS.Contains(EN & "}") Then
+                            ' A line tagged EN is kept only when L is 0 and one tagged IT only when L is
+                            ' 1; otherwise the whole line is dropped.
+                            If L = 0 Then
+                                CS = CS.Replace(EN & "}", "")
+                            Else
+                                CS = ""
+                            End If
+                        End If
+                        If CS.Contains(IT & "}") Then
+                            If L = 1 Then
+                                CS = CS.Replace(IT & "}", "")
+                            Else
+                                CS = ""
+                            End If
+                        End If
+                        If CS.Contains(RALMEVAN_Absentees) Then
+                            CS = CS.Replace(RALMEVAN_Absentees, CreateAbsenteesList())
+                        End If
+                        If CS.Contains(RALMEVAN_CourseName) Then
+                            CS = CS.Replace(RALMEVAN_CourseName, DirectoryName(Options.PathCourse))
+                        End If
 
-                i = InStr(CS, NumberOfColumns) - 1
-                If i >= 0 Then
-                    ' The whole line is replaced. The flag is true when the first MarksList
-                    ' placeholder is the WithAbsentees one, because "\RALMEVAN{MarksList" is a prefix
-                    ' of it.
-                    CS = CreateMarksList(CBool(i = InStr(CS, MarksListWithAbsentees) - 1), 6, 35, i)
-                End If
+                        i = InStr(CS, NumberOfColumns) - 1
+                        If i >= 0 Then
+                            ' The whole line is replaced. The flag is true when the first MarksList
+                            ' placeholder is the WithAbsentees one, because "\RALMEVAN{MarksList" is a prefix
+                            ' of it.
+                            CS = CreateMarksList(CBool(i = InStr(CS, MarksListWithAbsentees) - 1), 6, 35, i)
+                        End If
 
-                If CS.Contains(Subject) Then
-                    CS = CS.Replace(Subject, Options.Subject)
-                End If
-                If CS.Contains(TestTitle) Then
-                    CS = CS.Replace(TestTitle, Test.Title)
-                End If
-                If CS.Contains(Version) Then
-                    CS = CS.Replace(Version, My.Application.Version)
-                End If
-                If CS.Contains(Year) Then
-                    CS = CS.Replace(Year, Test.Year)
-                End If
-                ' This runs after every substitution, so it also cuts at a plain % that a
-                ' substituted value brought in.
-                i = InStr(CS, "%")
-                If i > 0 Then
-                    CS = Strings.Left(CS, i - 1)
-                End If
-                If Not String.IsNullOrEmpty(CS) Then
-                    SW.WriteLine(CS.Replace("RALMEVAN-EmptyLine", "").Replace(PercentLike, "\%"))
-                End If
+                        If CS.Contains(Subject) Then
+                            CS = CS.Replace(Subject, Options.Subject)
+                        End If
+                        If CS.Contains(TestTitle) Then
+                            CS = CS.Replace(TestTitle, Test.Title)
+                        End If
+                        If CS.Contains(Version) Then
+                            CS = CS.Replace(Version, My.Application.Version)
+                        End If
+                        If CS.Contains(Year) Then
+                            CS = CS.Replace(Year, Test.Year)
+                        End If
+                        ' This runs after every substitution, so it also cuts at a plain % that a
+                        ' substituted value brought in.
+                        i = InStr(CS, "%")
+                        If i > 0 Then
+                            CS = Strings.Left(CS, i - 1)
+                        End If
+                        If Not String.IsNullOrEmpty(CS) Then
+                            SW.WriteLine(CS.Replace("RALMEVAN-EmptyLine", "").Replace(PercentLike, "\%"))
+                        End If
 
 
-            End While
-            SR.Close()
-            SW.Close()
+                    End While
+                End Using
+            End Using
             ' Returns "OK" or the exception text for the caller to show.
             Return "OK"
         Catch ex As Exception
@@ -496,7 +496,7 @@ Partial Public Class MainWindow
                         ' Every closed line ends with " /" to show it continues; the final one
                         ' loses it below. Example: MaxLength 10 and "Alpha / Beta / Gamma" give
                         ' "Alpha /", "Beta /", "Gamma".
-                        Cat.Add(S & " /")
+                        If Not String.IsNullOrEmpty(S) Then Cat.Add(S & " /")
                         S = FS
                     End If
                 End If
