@@ -203,6 +203,7 @@ Partial Public Class MainWindow
 		' The archive is replaced before reading, so a failed read leaves it empty or holding only
 		' the questions added before the error.
 		ESCVbase = New Dictionary(Of String, QuestionData)
+		Dim Result As String = "OK"
 
 		If Not ClearOnly Then
 
@@ -232,6 +233,7 @@ Partial Public Class MainWindow
 
 			Catch Ex As Exception
 				SendStatusMessage(D("Load archive: ", -1) & Ex.Message, True, True, False)
+				Result = D("Load archive: ", -1) & Ex.Message
 			End Try
 
 		End If
@@ -251,7 +253,7 @@ Partial Public Class MainWindow
 		' A freshly loaded archive does not count as a change to save.
 		Me.mnuSaveDB.IsEnabled = False
 
-		Return "OK"
+		Return Result
 
 	End Function
 
@@ -263,46 +265,48 @@ Partial Public Class MainWindow
 		Dim NegativeCompensation As Boolean = False
 
 		Try
-			Dim SR As New StreamReader(CourseName)
-			Dim azSplit() As String
-			Dim ThisLine As String
-			Dim S As StudentData
-			While Not SR.EndOfStream
-				' Quotes are stripped and fields are split on either ";" or ",", so a comma inside
-				' a name shifts the following fields. Header lines in English or Italian are
-				' skipped.
-				ThisLine = SR.ReadLine.Replace("""", "")
-				If Not (ThisLine.StartsWith("Withdrawn [X]") Or ThisLine.StartsWith("Ritirato [X]")) Then
-					azSplit = ThisLine.Split({";", ","}, StringSplitOptions.None)
-					' Lines with fewer than three fields are ignored.
-					If Not IsNothing(azSplit) AndAlso azSplit.Count > 2 Then
-						S = New StudentData With {.Withdrawn = (Trim(azSplit(0)).ToLowerInvariant = "x"), .FamilyName = Trim(azSplit(1)), .GivenName = Trim(azSplit(2)), .Status = 0}
+			Using SR As New StreamReader(CourseName)
+				Dim azSplit() As String
+				Dim ThisLine As String
+				Dim S As StudentData
+				While Not SR.EndOfStream
+					' Quotes are stripped and fields are split on either ";" or ",", so a comma inside
+					' a name shifts the following fields. Header lines in English or Italian are
+					' skipped.
+					ThisLine = SR.ReadLine.Replace("""", "")
+					If Not (ThisLine.StartsWith("Withdrawn [X]") Or ThisLine.StartsWith("Ritirato [X]")) Then
+						azSplit = ThisLine.Split({";", ","}, StringSplitOptions.None)
+						' Lines with fewer than three fields are ignored.
+						If Not IsNothing(azSplit) AndAlso azSplit.Count > 2 Then
+							S = New StudentData With {.Withdrawn = (Trim(azSplit(0)).ToLowerInvariant = "x"), .FamilyName = Trim(azSplit(1)), .GivenName = Trim(azSplit(2)), .Status = 0}
+							NegativeCompensation = False
 
-						' Names longer than 128 characters are cut to 127 plus an ellipsis,
-						' keeping 128.
-						If Len(S.FamilyName) > 128 Then S.FamilyName = Strings.Left(S.FamilyName, 127) & "…"
-						If Len(S.GivenName) > 128 Then S.GivenName = Strings.Left(S.GivenName, 127) & "…"
+							' Names longer than 128 characters are cut to 127 plus an ellipsis,
+							' keeping 128.
+							If Len(S.FamilyName) > 128 Then S.FamilyName = Strings.Left(S.FamilyName, 127) & "…"
+							If Len(S.GivenName) > 128 Then S.GivenName = Strings.Left(S.GivenName, 127) & "…"
 
-						If azSplit.Count > 3 Then
-							' A trailing "%" is dropped. Non-numeric text reads as 0, and the
-							' value is clamped to 0..100.
-							If Trim(azSplit(3)).EndsWith("%") Then azSplit(3) = Strings.Left(Trim(azSplit(3)), Len(Trim(azSplit(3))) - 1)
-							S.Compensation = System.Math.Max(0, System.Math.Min(CInt(Val(Trim(azSplit(3)))), 100))
-							NegativeCompensation = CInt(Val(Trim(azSplit(3)))) < 0
+							If azSplit.Count > 3 Then
+								' A trailing "%" is dropped. Non-numeric text reads as 0, and the
+								' value is clamped to 0..100.
+								If Trim(azSplit(3)).EndsWith("%") Then azSplit(3) = Strings.Left(Trim(azSplit(3)), Len(Trim(azSplit(3))) - 1)
+								S.Compensation = System.Math.Max(0, System.Math.Min(CInt(Val(Trim(azSplit(3)))), 100))
+								NegativeCompensation = CInt(Val(Trim(azSplit(3)))) < 0
+							End If
+							If azSplit.Count > 4 Then
+								S.UseAlternativeFont = (Trim(azSplit(4).ToLowerInvariant) = "x")
+							Else
+								' With no fifth column, the alternative font follows the compensation
+								' column.
+								S.UseAlternativeFont = (S.Compensation > 0) Or NegativeCompensation
+							End If
+
+							Compensation.Add(S)
 						End If
-						If azSplit.Count > 4 Then
-							S.UseAlternativeFont = (Trim(azSplit(4).ToLowerInvariant) = "x")
-						Else
-							' With no fifth column, the alternative font follows the compensation
-							' column.
-							S.UseAlternativeFont = (S.Compensation > 0) Or NegativeCompensation
-						End If
-
-						Compensation.Add(S)
 					End If
-				End If
-			End While
-			SR.Close()
+				End While
+				SR.Close()
+			End Using
 		Catch Ex As Exception
 			' On any read error the whole class list is discarded, not kept partially.
 			Compensation = New List(Of StudentData)
