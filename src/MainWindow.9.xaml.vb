@@ -20,6 +20,7 @@ Imports System.Xml.Serialization
 Partial Public Class MainWindow
     Private Function PublishTestContents(SendMessages As Boolean, Optional CreateHTML As Boolean = True) As String
         Dim res As String
+        Dim AccessRes As String = "OK"
 
         'Creating the directory on the FTP:
         Try
@@ -50,6 +51,7 @@ Partial Public Class MainWindow
         If File.Exists(Options.PathCourse & DirectoryName(Options.PathCourse) & ".htaccess") AndAlso File.Exists(Options.PathCourse & DirectoryName(Options.PathCourse) & ".htpasswd") Then
             'Sending the access files:
             res = FTPput(Options.PathCourse & DirectoryName(Options.PathCourse) & ".htaccess", Options.FTPESCVPath & DirectoryName(Options.PathCourse) & "/.htaccess", True)
+            If res <> "OK" Then AccessRes = res
             If SendMessages Then
                 If res = "OK" Then
                     SendStatusMessage(D("File ""$$$"" correctly sent.", -1).Replace("$$$", DirectoryName(Options.PathCourse) & ".htaccess"), False, False, False)
@@ -57,9 +59,9 @@ Partial Public Class MainWindow
                     SendStatusMessage(D("Error sending file ""$$$"": ", -1).Replace("$$$", DirectoryName(Options.PathCourse) & ".htaccess") & res, True, True, False)
                 End If
             End If
-            ' res is overwritten here, so an .htaccess failure is only visible through the message
-            ' when SendMessages is True.
+            ' res is overwritten here, so an .htaccess failure is kept in AccessRes.
             res = FTPput(Options.PathCourse & DirectoryName(Options.PathCourse) & ".htpasswd", Options.FTPESCVPath & DirectoryName(Options.PathCourse) & "/.htpasswd", True)
+            If res <> "OK" AndAlso AccessRes = "OK" Then AccessRes = res
             If SendMessages Then
                 If res = "OK" Then
                     SendStatusMessage(D("File ""$$$"" correctly sent.", -1).Replace("$$$", DirectoryName(Options.PathCourse) & ".htpasswd"), False, False, False)
@@ -78,7 +80,8 @@ Partial Public Class MainWindow
                 SendStatusMessage(D("Error sending file ""$$$"": ", -1).Replace("$$$", DirectoryName(Options.PathCourse) & ".html") & res, True, True, False)
             End If
         End If
-        ' The result reflects only the .html upload.
+        ' The result reflects the .html upload, then, when messages are off, any access file failure.
+        If res = "OK" AndAlso AccessRes <> "OK" AndAlso Not SendMessages Then Return AccessRes
         Return res
     End Function
 
