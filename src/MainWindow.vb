@@ -56,7 +56,7 @@ Partial Public Class MainWindow
     Private Function ColouredGivenAnswers(ByVal value As String, Optional ByVal answers As List(Of String) = Nothing) As TextBlock
         Dim v As Char
         Dim ResultTextBox As New TextBlock
-        Dim MaxLetter, FirstLetter, QLen, i As Integer
+        Dim MaxLetter, FirstLetter, QLen, i, q As Integer
 
         MaxLetter = AscW(Right("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
         FirstLetter = AscW(Microsoft.VisualBasic.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
@@ -64,10 +64,11 @@ Partial Public Class MainWindow
         ' at its length. The "|" characters themselves produce no output.
         For i = 1 To Math.Min(Len(value), Test.NumberOfQuestions + Len(value) - Len(value.Replace("|", "")))
             v = Mid(value, i, 1).ToUpperInvariant
-            If Not IsNothing(answers) AndAlso answers.Count >= i Then
+            If v <> "|"c Then q += 1
+            If v <> "|"c AndAlso Not IsNothing(answers) AndAlso answers.Count >= q Then
                 ' QLen is the code of the first letter past the defined choices. For example,
                 ' "aab" gives 65 + 3 = 68 ('D'), so D or any later letter is shown as a red cross.
-                QLen = Len(answers.Item(i - 1)) + FirstLetter
+                QLen = Len(answers.Item(q - 1)) + FirstLetter
             Else
                 QLen = Integer.MaxValue
             End If
@@ -85,10 +86,10 @@ Partial Public Class MainWindow
                 If AscW(v) >= QLen Then   'Only if PossibleAnswers for the current question was defined and there is fewer answers than this one 
                     ResultTextBox.Inlines.Add(New Run("×") With {.Foreground = Brushes.Red})
                 Else
-                    If Not IsNothing(answers) AndAlso answers.Count >= i AndAlso Len(answers.Item(i - 1)) >= AscW(v) - FirstLetter + 1 Then   'Only if PossibleAnswers for the current question was defined
+                    If Not IsNothing(answers) AndAlso answers.Count >= q AndAlso Len(answers.Item(q - 1)) >= AscW(v) - FirstLetter + 1 Then   'Only if PossibleAnswers for the current question was defined
                         ' In a PossibleAnswers string, "a" at a letter's position marks that
                         ' choice as right. Any other character marks it as wrong.
-                        If Mid(answers.Item(i - 1), AscW(v) - FirstLetter + 1, 1) = "a" Then
+                        If Mid(answers.Item(q - 1), AscW(v) - FirstLetter + 1, 1) = "a" Then
                             ResultTextBox.Inlines.Add(New Run(v) With {.Foreground = Brushes.Green})
                         Else
                             ResultTextBox.Inlines.Add(New Run(v) With {.Foreground = Brushes.Red})
