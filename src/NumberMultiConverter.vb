@@ -14,15 +14,16 @@ Public Class NumberMultiConverter
         If IsNothing(values) Then Return Nothing
         ' Accepts two or three values only.
         If values.Count < 2 Or values.Count > 3 Then Return Nothing
-        If values(0).ToString <> "{DependencyProperty.UnsetValue}" AndAlso values(1).ToString <> "{DependencyProperty.UnsetValue}" AndAlso
+        If values(0) IsNot Nothing AndAlso values(1) IsNot Nothing AndAlso
+                values(0).ToString <> "{DependencyProperty.UnsetValue}" AndAlso values(1).ToString <> "{DependencyProperty.UnsetValue}" AndAlso
                 Not String.IsNullOrEmpty(values(1).ToString) Then
             myret = Format(Val(CType(values(0), String).Replace(",", ".")), "")
         End If
         If values.Count = 3 Then
-            If values(2).ToString = "{DependencyProperty.UnsetValue}" Then
+            If values(2) IsNot Nothing AndAlso values(2).ToString = "{DependencyProperty.UnsetValue}" Then
                 If Val(myret.Replace(",", ".")) = 0 Then myret = ""
             Else
-                If Val(CType(values(2), String).Replace(",", ".")) = 0 Then myret = ""
+                If values(2) Is Nothing OrElse Val(CType(values(2), String).Replace(",", ".")) = 0 Then myret = ""
             End If
         End If
         Return myret
