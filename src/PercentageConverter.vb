@@ -10,12 +10,12 @@ Public Class PercentageConverter
     ''' </summary>
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         If IsNothing(value) Then Return "0"
-        Return Math.Max(0, Math.Min(CInt(Val(CType(value, String))), 100)).ToString
+        Return Math.Max(0, Math.Min(CInt(Val(CType(value, String).Replace(",", "."))), 100)).ToString
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         If IsNothing(value) Then Return "0"
-        Return Math.Max(0, Math.Min(CInt(Val(CType(value, String))), 100)).ToString
+        Return Math.Max(0, Math.Min(CInt(Val(CType(value, String).Replace(",", "."))), 100)).ToString
     End Function
 
 End Class
