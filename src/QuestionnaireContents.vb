@@ -311,7 +311,7 @@
             vbCrLf & "NumberOfAnswersNO: " & NumberOfAnswersNO.ToString &
             vbCrLf & "NumberOfAnswersOK: " & NumberOfAnswersOK.ToString &
             vbCrLf & "Penalty: " & Penalty.ToString &
-            vbCrLf & "PenaltyCause: " & PenaltyCause.ToString &
+            vbCrLf & "PenaltyCause: " & PenaltyCause &
             vbCrLf & "Points: " & Points.ToString &
             vbCrLf & "PointsEmpty: " & PointsEmpty.ToString &
             vbCrLf & "PointsPass: " & PointsPass.ToString &
