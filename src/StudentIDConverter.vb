@@ -25,7 +25,7 @@ Public Class StudentIDConverter
             Return Nothing
         Else
             ' Same rule going back, so out-of-range input reaches the source as empty text.
-            If CInt(Val(CStr(value))) <= 0 Or CInt(Val(CStr(value))) > 999 Then
+            If Math.Round(Val(CStr(value))) <= 0 Or Math.Round(Val(CStr(value))) > 999 Then
                 Return ""
             Else
                 Return CStr(value)
