@@ -215,6 +215,7 @@ Public Class WinAddDB
                     CType(dgvAddDB.Items(i), QuestionMerger).Activated = Activate
                 End If
             Next
+            AddDB_SelectionChanged(Me, Nothing)
         End Sub
 
         Private Sub AddDB_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles dgvAddDB.MouseDown
