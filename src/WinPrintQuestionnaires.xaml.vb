@@ -44,22 +44,24 @@ Public Class WinPrintQuestionnaires
         ' Restituisce se il documento PDF indicato ha un numero dispari di facciate
 
         If File.Exists(PDFfile) Then
-            Dim FS As New FileStream(PDFfile, FileMode.Open, FileAccess.Read)
-            Dim SR As New StreamReader(FS)
-            Dim Header As Char() = "0000".ToArray
-            SR.Read(Header, 0, 4)
-            ' A missing file or one without the "%PDF" header counts as even, so no blank page
-            ' follows it.
-            If New String(Header) = New String("%PDF".ToArray) Then
-                Dim Body As String = SR.ReadToEnd
-                ' This counts page objects in the raw file text. "[^s]" leaves out the "/Pages"
-                ' tree nodes, and a following character is required.
-                Dim ER As New Text.RegularExpressions.Regex("/Type\s*/Page[^s]")
-                Dim ERMatch As Text.RegularExpressions.MatchCollection = ER.Matches(Body)
-                ' The count is odd when halving it leaves a fraction. For example, 5 matches give
-                ' 2.5 against 2, so the result is True.
-                Return Not (ERMatch.Count / 2) = Int(ERMatch.Count / 2)
-            End If
+            Using FS As New FileStream(PDFfile, FileMode.Open, FileAccess.Read)
+                Using SR As New StreamReader(FS)
+                    Dim Header As Char() = "0000".ToArray
+                    SR.Read(Header, 0, 4)
+                    ' A missing file or one without the "%PDF" header counts as even, so no blank page
+                    ' follows it.
+                    If New String(Header) = New String("%PDF".ToArray) Then
+                        Dim Body As String = SR.ReadToEnd
+                        ' This counts page objects in the raw file text. "[^s]" leaves out the "/Pages"
+                        ' tree nodes, and a following character is required.
+                        Dim ER As New Text.RegularExpressions.Regex("/Type\s*/Page[^s]")
+                        Dim ERMatch As Text.RegularExpressions.MatchCollection = ER.Matches(Body)
+                        ' The count is odd when halving it leaves a fraction. For example, 5 matches give
+                        ' 2.5 against 2, so the result is True.
+                        Return Not (ERMatch.Count / 2) = Int(ERMatch.Count / 2)
+                    End If
+                End Using
+            End Using
         End If
         Return False
     End Function
@@ -108,6 +110,7 @@ Public Class WinPrintQuestionnaires
             Questionnaires.Add(New QuestionnairesToPrint(True, QuestionnaireName, Questionnaire.ID))
         Next
         dgvPrintQuestionnaires.ItemsSource = Questionnaires
+        PrintQuestionnaires_Changed(Me, Nothing)
 
         Dim Envir As IDictionaryEnumerator = Environment.GetEnvironmentVariables.GetEnumerator
         While Envir.MoveNext
@@ -116,7 +119,7 @@ Public Class WinPrintQuestionnaires
             ' case.
             If EnvirDM.Key.ToString.ToLowerInvariant = "path" Then
                 For Each DirPath As String In EnvirDM.Value.ToString.Split(";")
-                    If DirPath.ToLowerInvariant.Contains("pdftk") Then
+                    If DirPath.ToLowerInvariant.Contains("pdftk") AndAlso Directory.Exists(DirPath) Then
                         Dim PDFtkFiles As Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(DirPath, FileIO.SearchOption.SearchTopLevelOnly, "pdftk.exe")
                         ' Only a PATH folder whose name contains "pdftk" and holds exactly one
                         ' pdftk.exe is used. A later matching folder replaces an earlier one.
@@ -203,6 +206,7 @@ Public Class WinPrintQuestionnaires
                 If Not Proc.HasExited Then
                     Proc.Kill()
                     ResultString = D("Error merging questionnaires: ", -1) & D("time-out.", -1)
+                    Exit Try
                 End If
             End Using
 
