@@ -253,6 +253,11 @@ Public Class winStudents
         cmdCancel.Focus()
     End Sub
 
+    Private Sub winStudents_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        DispatcherTimer.Stop()
+        RemoveHandler DispatcherTimer.Tick, AddressOf DispatcherTimer_Tick
+    End Sub
+
     Private Sub cmdAddStudent_Click(sender As Object, e As RoutedEventArgs) Handles cmdAddStudent.Click
         NewList.Add(New StudentData(0, "", "", 0, False, False))
 
