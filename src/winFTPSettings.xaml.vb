@@ -14,6 +14,7 @@ Partial Public Class winFTPSettings
     ''' </summary>
     Private Verified As Boolean = Options.FTPVerified
     Private VerifiedStrings As String() = New String() {Options.FTPUsername, Options.FTPPassword, Options.FTPESCVPath}
+    Private StringsVerified As Boolean = Options.FTPVerified
 
 
     ''' <summary>
@@ -93,9 +94,9 @@ Partial Public Class winFTPSettings
             UpdatingPassword = False
         End If
 
-        ' Stays verified only if the stored flag was set and all three fields still match the
+        ' Stays verified only if those values passed verification and all three fields still match the
         ' verified values.
-        Verified = (Options.FTPVerified And txtUsername.Text = VerifiedStrings(0) And txtPasswordHide.Password = VerifiedStrings(1) And txtPath.Text = VerifiedStrings(2))
+        Verified = (StringsVerified And txtUsername.Text = VerifiedStrings(0) And txtPasswordHide.Password = VerifiedStrings(1) And txtPath.Text = VerifiedStrings(2))
         cmdVerifyFTP.IsEnabled = Not Verified
         ' OK is enabled only when something differs from the saved Options.
         cmdOK.IsEnabled = (txtUsername.Text <> Options.FTPUsername) Or (txtPasswordHide.Password <> Options.FTPPassword) Or (txtPath.Text <> Options.FTPESCVPath) Or (Verified <> Options.FTPVerified)
@@ -174,6 +175,7 @@ Partial Public Class winFTPSettings
             lblVerifying.Content += " [" + PutStatus + "]" + vbCrLf + vbCrLf + D("Click to close...")
 
         Catch ex As Exception
+            Verified = False
             lblVerifying.Content += vbNewLine + D("Error: ") + ex.Message + vbCrLf + vbCrLf + D("Click to close...")
         End Try
 
@@ -183,6 +185,7 @@ Partial Public Class winFTPSettings
             VerifiedStrings(0) = txtUsername.Text
             VerifiedStrings(1) = txtPasswordHide.Password
             VerifiedStrings(2) = txtPath.Text
+            StringsVerified = True
         End If
 
         cmdVerifying.IsEnabled = True
