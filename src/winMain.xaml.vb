@@ -140,7 +140,12 @@ Partial Public Class MainWindow
                             Next
 
                             Using T_Bitmap As System.Drawing.Bitmap = CreateMarksDistribution(T_DistributionColSpanNumeric, CInt(ActualWidth - 346), T_MarksDistribution)
-                                imgMarksDistribution.Source = Imaging.CreateBitmapSourceFromHBitmap(T_Bitmap.GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, Windows.Media.Imaging.BitmapSizeOptions.FromWidthAndHeight(T_Bitmap.Width, T_Bitmap.Height))
+                                Dim T_HBitmap As IntPtr = T_Bitmap.GetHbitmap()
+                                Try
+                                    imgMarksDistribution.Source = Imaging.CreateBitmapSourceFromHBitmap(T_HBitmap, IntPtr.Zero, Int32Rect.Empty, Windows.Media.Imaging.BitmapSizeOptions.FromWidthAndHeight(T_Bitmap.Width, T_Bitmap.Height))
+                                Finally
+                                    DeleteObject(T_HBitmap)
+                                End Try
                             End Using
 
                         End If
@@ -150,6 +155,8 @@ Partial Public Class MainWindow
         End If
 
     End Sub
+
+    Private Declare Function DeleteObject Lib "gdi32" (hObject As IntPtr) As Boolean
 
     Private Sub MergingMode_Click(sender As Object, e As RoutedEventArgs) Handles mnuMergingMode.Click
 
@@ -553,7 +560,9 @@ Partial Public Class MainWindow
 
         ' Non-numeric text gives 0, and the value is clamped to 0..999.
         Test.NumberOfQuestionnairesToBeCreated = Math.Max(0, Math.Min(CInt(Val(txtNumberOfQuestionnairesToBeCreated.Text)), 999))
-        txtNumberOfQuestionnairesToBeCreated.Text = Format(Test.NumberOfQuestionnairesToBeCreated, "")
+        If Not String.IsNullOrEmpty(txtNumberOfQuestionnairesToBeCreated.Text) Then
+            txtNumberOfQuestionnairesToBeCreated.Text = Format(Test.NumberOfQuestionnairesToBeCreated, "")
+        End If
         ' Unnamed compensated questionnaires can never exceed the number to be created.
         Test.UnnamedCompensatedQuestionnaires = Math.Max(0, Math.Min(Test.UnnamedCompensatedQuestionnaires, Test.NumberOfQuestionnairesToBeCreated))
 
