@@ -82,10 +82,15 @@ Public Class winQInQuestionnaires
         ' Question numbers start at 1 and QuestionsID starts at 0.
         Dim sQ As String = Test.Contents(IndexOfQuestionnaireContent(iID, Test)).QuestionsID(iNum - 1)
 
-        txtQuestion.Text = Test.Questions(IndexOfQInListOfQD(sQ, Test.Questions)).Question
-        For Each c In Test.Questions(IndexOfQInListOfQD(sQ, Test.Questions)).Category
-            s &= c & "/"
-        Next
+        i = IndexOfQInListOfQD(sQ, Test.Questions)
+        If i >= 0 Then
+            txtQuestion.Text = Test.Questions(i).Question
+            For Each c In Test.Questions(i).Category
+                s &= c & "/"
+            Next
+        Else
+            txtQuestion.Text = ""
+        End If
         ' With no categories nothing was appended, so the label falls back to the plain
         ' "Question:" text.
         If s.EndsWith("/") Then
@@ -131,7 +136,7 @@ Public Class winQInQuestionnaires
                                     If n = 0 Then
                                         fO.Assessment = "✓"
                                         fO.Answer = Test.Questions(i).Answers(0)
-                                    ElseIf n > 0 And n <= Test.Questions(i).Answers.Count Then
+                                    ElseIf n > 0 And n < Test.Questions(i).Answers.Count Then
                                         fO.Assessment = "✕"
                                         fO.Answer = Test.Questions(i).Answers(n)
                                     End If
