@@ -23,8 +23,9 @@ Partial Public Class MainWindow
         Dim Submitted As Integer = 0 ' Number of TAKEN tests
         Dim DefaultSizeOfAnswersPicture As String = ""
 
+        Dim Template As StreamReader = Nothing
         Try
-            Dim Template As StreamReader = New StreamReader(Options.PathAssets & "Template.Records.LaTeX")
+            Template = New StreamReader(Options.PathAssets & "Template.Records.LaTeX")
             Do While Not Template.EndOfStream
                 ' Escaped percents are parked as \RALMEVANPercent so that cutting each line at its
                 ' first "%" (a LaTeX comment) keeps them; they turn back into "\%" on output.
@@ -421,6 +422,7 @@ Partial Public Class MainWindow
             Return "OK"
         Catch ex As Exception
             Beep()
+            If Template IsNot Nothing Then Template.Close()
             ' Callers can tell success from failure only by comparing the result with "OK", since
             ' any exception message is returned the same way.
             Return ex.Message
