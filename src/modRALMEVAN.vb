@@ -1107,7 +1107,7 @@ Public Module modRALMEVAN
         'Converte la rappresentazione interna delle risposte date nella griglia automatica in una stringa leggibile.
         Dim t As String
         Dim c As Char
-        Dim i As Integer
+        Dim i, q As Integer
         Dim ma As Integer
         Dim mi As Integer
         Dim LetterLimit As Integer
@@ -1116,8 +1116,9 @@ Public Module modRALMEVAN
         ma = AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))          'codice della prima lettera
         For i = 1 To Math.Min(Len(value), Test.NumberOfQuestions + Len(value) - Len(value.Replace("|", "")))
             c = Mid(value, i, 1).ToUpperInvariant
-            If Not IsNothing(answers) AndAlso answers.Count >= i Then
-                LetterLimit = Len(answers(i - 1)) + AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
+            If c <> "|"c Then q += 1
+            If c <> "|"c AndAlso Not IsNothing(answers) AndAlso answers.Count >= q Then
+                LetterLimit = Len(answers(q - 1)) + AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
             Else
                 LetterLimit = Int32.MaxValue
             End If

@@ -46,6 +46,10 @@ Public Class RulesTests
         ' No more answers than questions, no "|" at the end, and the shown form comes back as it is.
         Assert.Equal("ABCDE|FG", GAPublicConverter("ABCDEFGHIJ"))
         Assert.Equal("ABCDE|FG", GAPublicConverter("ABCDE|FG"))
+        ' The "|" of the shown form is no question: F is the sixth answer, checked against the sixth
+        ' question's six choices, and C against the seventh question's three.
+        Dim SixThenThree As New List(Of String)(Enumerable.Repeat("abcdef", 6)) From {"abc"}
+        Assert.Equal("ABCDE|FC", GAPublicConverter("ABCDE|FC", SixThenThree))
         Test.NumberOfQuestions = 5
         Assert.Equal("ABCDE", GAPublicConverter("ABCDE"))
     End Sub
