@@ -44,11 +44,10 @@ Partial Public Class MainWindow
         ' Only leaving for Main or Averages prompts to save. Manager and Assessment keep the
         ' unsaved data.
         If mnuSaveTestData.IsEnabled AndAlso (WhatToOpen = "OpenMain" Or WhatToOpen = "OpenAverages") Then
-            ' OkCancel (1) Or AbortRetryIgnore (2) gives 3, the Yes/No/Cancel style, and
             ' DefaultButton3 makes Cancel the default. Cancel leaves the current view unchanged;
             ' No drops the pending changes by disabling the save command.
             Select Case MsgBox(D("Save changes to current test data?", -1),
-                    MsgBoxStyle.OkCancel Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, Title)
+                    MsgBoxStyle.YesNoCancel Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton3, Title)
                 Case MsgBoxResult.Cancel
                     Exit Sub
                 Case MsgBoxResult.Yes

@@ -22,7 +22,7 @@ Partial Public Class MainWindow
             ' The enabled state of the two save menu items acts as the unsaved-changes flag, so
             ' the prompt names only what has changed.
             If mnuSaveDB.IsEnabled And mnuSaveTestData.IsEnabled Then Supplement = D("Save changes to archive and current test data before exiting RALMEVAN?", -1) Else If mnuSaveTestData.IsEnabled Then Supplement = D("Save changes to current test data before exiting RALMEVAN?", -1) Else Supplement = D("Save changes to archive before exiting RALMEVAN?", -1)
-            Dim Ans = MsgBox(Supplement, vbOKCancel + vbQuestion + vbAbortRetryIgnore + vbDefaultButton3, Title)
+            Dim Ans = MsgBox(Supplement, vbYesNoCancel + vbQuestion + vbDefaultButton3, Title)
             ' Cancel keeps the window open. Any other answer lets it close, and only Yes saves
             ' first.
             If Ans <> MsgBoxResult.Cancel Then

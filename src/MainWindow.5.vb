@@ -42,12 +42,11 @@ Partial Public Class MainWindow
 
         ' Ask for export option.                                                                            '
         If DB_LastSelectedCat.Items.Count > 0 Then
-            ' The two button flags add up to the Yes/No/Cancel style (1 + 2 = 3). This box
-            ' therefore offers Yes, No and Cancel, with Cancel as the default third button, and
-            ' the Select below relies on those three results.
+            ' Yes, No and Cancel, with Cancel as the default third button; the Select below
+            ' relies on those three results.
             Answer =
                 MsgBox(D("Export the whole subtree (<Yes>) or the selected category only (<No>)?", -1), MsgBoxStyle.Question +
-                    MsgBoxStyle.DefaultButton3 + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.OkCancel,
+                    MsgBoxStyle.DefaultButton3 + MsgBoxStyle.YesNoCancel,
                     D("Export selected category", -1) & " - RALMEVAN by Welvetia Welnoria")
         Else ' No subcategories.                                                                                            '
             Answer =

@@ -194,7 +194,7 @@ Partial Public Class MainWindow
 	Private Function LoadDB(AskForConfirmation As Boolean, Optional ClearOnly As Boolean = False) As String
 
 		If AskForConfirmation And mnuSaveDB.IsEnabled Then
-			Select Case MsgBox(D("Save changes to archive before loading a new one?", -1), vbOKCancel + vbAbortRetryIgnore + vbQuestion + vbDefaultButton3, Title)
+			Select Case MsgBox(D("Save changes to archive before loading a new one?", -1), vbYesNoCancel + vbQuestion + vbDefaultButton3, Title)
 				Case vbCancel : Return D("Cancelled by user.", -1)
 				Case vbYes : SaveDB_Click(Me, Nothing)
 			End Select
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
 		Dim Result As String = "OK"
 
 		If Me.mnuSaveTestData.IsEnabled Then
-			Select Case MsgBox(D("Save changes to current test data before loading a new one?", -1), vbOKCancel + vbAbortRetryIgnore + vbQuestion + vbDefaultButton3, Title)
+			Select Case MsgBox(D("Save changes to current test data before loading a new one?", -1), vbYesNoCancel + vbQuestion + vbDefaultButton3, Title)
 				Case vbCancel : Return D("Cancelled by user.", -1)
 				Case vbYes : SaveTestData(False)
 			End Select
