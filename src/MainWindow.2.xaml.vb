@@ -328,7 +328,7 @@ Partial Public Class MainWindow
         If Q.Value.IDForSerialisation <> Q.Key Then Q.Value.IDForSerialisation = Q.Key
         If Q.Value.Answers.Count < 2 Then QuestionErrMsg &= D("Question ""$$$"" has less than 2 answers.", -1).Replace("$$$", Q.Value.Question) & vbNewLine
         ' The limit is 26 because answers are labelled with the letters A to Z.
-        If Q.Value.Answers.Count > Len("ABCDEFGHIJKLMNOPQRSTUVWXYZ") Then QuestionErrMsg &= D("Question ""$$$"" has more than ### answers.", -1).Replace("$$$", Q.Value.Question).Replace("###", Format(Len("ABCDEFGHIJKLMNOPQRSTUVWXYZ"), "")) & vbNewLine
+        If Q.Value.Answers.Count > Len(AnswerChars) Then QuestionErrMsg &= D("Question ""$$$"" has more than ### answers.", -1).Replace("$$$", Q.Value.Question).Replace("###", Format(Len(AnswerChars), "")) & vbNewLine
         For I = 0 To Q.Value.Answers.Count - 1
             For J = I + 1 To Q.Value.Answers.Count - 1
                 If Q.Value.Answers(I) = Q.Value.Answers(J) Then
@@ -364,7 +364,7 @@ Partial Public Class MainWindow
         Dim Categories As New List(Of String)
         Dim QuestionErrMsg As String = ""
         If Q.Answers.Count < 2 Then QuestionErrMsg &= D("Question ""$$$"" has less than 2 answers.", -1).Replace("$$$", Q.Question) & vbNewLine
-        If Q.Answers.Count > Len("ABCDEFGHIJKLMNOPQRSTUVWXYZ") Then QuestionErrMsg &= D("Question ""$$$"" has more than ### answers.", -1).Replace("$$$", Q.Question).Replace("###", Format(Len("ABCDEFGHIJKLMNOPQRSTUVWXYZ"), "")) & vbNewLine
+        If Q.Answers.Count > Len(AnswerChars) Then QuestionErrMsg &= D("Question ""$$$"" has more than ### answers.", -1).Replace("$$$", Q.Question).Replace("###", Format(Len(AnswerChars), "")) & vbNewLine
         For I = 0 To Q.Answers.Count - 1
             For J = I + 1 To Q.Answers.Count - 1
                 If Q.Answers(I) = Q.Answers(J) Then

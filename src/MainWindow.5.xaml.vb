@@ -19,7 +19,7 @@ Partial Public Class MainWindow
     Private Function CreateQuestionnaire(ByVal QnID As Integer, Optional ByRef TC As QuestionnaireContents = Nothing,
                                          Optional EditDB As Boolean = False) As String
 
-        Dim n As Integer = AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1)) - 1
+        Dim n As Integer = AscW("A"c) - 1
         ' The ID becomes a 10-digit binary string, most significant bit first. For example, 5
         ' gives "0000000101". Ten bits hold up to 1023, so every accepted ID from 0 to 999 fits.
         Dim CurrYear As String = Strings.Right(Strings.StrDup(10, "0") & Convert.ToString(QnID, 2), 10)
@@ -538,7 +538,7 @@ Partial Public Class MainWindow
                                 ' Try block, such as an index out of range, returns its message
                                 ' instead of "OK".
                                 LatexLine &= Space(Cols2Here + 6) & "\item " &
-                                             T1Q.Answers(AscW(Ans) - AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant, 1))).Replace("\%", "\RALMEVANPercent") & vbCrLf
+                                             T1Q.Answers(AscW(Ans) - AscW("a"c)).Replace("\%", "\RALMEVANPercent") & vbCrLf
                             Next Ans
                         End If
                         LatexLine &= Space(Cols2Here + 4) & "\end{enumerate}" & vbCrLf &

@@ -19,7 +19,7 @@ Partial Public Class MainWindow
 
         'determine the order of the answers:
         For Each QuestionsID In qn.QuestionsID
-            RandomisedA = "ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant
+            RandomisedA = AnswerChars.ToLowerInvariant
 
             AnswerABCDE = Strings.Left(RandomisedA, Test.Questions(IndexOfQInListOfQD(QuestionsID, Test.Questions)).Answers.Count)
             If Test.NumberOfAnswers <> 0 Then   'the questionnaire may have a fixed number of answers: randomly remove answers
@@ -47,9 +47,9 @@ Partial Public Class MainWindow
             qn.AnswersOrder.Add(RandomisedA)
 
             'register the right answer:
-            qn.RightAnswers += Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ",
+            qn.RightAnswers += Mid(AnswerChars,
                                    InStr(RandomisedA,
-                                         Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant, 1)), 1)
+                                         "a"), 1)
         Next
 
         ' QnID is 1-based, so questionnaire 1 takes student 0. Questionnaires beyond the student
@@ -116,7 +116,7 @@ Partial Public Class MainWindow
                         Case "_"c
                             CatAi = -1
                         Case Else
-                            CatAi = AscW(CatA) - AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
+                            CatAi = AscW(CatA) - AscW("A"c)
                             ' Characters below "A" count as blank answers.
                             If CatAi < 0 Then CatAi = -1
                     End Select
@@ -126,7 +126,7 @@ Partial Public Class MainWindow
                         ' order "cab", a given "A" maps to "c", which is index 2 and goes to slot
                         ' 5.
                         CatAi = AscW(Mid(QnC.AnswersOrder(QnC.QuestionsID.IndexOf(QuestionID)), CatAi + 1, 1)) _
-                            - AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1).ToLowerInvariant)
+                            - AscW("a"c)
                     End If
 
                     ' The list grows if the index is past the slots created at first use.

@@ -13,10 +13,6 @@ Imports System.Resources
 Partial Public Class MainWindow
     Inherits System.Windows.Window
 
-    ''' <summary>
-    ''' ColouredGivenAnswers also uses this value as the digit-to-letter offset, so changing it
-    ''' changes how digit answers are read.
-    ''' </summary>
     Private Const T_MaxArchivedStatusMessages As Integer = 16
 
 #Region "General purpose"
@@ -58,8 +54,8 @@ Partial Public Class MainWindow
         Dim ResultTextBox As New TextBlock
         Dim MaxLetter, FirstLetter, QLen, i, q As Integer
 
-        MaxLetter = AscW(Right("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
-        FirstLetter = AscW(Microsoft.VisualBasic.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
+        MaxLetter = AscW("Z"c)
+        FirstLetter = AscW("A"c)
         ' The loop stops at the question count plus the number of "|" characters in value, capped
         ' at its length. The "|" characters themselves produce no output.
         For i = 1 To Math.Min(Len(value), Test.NumberOfQuestions + Len(value) - Len(value.Replace("|", "")))
@@ -81,7 +77,7 @@ Partial Public Class MainWindow
 
             ' Adding 16 maps the digits to letters: '1' (code 49) becomes 'A' (65) and '9' becomes
             ' 'I'. This means numeric answers are checked like lettered ones.
-            If v >= "1"c And v <= "9"c Then v = ChrW(AscW(v) + T_MaxArchivedStatusMessages)
+            If v >= "1"c And v <= "9"c Then v = ChrW(AscW(v) + 16)
             If AscW(v) >= FirstLetter And AscW(v) <= MaxLetter Then
                 If AscW(v) >= QLen Then   'Only if PossibleAnswers for the current question was defined and there is fewer answers than this one 
                     ResultTextBox.Inlines.Add(New Run("×") With {.Foreground = Brushes.Red})

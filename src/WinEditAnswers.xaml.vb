@@ -186,10 +186,10 @@ Public Class winEditAnswers
                 ' "_", and any other letter is replaced. Within 15 units of a first choice, the
                 ' answer is set to "0". Farther clicks change nothing.
                 If Q < 6.75 / 1.2 Then
-                    If Mid(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers, I, 1) = Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", D, 1) Then
+                    If Mid(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers, I, 1) = Mid(AnswerChars, D, 1) Then
                         V = "_"
                     Else
-                        V = Mid("ABCDEFGHIJKLMNOPQRSTUVWXYZ", D, 1)
+                        V = Mid(AnswerChars, D, 1)
                     End If
                 ElseIf D = 1 And Q < 15 Then
                     V = "0"

@@ -1108,24 +1108,24 @@ Public Module modRALMEVAN
         Dim t As String
         Dim c As Char
         Dim i, q As Integer
-        Dim ma As Integer
-        Dim mi As Integer
+        Dim FirstLetter As Integer
+        Dim MaxLetter As Integer
         Dim LetterLimit As Integer
         t = ""
-        mi = AscW(Right("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))         'codice della lettera finale
-        ma = AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))          'codice della prima lettera
+        MaxLetter = AscW("Z"c)         'codice della lettera finale
+        FirstLetter = AscW("A"c)          'codice della prima lettera
         For i = 1 To Math.Min(Len(value), Test.NumberOfQuestions + Len(value) - Len(value.Replace("|", "")))
             c = Mid(value, i, 1).ToUpperInvariant
             If c <> "|"c Then q += 1
             If c <> "|"c AndAlso Not IsNothing(answers) AndAlso answers.Count >= q Then
-                LetterLimit = Len(answers(q - 1)) + AscW(Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1))
+                LetterLimit = Len(answers(q - 1)) + FirstLetter
             Else
                 LetterLimit = Int32.MaxValue
             End If
             If c = " " Or c = "\" Or c = "_" Then t = t & "_"
             If c = "0" Or c = "×" Then t = t & "×"
             If c >= "1" And c <= "9" Then c = ChrW(AscW(c) + 16)         'da "1".."9" ad "A".."I"
-            If AscW(c) >= ma And AscW(c) <= mi Then
+            If AscW(c) >= FirstLetter And AscW(c) <= MaxLetter Then
                 If AscW(c) >= LetterLimit Then t = t & "×" Else t = t & c    'accettando solo lettere tra la prima e la finale dell'alfabeto
             End If
             If (Len(t) Mod 6) = 5 Then t = t & "|"

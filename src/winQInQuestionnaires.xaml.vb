@@ -124,15 +124,15 @@ Public Class winQInQuestionnaires
                             Case Else
                                 ' Characters outside A–Z still add a row, with blank assessment
                                 ' and answer.
-                                If "ABCDEFGHIJKLMNOPQRSTUVWXYZ".Contains(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) Then
+                                If AnswerChars.Contains(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) Then
                                     ' The given letter picks a position in this questionnaire's
                                     ' AnswersOrder, and the lowercase letter found there, minus
                                     ' "a", gives the index into Answers. Example: AnswersOrder
                                     ' "cab" and given "B" read position 2, "a", so n = 0, which is
                                     ' Answers(0), counted as the right answer.
                                     n = AscW(Mid(q.AnswersOrder(q.QuestionsID.IndexOf(sQ)),
-                                                 AscW(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) - AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ", 1)) + 1, 1)) -
-                                        AscW(Strings.Left("ABCDEFGHIJKLMNOPQRSTUVWXYZ".ToLowerInvariant, 1))
+                                                 AscW(Mid(q.GivenAnswers, q.QuestionsID.IndexOf(sQ) + 1, 1)) - AscW("A"c) + 1, 1)) -
+                                        AscW("a"c)
                                     If n = 0 Then
                                         fO.Assessment = "✓"
                                         fO.Answer = Test.Questions(i).Answers(0)
