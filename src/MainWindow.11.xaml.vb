@@ -452,7 +452,7 @@ Partial Public Class MainWindow
             Case Else
                 ' The first five items are never matched by header. A source that matches no item
                 ' triggers no click.
-                For i As Integer = 5 To mnuSetImagesSource.Items.Count - 1
+                For i As Integer = T_FirstCamera To mnuSetImagesSource.Items.Count - 1
                     If CStr(CType(mnuSetImagesSource.Items(i), MenuItem).Header) = Options.ImagesSource Then
                         SetImagesSource_Click(Me, New RoutedEventArgs With {.RoutedEvent = MouseLeftButtonDownEvent, .Source = CType(mnuSetImagesSource.Items(i), MenuItem)})
                         Exit For

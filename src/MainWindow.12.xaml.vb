@@ -151,7 +151,7 @@ Partial Public Class MainWindow
             Case "AndroidData"
                 mnuImportAnswers.Header = D("Import answers" & vbCrLf & "[from Android" & vbCrLf & "device]", -1).Replace(vbCrLf, " ")
             Case Else
-                If T_CameraStatus = 0 Then _
+                If T_CameraStatus = CameraStatus.SwitchedOff Then _
                     mnuImportAnswers.Header = D("Import answers" & vbCrLf & "[from camera]", -1).Replace(vbCrLf, " ") _
                 Else mnuImportAnswers.Header = D("Stop" & vbCrLf & "camera", -1).Replace(vbCrLf, " ")
         End Select
@@ -161,7 +161,7 @@ Partial Public Class MainWindow
         ' survive in the text returned by D, or the source never appears.
         mnuSetImagesSource.Header = D("Set data source [$$$]", -1).Replace("$$$", Options.ImagesSource.Replace("LocalImages", D("Local images", -1)).Replace("AndroidData", D("Android device", -1)))
         For I = 3 To mnuSetImagesSource.Items.Count - 1
-            If I - 5 < 10 Then CType(mnuSetImagesSource.Items(I), MenuItem).InputGestureText = D("Ctrl+", -1) & D("Shift+", -1) & "F" & Format(I + 3 - 5, "")
+            If I - T_FirstCamera < 10 Then CType(mnuSetImagesSource.Items(I), MenuItem).InputGestureText = D("Ctrl+", -1) & D("Shift+", -1) & "F" & Format(I + 3 - T_FirstCamera, "")
         Next
         mnuRefreshCamerasList.Header = D("Refresh cameras' list", -1)
         mnuImportFromLocalImages.Header = D("Local images", -1)
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
             Case "AndroidData"
                 lblImportAnswers.Content = D("Import answers" & vbCrLf & "[from Android" & vbCrLf & "device]", -1)
             Case Else
-                If T_CameraStatus = 0 Then _
+                If T_CameraStatus = CameraStatus.SwitchedOff Then _
                     lblImportAnswers.Content = D("Import answers" & vbCrLf & "[from camera]", -1) _
                 Else lblImportAnswers.Content = D("Stop" & vbCrLf & "camera", -1)
         End Select

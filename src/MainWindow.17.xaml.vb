@@ -50,9 +50,9 @@ Partial Public Class MainWindow
                 ' questionnaires?" prompt is skipped.
                 f = True
                 ' Both loops go backwards so RemoveAt does not shift indices not yet visited.
-                For i = Test.CategoryList.Count + -1 To 0 Step -1
+                For i = Test.CategoryList.Count - 1 To 0 Step -1
                     If Test.CategoryList(i).Used = 0 Then
-                        For j = Test.Questions.Count + -1 To 0 Step -1
+                        For j = Test.Questions.Count - 1 To 0 Step -1
                             LastCategorySerialised = CategoryListSerialise(Test.Questions(j).Category)
                             ' This key must be built exactly like CategoryWithLevel, level suffix
                             ' included, or matching questions are never removed.

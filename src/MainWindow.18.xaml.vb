@@ -397,7 +397,7 @@ Partial Public Class MainWindow
 
         ' The first five items of the menu are fixed and kept. Removing from the end keeps the
         ' lower indices valid.
-        For i As Integer = mnuSetImagesSource.Items.Count - 1 To 5 Step -1
+        For i As Integer = mnuSetImagesSource.Items.Count - 1 To T_FirstCamera Step -1
             mnuSetImagesSource.Items.RemoveAt(i)
         Next
 

@@ -25,14 +25,14 @@ Partial Public Class MainWindow
                 Coord.Y += Top
             End If
             ' Any "/" typed by the user is stored as "|", so a category name never contains "/".
-            z = InputBox(D("New name (maximum ### characters):", -1).Replace("###", Format$(72, "")),
+            z = InputBox(D("New name (maximum ### characters):", -1).Replace("###", Format$(MaxCategoryLength, "")),
                             D("Rename selected category", -1) & " - RALMEVAN by Welvetia Welnoria", zU,
                             Coord.X, Coord.Y).Replace("/", "|")
             ' InputBox returns an empty string on Cancel. Both Cancel and an unchanged name leave
             ' the data untouched and the save state as it was.
             If String.IsNullOrEmpty(z) Or z = zU Then Exit Sub
-            If Len(z) > 72 Then
-                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format$(Len(z), "")).Replace("#M#", Format$(72, "")), True, True, False)
+            If Len(z) > MaxCategoryLength Then
+                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format$(Len(z), "")).Replace("#M#", Format$(MaxCategoryLength, "")), True, True, False)
                 Exit Sub
             End If
             DirectCast(trvCatListDB.SelectedItem, TreeViewItem).Header = z
@@ -340,9 +340,9 @@ Partial Public Class MainWindow
             ' 8.
             If Len(Tag) = 8 And Tag.StartsWith("Camera") Then
                 Cam = CInt(Val(Right$(Tag, 2)))
-                CType(mnuSetImagesSource.Items(5 + Cam), MenuItem).IsChecked = True
+                CType(mnuSetImagesSource.Items(T_FirstCamera + Cam), MenuItem).IsChecked = True
                 Options.ImagesSource = CStr(CType(e.Source, MenuItem).Header)
-                If T_CameraStatus = 0 Then
+                If T_CameraStatus = CameraStatus.SwitchedOff Then
                     mnuImportAnswers.Header = D("Import answers" & vbCrLf & "[from camera]", -1).Replace(vbCrLf, " ")
                     lblImportAnswers.Content = D("Import answers" & vbCrLf & "[from camera]", -1)
                 Else

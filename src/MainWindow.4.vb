@@ -47,7 +47,7 @@ Partial Public Class MainWindow
         'Clean temporary files accumulatedd in the tempdir (if any):
         If Not e.Cancel Then
             'Close the camera:
-            If T_CameraStatus <> 0 Then T_CameraStatus = 2 'Stop capture and release
+            If T_CameraStatus <> CameraStatus.SwitchedOff Then T_CameraStatus = CameraStatus.ShuttingDown 'Stop capture and release
             ' The same pattern is cleaned again at startup, so files left behind by a session that
             ' did not close cleanly are removed next time.
             FileCleaner(System.IO.Path.GetTempPath, "RALMEVAN*", False)
@@ -295,11 +295,11 @@ Partial Public Class MainWindow
                     Dim ndx As Integer
                     ' F1 to F12 give indexes 0 to 11. Other keys give -1.
                     If e.Key >= Key.F1 AndAlso e.Key <= Key.F12 Then ndx = CInt(e.Key - Key.F1) Else ndx = -1
-                    ' The image-source entries start at item 3, since ndx - 2 + 5 = ndx + 3. F1
+                    ' The image-source entries start at item 3, since ndx - 2 + T_FirstCamera = ndx + 3. F1
                     ' selects item 3 and F3 selects item 5. The bound ndx <= Count - 4 keeps ndx +
                     ' 3 within the items. The chosen MenuItem is passed as Source so the handler
                     ' knows which entry was picked.
-                    If ndx >= 0 AndAlso ndx <= mnuSetImagesSource.Items.Count + 1 - 5 AndAlso mnuOpenAssessment.IsChecked AndAlso CType(mnuSetImagesSource.Items(ndx - 2 + 5), MenuItem).IsEnabled Then SetImagesSource_Click(mnuSetImagesSource, New RoutedEventArgs With {.RoutedEvent = UIElement.MouseLeftButtonDownEvent, .Source = CType(mnuSetImagesSource.Items(ndx - 2 + 5), MenuItem)})
+                    If ndx >= 0 AndAlso ndx <= mnuSetImagesSource.Items.Count + 1 - T_FirstCamera AndAlso mnuOpenAssessment.IsChecked AndAlso CType(mnuSetImagesSource.Items(ndx - 2 + T_FirstCamera), MenuItem).IsEnabled Then SetImagesSource_Click(mnuSetImagesSource, New RoutedEventArgs With {.RoutedEvent = UIElement.MouseLeftButtonDownEvent, .Source = CType(mnuSetImagesSource.Items(ndx - 2 + T_FirstCamera), MenuItem)})
 
                 End If
             End If

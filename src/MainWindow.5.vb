@@ -225,12 +225,12 @@ Partial Public Class MainWindow
                 If CStr(mnuImportAnswers.Header) = D("Stop" & vbCrLf & "camera", -1).Replace(vbCrLf, " ") Then
                     ' Asks the running capture to stop. The header goes back to the import text
                     ' below straight away.
-                    T_CameraStatus = 2
+                    T_CameraStatus = CameraStatus.ShuttingDown
                 Else
                     ' Change status and interface.
                     mnuImportAnswers.Header = D("Stop" & vbCrLf & "camera", -1).Replace(vbCrLf, " ")
                     lblImportAnswers.Content = D("Stop" & vbCrLf & "camera", -1)
-                    T_CameraStatus = 1
+                    T_CameraStatus = CameraStatus.Running
 
                     ' Import answers.
                     Results = LoadAnswersFromCamera(T_Label, Title)

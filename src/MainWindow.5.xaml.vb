@@ -27,9 +27,9 @@ Partial Public Class MainWindow
         Dim sOut As String
         Dim Cols2Here As Integer
         Dim NumOfCols As Integer
-        ' (9 - 1) / 2 = 4. The loops below keep only the cells where iQuestion + i < 4, which
+        ' The loops below keep only the cells where iQuestion + i < 4, which
         ' gives 4 + 3 + 2 + 1 = 10 circles, one per bit of CurrYear.
-        Dim MaxK As Integer = CInt((Math.Sqrt(81) - 1) / 2)
+        Dim MaxK As Integer = 4
         Dim ix As Integer
         Dim IsInFrontMatter As Boolean = False
         Dim Tout As System.IO.StreamWriter = Nothing

@@ -56,7 +56,7 @@ Partial Public Class MainWindow
 					SendStatusMessage(D("Please, set the course.", -1), True, True, False)
 				Else
 					' A header-only class list is written so the teacher can fill it in.
-					SaveText(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv", Nothing, """Withdrawn [X]"";""Family name"";""Given name"";""Compensation [n%]"";""UseAlternativeFont [X]""", False)
+					SaveText(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv", Nothing, CSVHeader, False)
 					SendStatusMessage(D("Please, populate file ""$$$"" with student's data.", -1).Replace("$$$", Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv"), True, True, False)
 				End If
 
@@ -168,7 +168,7 @@ Partial Public Class MainWindow
 		' initialised.
 		If Not File.Exists(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv") Then
 			If Not String.IsNullOrEmpty(Options.PathCourse) Then
-				SaveText(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv", Nothing, """Withdrawn [X]"";""Family name"";""Given name"";""Compensation [n%]"";""UseAlternativeFont [X]""", False)
+				SaveText(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv", Nothing, CSVHeader, False)
 			End If
 		End If
 

@@ -107,7 +107,7 @@ Partial Public Class MainWindow
         Loop
 
         'Getting the ID:
-        QD.IDForSerialisation = Strings.Left(LaTeX, T_MaxArchivedStatusMessages)
+        QD.IDForSerialisation = Strings.Left(LaTeX, QIDLength)
 
         'Getting the level of difficulty:
         QuestionStart = InStr(LaTeX.ToLowerInvariant, "% \ralmevanbeginquestion \textit{[" & D("Level", -1).ToLowerInvariant & ":")

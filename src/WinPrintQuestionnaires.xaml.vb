@@ -50,7 +50,7 @@ Public Class WinPrintQuestionnaires
                     SR.Read(Header, 0, 4)
                     ' A missing file or one without the "%PDF" header counts as even, so no blank page
                     ' follows it.
-                    If New String(Header) = New String("%PDF".ToArray) Then
+                    If New String(Header) = "%PDF" Then
                         Dim Body As String = SR.ReadToEnd
                         ' This counts page objects in the raw file text. "[^s]" leaves out the "/Pages"
                         ' tree nodes, and a following character is required.

@@ -219,7 +219,7 @@ Public Class winStudents
             Text += vbNewLine
         Next
 
-        SaveText(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv", Text, """Withdrawn [X]"";""Family name"";""Given name"";""Compensation [n%]"";""UseAlternativeFont [X]""", False)
+        SaveText(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv", Text, CSVHeader, False)
     End Sub
 
     Private Sub Translate()

@@ -289,7 +289,7 @@ Public Module modEmguCV
             If Len(Lines(i)) > 49 Then Lines(i) = Left(Lines(i), 47) & "..."
             ' The text is centred near y = 126, inside the top white band, not over the noise. One
             ' line lands at y = 141.
-            CvInvoke.PutText(Noise, Lines(i), New Point(252, 126 - CInt((Lines.Count - 1.55) * 54 / 2) + i * 54), FontFace.HersheyPlain, 3, New MCvScalar(0), Max(1, 2), LineType.AntiAlias, False)
+            CvInvoke.PutText(Noise, Lines(i), New Point(252, 126 - CInt((Lines.Count - 1.55) * 54 / 2) + i * 54), FontFace.HersheyPlain, 3, New MCvScalar(0), 2, LineType.AntiAlias, False)
         Next i
 
         Return Noise
@@ -591,7 +591,7 @@ Public Module modEmguCV
                 ' 4 positions, 3 mm apart. Bit 9 is filled first.
                 If ColDist + RowDist < 4 Then
 
-                    Bm = EmguFromLaTeX(New System.Windows.Point(182.6 - 3.0 * ColDist + 0.1, 2.0 + 3.0 * RowDist - 0.2))
+                    Bm = EmguFromLaTeX(New System.Windows.Point(182.6 - T_DeltaIDBits * ColDist + 0.1, 2.0 + T_DeltaIDBits * RowDist - 0.2))
 
                     ' Compute grey values of the bit's central dot
                     Count = 0
@@ -1149,8 +1149,8 @@ Public Module modEmguCV
 
                             If T > 0 Then
                                 ' A different ID restarts the count at 1 and becomes the new
-                                ' reference. The cap of 5 must equal Frames4Ok.
-                                If T = oldID Then Nf = Min(Nf + 1, 5) Else Nf = 1 : oldID = T
+                                ' reference. The count stops at Frames4Ok.
+                                If T = oldID Then Nf = Min(Nf + 1, Frames4Ok) Else Nf = 1 : oldID = T
                             Else
                                 Nf = 0
                                 oldID = 0
@@ -1172,7 +1172,7 @@ Public Module modEmguCV
 
                 Thread.Sleep(21)
 
-                If Nf = 5 Then
+                If Nf = Frames4Ok Then
 
                     If IsNothing(Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student) Then
                         ai = D("ID:", -1) & " " & Format(T, "000")

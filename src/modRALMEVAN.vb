@@ -908,7 +908,7 @@ Public Module modRALMEVAN
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(FileName)
             FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
-            FTPreq.Timeout = 15000
+            FTPreq.Timeout = NetTimeout
             Dim FTPresp As FtpWebResponse = FTPreq.GetResponse
             Return "OK"
         Catch ex As Exception
@@ -925,7 +925,7 @@ Public Module modRALMEVAN
             FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.UseBinary = Binary
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
-            FTPreq.Timeout = 15000
+            FTPreq.Timeout = NetTimeout
             Using r As FtpWebResponse = FTPreq.GetResponse
                 Using s As IO.Stream = r.GetResponseStream
                     Using reader As New IO.StreamReader(s)
@@ -948,7 +948,7 @@ Public Module modRALMEVAN
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(t)
             FTPreq.Credentials = New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword)
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.MakeDirectory
-            FTPreq.Timeout = 15000
+            FTPreq.Timeout = NetTimeout
             Dim FTPresp As FtpWebResponse = FTPreq.GetResponse
             Return "OK"
         Catch ex As Exception
@@ -963,7 +963,7 @@ Public Module modRALMEVAN
             Dim FTPreq As System.Net.FtpWebRequest = System.Net.WebRequest.Create(Destination)
             FTPreq.Credentials = If(Login, New System.Net.NetworkCredential(Options.FTPUsername, Options.FTPPassword))
             FTPreq.Method = System.Net.WebRequestMethods.Ftp.UploadFile
-            FTPreq.Timeout = 15000
+            FTPreq.Timeout = NetTimeout
             FTPreq.UseBinary = Binary
             Dim fileBytes As Byte() = File.ReadAllBytes(FileName)
             Using rs As IO.Stream = FTPreq.GetRequestStream

@@ -246,15 +246,15 @@ Partial Public Class MainWindow
                                     ' without it are blanked and skipped.
                                     LaTeXQuestions(LineNo) = Trim(Strings.Left(LaTeXQuestions(LineNo), InStr(LaTeXQuestions(LineNo), "\RALMEVANEndQuestion") - 1))
 
-                                    ' The first T_MaxArchivedStatusMessages characters of a block
+                                    ' The first QIDLength characters of a block
                                     ' are its key. Blocks whose key is not already in ESCVbase are
                                     ' ignored, so edited files cannot add questions.
-                                    If ESCVbase.ContainsKey(Strings.Left(LaTeXQuestions(LineNo), T_MaxArchivedStatusMessages)) Then
+                                    If ESCVbase.ContainsKey(Strings.Left(LaTeXQuestions(LineNo), QIDLength)) Then
                                         QDa = QuestionDataFromLaTeX(LaTeXQuestions(LineNo))
                                         ' The enabled state and the categories always come from
                                         ' the archive copy, not from the edited file. The
                                         ' categories are copied into a new list.
-                                        QDa.Enabled = ESCVbase(Strings.Left(LaTeXQuestions(LineNo), T_MaxArchivedStatusMessages)).Enabled
+                                        QDa.Enabled = ESCVbase(Strings.Left(LaTeXQuestions(LineNo), QIDLength)).Enabled
                                         QDa.Category = New List(Of String)
 
                                         For Each Cat In ESCVbase(QDa.IDForSerialisation).Category
@@ -528,13 +528,13 @@ Partial Public Class MainWindow
 
         End If
 
-        NewCatName = InputBox(D("New category (inside ""$$$"", maximum ### characters):", -1).Replace("$$$", CategoryListSerialise(ParentCatList)).Replace("###", Format(72, "")), D("Create a new category", -1) & " - RALMEVAN by Welvetia Welnoria", "", CInt(DlgPos.X), CInt(DlgPos.Y)).Replace("/", "|")
+        NewCatName = InputBox(D("New category (inside ""$$$"", maximum ### characters):", -1).Replace("$$$", CategoryListSerialise(ParentCatList)).Replace("###", Format(MaxCategoryLength, "")), D("Create a new category", -1) & " - RALMEVAN by Welvetia Welnoria", "", CInt(DlgPos.X), CInt(DlgPos.Y)).Replace("/", "|")
 
         ' An empty result, from Cancel or a blank entry, creates nothing.
         If Not String.IsNullOrEmpty(NewCatName) Then
 
-            ' Names longer than 72 characters are refused, not truncated.
-            If Len(NewCatName) <= 72 Then
+            ' Names longer than MaxCategoryLength characters are refused, not truncated.
+            If Len(NewCatName) <= MaxCategoryLength Then
 
                 CType(trvCatListDB.SelectedItem, TreeViewItem).Items.Add(New TreeViewItem() With {.Header = NewCatName})
 
@@ -543,7 +543,7 @@ Partial Public Class MainWindow
 
             Else
 
-                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format(Len(NewCatName), "")).Replace("#M#", Format(72, "")), True, True, False)
+                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format(Len(NewCatName), "")).Replace("#M#", Format(MaxCategoryLength, "")), True, True, False)
             End If
         End If
 

@@ -156,7 +156,7 @@ Partial Public Class MainWindow
         ' is missing and a course path is set.
         If Not File.Exists(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv") Then
             If Not String.IsNullOrEmpty(Options.PathCourse) Then
-                SaveText(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv", Nothing, """Withdrawn [X]"";""Family name"";""Given name"";""Compensation [n%]"";""UseAlternativeFont [X]""", False)
+                SaveText(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv", Nothing, CSVHeader, False)
             End If
         End If
         If File.Exists(Options.PathCourse + DirectoryName(Options.PathCourse) + ".csv") Then
