@@ -199,7 +199,7 @@ Partial Public Class MainWindow
                 ' Lines tagged EN survive only when L is 0, and lines tagged IT only when L is 1.
                 ' Untagged lines are kept.
                 If LineOut.Contains("<!-- RALMEVAN EN -->") Then
-                    If L = 0 Then
+                    If L = en Then
                         LineOut = LineOut.Replace("<!-- RALMEVAN EN -->", "")
                     Else
                         LineOut = ""
@@ -209,7 +209,7 @@ Partial Public Class MainWindow
                     LineOut = LineOut.Replace("<!-- RALMEVAN Index Name -->", Options.HTMLindex)
                 End If
                 If LineOut.Contains("<!-- RALMEVAN IT -->") Then
-                    If L = 1 Then
+                    If L = it Then
                         LineOut = LineOut.Replace("<!-- RALMEVAN IT -->", "")
                     Else
                         LineOut = ""
@@ -382,7 +382,7 @@ Partial Public Class MainWindow
                     LineOut = HTMLCourseContents
                 End If
                 If LineOut.Contains("<!-- RALMEVAN EN -->") Then
-                    If L = 0 Then
+                    If L = en Then
                         LineOut = LineOut.Replace("<!-- RALMEVAN EN -->", "")
                     Else
                         LineOut = ""
@@ -392,7 +392,7 @@ Partial Public Class MainWindow
                     LineOut = LineOut.Replace("<!-- RALMEVAN Index Name -->", Options.HTMLindex)
                 End If
                 If LineOut.Contains("<!-- RALMEVAN IT -->") Then
-                    If L = 1 Then
+                    If L = it Then
                         LineOut = LineOut.Replace("<!-- RALMEVAN IT -->", "")
                     Else
                         LineOut = ""
@@ -510,7 +510,7 @@ Partial Public Class MainWindow
                     CoursesStartProcessing = 0
                 End If
                 If Line.Contains("<!-- RALMEVAN EN -->") Then
-                    If L = 0 Then
+                    If L = en Then
                         Line = Line.Replace("<!-- RALMEVAN EN -->", "")
                     Else
                         Line = ""
@@ -540,7 +540,7 @@ Partial Public Class MainWindow
                     Line = ""
                 End If
                 If Line.Contains("<!-- RALMEVAN IT -->") Then
-                    If L = 1 Then
+                    If L = it Then
                         Line = Line.Replace("<!-- RALMEVAN IT -->", "")
                     Else
                         Line = ""

@@ -41,8 +41,8 @@ Partial Public Class MainWindow
 
                 ' Lines tagged for a language are kept, tag removed, only when L matches (0 for
                 ' EN, 1 for IT). Otherwise the whole line is dropped.
-                If SOld.Contains("\RALMEVAN{EN}") Then If L = 0 Then SOld = SOld.Replace("\RALMEVAN{EN}", "") Else SOld = ""
-                If SOld.Contains("\RALMEVAN{IT}") Then If L = 1 Then SOld = SOld.Replace("\RALMEVAN{IT}", "") Else SOld = ""
+                If SOld.Contains("\RALMEVAN{EN}") Then If L = en Then SOld = SOld.Replace("\RALMEVAN{EN}", "") Else SOld = ""
+                If SOld.Contains("\RALMEVAN{IT}") Then If L = it Then SOld = SOld.Replace("\RALMEVAN{IT}", "") Else SOld = ""
 
                 If SOld.Contains("\RALMEVAN{Absentees}") Then SOld = SOld.Replace("\RALMEVAN{Absentees}", CreateAbsenteesList())
 

@@ -292,11 +292,11 @@ Partial Public Class MainWindow
         ' Set language variable.                                                                            '
         Select Case CType(sender, MenuItem).Name
             Case "mnuEN"
-                L = 0
+                L = en
                 Options.Language = "EN"
                 imgLanguage.Source = imgEN.Source
             Case "mnuIT"
-                L = 1
+                L = it
                 Options.Language = "IT"
                 imgLanguage.Source = imgIT.Source
         End Select

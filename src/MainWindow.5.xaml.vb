@@ -113,7 +113,7 @@ Partial Public Class MainWindow
                 ' Lines tagged EN are kept only when L is 0, and lines tagged IT only when L is 1.
                 ' All other tagged lines are dropped.
                 If LatexLine.Contains("\RALMEVAN{EN}") Then
-                    If L = 0 Then
+                    If L = en Then
                         LatexLine = LatexLine.Replace("\RALMEVAN{EN}", "")
                     Else
                         LatexLine = ""
@@ -121,7 +121,7 @@ Partial Public Class MainWindow
                 End If
 
                 If LatexLine.Contains("\RALMEVAN{IT}") Then
-                    If L = 1 Then
+                    If L = it Then
                         LatexLine = LatexLine.Replace("\RALMEVAN{IT}", "")
                     Else
                         LatexLine = ""

@@ -87,14 +87,14 @@ Partial Public Class MainWindow
                                         ' afresh for every matching test entry.
                                         For Each DetailLine In Paragraph
                                             If DetailLine.Contains("\RALMEVAN{EN}") Then
-                                                If L = 0 Then
+                                                If L = en Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{EN}", "")
                                                 Else
                                                     DetailLine = ""
                                                 End If
                                             End If
                                             If DetailLine.Contains("\RALMEVAN{IT}") Then
-                                                If L = 1 Then
+                                                If L = it Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{IT}", "")
                                                 Else
                                                     DetailLine = ""
@@ -320,14 +320,14 @@ Partial Public Class MainWindow
                     End If
                 Else ' If UseParagraph Then
                     If Text.Contains("\RALMEVAN{EN}") Then
-                        If L = 0 Then
+                        If L = en Then
                             Text = Text.Replace("\RALMEVAN{EN}", "")
                         Else
                             Text = ""
                         End If
                     End If
                     If Text.Contains("\RALMEVAN{IT}") Then
-                        If L = 1 Then
+                        If L = it Then
                             Text = Text.Replace("\RALMEVAN{IT}", "")
                         Else
                             Text = ""

@@ -75,7 +75,7 @@ Public Class winAbout
             lblRegistration.Content = D("Registered to:") & vbCrLf & Options.UserName & " <" & Options.UserAddress & ">"
         End If
         lblReadMe.Content = D("_User manual")
-        If L = 0 Then
+        If L = en Then
             imgDonateEN.Visibility = Visibility.Visible
             imgDonateIT.Visibility = Visibility.Hidden
         Else
