@@ -17,8 +17,7 @@ Partial Public Class MainWindow
         Else
             NumQsTot = CInt(Val(CType(e.NewValue, TreeViewItem).Tag))
         End If
-        Dim nT As TreeViewItem = CType(e.NewValue, TreeViewItem)
-        DB_LastSelectedCatList = CreateCategoryListDB(nT)
+        DB_LastSelectedCatList = CreateCategoryListDB(CType(e.NewValue, TreeViewItem))
         DB_LastSelectedCat = CType(e.NewValue, TreeViewItem)
         DB_SelQs.Clear()
         DB_SelCatsSubtree.Clear()

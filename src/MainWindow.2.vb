@@ -304,7 +304,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function CreateTestOptions(Indentation As Integer, IncludeDataForReport As Boolean, ByRef T As TestData) As String
 
-        Dim Title As String, EL As List(Of String), ELI As Integer, S As String, Idx As Integer, cnt As Integer
+        Dim Title As String, EL As List(Of String), S As String, Idx As Integer, cnt As Integer
 
         Title = Space(Indentation) & "\begin{tabular}{rl}" & vbNewLine
         For Each Q As QuestionsInCategory In T.CategoryList
@@ -315,8 +315,7 @@ Partial Public Class MainWindow
             If EL.Count = 1 Then
                 Title = Title & Space(Indentation + 2) & "\multicolumn{1}{l}{" & S & "\dotfill:}&" & Format(Q.Used, "") & "\\" & vbNewLine
             Else
-                ELI = EL.Count - 1
-                For Idx = 0 To ELI
+                For Idx = 0 To EL.Count - 1
                     Title = Title & Space(Indentation + 2) & "\multicolumn{1}{l}{"
                     If Idx > 0 Then Title = Title & "\hspace{0.5in}"
                     Title = Title & EL(Idx)

@@ -276,7 +276,6 @@ Partial Public Class MainWindow
     End Function
 
     Private Function TestOrTermInAvData(tID As String) As Boolean
-        Dim N As Integer
 
         ' "3" becomes "3." (length 2) and "3.07" becomes "3.07." (length 5). Any other length
         ' returns False.
@@ -286,10 +285,9 @@ Partial Public Class MainWindow
             Return False
         Else
             For Each i As KeyValuePair(Of String, AveragesDataRow) In T_AvData
-                N = Len(i.Key)
                 ' Only keys longer than five characters are checked. True needs one that starts
                 ' with the prefix and has a non-empty AvString.
-                If N <= 5 Then
+                If Len(i.Key) <= 5 Then
                 Else
                     If i.Key.StartsWith(tID) Then
                         If Not String.IsNullOrEmpty(i.Value.AvString) Then Return True

@@ -231,7 +231,7 @@ Partial Public Class MainWindow
         CreatePointsAndMarksSettings &= Strings.Space(Indentation) & "\vspace{0.681ex}" & vbCrLf
         ' Both bounds round up. Example: 20 questions, PointsEmpty 25, PointsPass 50, PointsMax
         ' 100 gives ceiling(20*25/75) = 7 and ceiling(20*50/100) = 10, printed as "7--10".
-        CreatePointsAndMarksSettings &= Strings.Space(Indentation) & "(" & D("Pass requirements: [?] right answers.", -1).Replace("[?]", CInt(Math.Ceiling(CDbl((T.NumberOfQuestions * (TC.PointsPass - TC.PointsEmpty))) / (TC.PointsMax - TC.PointsEmpty))).ToString & "--" & CInt(Math.Ceiling(CDbl(T.NumberOfQuestions * TC.PointsPass) / TC.PointsMax)).ToString) & " " & D("Marks step:", -1) & " " & T.MarksStep.ToString & ")\\"
+        CreatePointsAndMarksSettings &= Strings.Space(Indentation) & "(" & D("Pass requirements: [?] right answers.", -1).Replace("[?]", CInt(Math.Ceiling(T.NumberOfQuestions * (TC.PointsPass - TC.PointsEmpty) / (TC.PointsMax - TC.PointsEmpty))).ToString & "--" & CInt(Math.Ceiling(T.NumberOfQuestions * TC.PointsPass / TC.PointsMax)).ToString) & " " & D("Marks step:", -1) & " " & T.MarksStep.ToString & ")\\"
     End Function
 
     Private Function CreatePointsToMarksGraph(ByVal Indentation As Integer, ByRef T As TestData, ByRef TC As QuestionnaireContents) As String

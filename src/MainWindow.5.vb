@@ -412,8 +412,7 @@ Partial Public Class MainWindow
         Dim SL0, SL1, SL2 As Integer
 
         ' Initialise variables.                                                                             '
-        Dim CoursePath As String = Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv"
-        Students = LoadStudents(CoursePath)
+        Students = LoadStudents(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv")
         SL0 = 0
         SL1 = 0
         SL2 = 0

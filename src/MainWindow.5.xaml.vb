@@ -504,7 +504,7 @@ Partial Public Class MainWindow
                             'This is a database of questions: print the level.
                             LatexLine &= "\textit{[" & D("Level") & ": " & Format(T1Q.Level, "") & "]}" & vbCrLf &
                                          Space(Cols2Here + 4)
-                        ElseIf CBool(Not Test.IgnoreLevels And Test.AssessLevel) Or Test.NumberOfAnswers <= 0 Then
+                        ElseIf (Not Test.IgnoreLevels And Test.AssessLevel) Or Test.NumberOfAnswers <= 0 Then
                             Dim QPoints As Integer = TC.AnswersOrder(iQuestion).Count
                             'Add the number of points:
                             If Test.AssessLevel Then QPoints *= T1Q.Level
@@ -594,7 +594,7 @@ Partial Public Class MainWindow
 
                 ' Lines between the front-matter markers are written only when AddFrontMatter is
                 ' set and QnID > 0. Empty lines are never written.
-                If Strings.Len(LatexLine) > 0 And (CBool(Test.AddFrontMatter And QnID > 0) Or Not IsInFrontMatter) Then
+                If Strings.Len(LatexLine) > 0 And ((Test.AddFrontMatter And QnID > 0) Or Not IsInFrontMatter) Then
 
                     Tout.WriteLine(LatexLine.Replace("RALMEVAN-EmptyLine", "").Replace("\RALMEVANPercent", "\%"))
 

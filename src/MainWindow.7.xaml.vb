@@ -199,7 +199,7 @@ Partial Public Class MainWindow
                             ' The whole line is replaced. The flag is true when the first MarksList
                             ' placeholder is the WithAbsentees one, because "\RALMEVAN{MarksList" is a prefix
                             ' of it.
-                            CS = CreateMarksList(CBool(i = InStr(CS, MarksListWithAbsentees) - 1), 6, 35, i)
+                            CS = CreateMarksList(i = InStr(CS, MarksListWithAbsentees) - 1, 6, 35, i)
                         End If
 
                         If CS.Contains(Subject) Then
@@ -419,7 +419,6 @@ Partial Public Class MainWindow
     End Function
 
     Private Function EvaluateTermAverage(tID As String, sID As String) As String
-        Dim CD As Double
         Dim Num As Double
         Dim Den As Double
 
@@ -440,8 +439,7 @@ Partial Public Class MainWindow
 
         ' With no matching weight the result is empty rather than a division by zero.
         If Den <> 0 Then
-            CD = Num / Den
-            Return Format(CD, Options.AveragesFormat)
+            Return Format(Num / Den, Options.AveragesFormat)
         Else
             Return ""
         End If
@@ -519,7 +517,7 @@ Partial Public Class MainWindow
                     Cat.Add(S)
                 End If
             End If
-            If CBool(Cat.Item(Cat.Count - 1).EndsWith(" /")) Then
+            If Cat.Item(Cat.Count - 1).EndsWith(" /") Then
                 Cat.Item(Cat.Count - 1) = Strings.Left(Cat.Item(Cat.Count - 1), Len(Cat.Item(Cat.Count - 1)) - 2)
             End If
             FormatCategory = Cat
@@ -534,7 +532,7 @@ Partial Public Class MainWindow
         Else
             Dim CS As String
             CS = D("ID:") & Format(Test.Contents(qIndex).ID, "000")
-            If CBool(Test.UseNames) Then
+            If Test.UseNames Then
                 CS &= " (" & ActualFamilyName(Test.Contents(qIndex).ID, Test, "→")
                 If Not String.IsNullOrEmpty(ActualGivenName(Test.Contents(qIndex).ID, Test, "")) Then
                     CS &= ", " & ActualGivenName(Test.Contents(qIndex).ID, Test, "")

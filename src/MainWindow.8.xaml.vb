@@ -584,7 +584,7 @@ Partial Public Class MainWindow
 		Me.mnuOpenAverages.Tag = Average
 		If Not Me.mnuOpenAverages.IsChecked Then Me.mnuOpenAverages.IsEnabled = Average
 
-		For i = 0 To System.Math.Min(CInt(Me.mnuOpenAssessment.Items.Count - 1), 9)
+		For i = 0 To System.Math.Min(Me.mnuOpenAssessment.Items.Count - 1, 9)
 			' The first ten tests get Ctrl+1 to Ctrl+9, then Ctrl+0, because (i + 1) Mod 10 wraps
 			' 10 to the digit 0.
 			CType(Me.mnuOpenAssessment.Items(i), MenuItem).InputGestureText = D("Ctrl+", -1) & ChrW(48 + ((i + 1) Mod 10))

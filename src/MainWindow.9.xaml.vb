@@ -548,7 +548,6 @@ Partial Public Class MainWindow
 
     Private Function SaveAvData() As String
         Dim AvList As New List(Of AveragesDataRow)
-        Dim TermMark As Double
 
         ' Nothing is written while T_Ready is False, and the caller still gets "OK".
         If Not T_Ready Then Return "OK"
@@ -562,9 +561,8 @@ Partial Public Class MainWindow
             ' anything longer is a mark.
             Select Case Len(k.Key)
                 Case 2 'Term information
-                    TermMark = k.Value.AvDouble
                     ' Term averages are written with negative values raised to 0.
-                    AvList.Add(New AveragesDataRow(Math.Max(0, TermMark), "", k.Key))
+                    AvList.Add(New AveragesDataRow(Math.Max(0, k.Value.AvDouble), "", k.Key))
                 Case 4 'Test information
                     AvList.Add(New AveragesDataRow(k.Value.AvDouble, k.Value.AvString, k.Key))
                 Case Else 'Marks (e.g. "3.10.A|B"), or rubbish:

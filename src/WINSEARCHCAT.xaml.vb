@@ -47,7 +47,7 @@ Partial Public Class winSearchCat
     End Sub
 
     Private Sub CountAll_Click(sender As Object, e As RoutedEventArgs) Handles cmdCountAll.Click
-        MainWindow.DB_ItemsThatMatch = CType(Application.Current.Windows.OfType(Of MainWindow).FirstOrDefault, MainWindow).SearchTheTreeView()
+        MainWindow.DB_ItemsThatMatch = Application.Current.Windows.OfType(Of MainWindow).FirstOrDefault.SearchTheTreeView()
         If IsNothing(MainWindow.DB_ItemsThatMatch) Then
             lblSearch.Content = D("_Search", -1).Replace("_", "")
         ElseIf MainWindow.DB_ItemsThatMatch.Contains(Nothing) Then
@@ -58,7 +58,7 @@ Partial Public Class winSearchCat
     End Sub
 
     Private Sub Search_Click(sender As Object, e As RoutedEventArgs) Handles cmdSearch.Click
-        If cmdSearch.IsEnabled Then CType(Application.Current.Windows.OfType(Of MainWindow).FirstOrDefault, MainWindow).SearchCat()
+        If cmdSearch.IsEnabled Then Application.Current.Windows.OfType(Of MainWindow).FirstOrDefault.SearchCat()
     End Sub
     ''' <summary>
     ''' Also wired to TextChanged in the XAML, so typing and picking from the list both update the

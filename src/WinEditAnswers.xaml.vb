@@ -60,8 +60,7 @@ Public Class winEditAnswers
         ' The sheet is drawn only when the selected row matches ID. Otherwise the window beeps and
         ' closes.
         If dgvQuestionnaires.SelectedIndex >= 0 AndAlso TC(dgvQuestionnaires.SelectedIndex).ID = ID Then
-            IDandSM = CType(TC(dgvQuestionnaires.SelectedIndex), QuestionnaireContents)
-            imgAnswers.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(PrepareOutputFrame(AnswersSheet, IDandSM, PageData).ToBitmap().GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
+            imgAnswers.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(PrepareOutputFrame(AnswersSheet, TC(dgvQuestionnaires.SelectedIndex), PageData).ToBitmap().GetHbitmap(), IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
         Else
             Beep()
             Close()

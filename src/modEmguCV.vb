@@ -299,7 +299,7 @@ Public Module modEmguCV
     Private Sub CutFrame(ByRef Grey As Image(Of Gray, Byte))
 
         Dim CutSize As Integer = 0
-        Dim Prop As Double = CDbl(Max(Grey.Width, Grey.Height)) / CDbl(Min(Grey.Width, Grey.Height))
+        Dim Prop As Double = Max(Grey.Width, Grey.Height) / Min(Grey.Width, Grey.Height)
         Dim PropZ As Double = T_TotalHeight / T_TotalWidth
 
         ' The longer side is trimmed so the ratio does not exceed 297/210. For example, 1920 ×
@@ -466,13 +466,11 @@ Public Module modEmguCV
         Dim V As Double() = New Double(2) {}
         Dim BC, TL As Point
 
-        Dim T As Integer = QuestionNumber
-        Dim U As Integer = Answer
         Dim X, Y As Integer
         Dim PageData As LaTeXdata = InitialiseLaTeXData()
 
         ' Identify TL of the question's left square
-        TL = EmguFromLaTeX(SquareCentre(T, U, PageData))
+        TL = EmguFromLaTeX(SquareCentre(QuestionNumber, Answer, PageData))
         ' The four refined corners are averaged, so TL holds the square's centre. All offsets
         ' below are pixels from that point, shifted 2 rows down.
         TL = RefineSquareCorners(TL, R)

@@ -44,7 +44,7 @@ Partial Public Class MainWindow
                 Else
                     ' Val only reads "." as a decimal point, so a comma typed as a decimal
                     ' separator is converted first.
-                    T_DistributionColSpanNumeric = CDbl(Val(cboMarksDistributionColumnsSpan.Text.Replace(",", ".")))
+                    T_DistributionColSpanNumeric = Val(cboMarksDistributionColumnsSpan.Text.Replace(",", "."))
                     T_DistributionColSpanNumeric = Math.Round(T_DistributionColSpanNumeric, 3, MidpointRounding.AwayFromZero)
 
                     ' The span is checked against the Test values, not the text boxes just
@@ -189,8 +189,7 @@ Partial Public Class MainWindow
         Dim T_QMod As New QuestionnaireContents() With {.ID = 0}
 
         For Each qDb In dgvQuestionsDB.SelectedItems
-            Dim QVal = CType(qDb, KeyValuePair(Of String, QuestionData))
-            T_QMod.QuestionsID.Add(QVal.Key)
+            T_QMod.QuestionsID.Add(CType(qDb, KeyValuePair(Of String, QuestionData)).Key)
         Next
 
         ' CreateQuestionnaire returns "OK" on success; any other value is the error text.
@@ -261,8 +260,7 @@ Partial Public Class MainWindow
                                             QDa.Category.Add(Cat)
                                         Next
 
-                                        Dim TQKP As New KeyValuePair(Of String, QuestionData)(QDa.IDForSerialisation, QDa)
-                                        CheckQuestion(TQKP, ESCVbase)
+                                        CheckQuestion(New KeyValuePair(Of String, QuestionData)(QDa.IDForSerialisation, QDa), ESCVbase)
 
                                         ' The archive entry is replaced, and counted, only when
                                         ' the edited question differs or its level changed.

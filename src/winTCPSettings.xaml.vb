@@ -29,7 +29,7 @@ Partial Public Class winTCPSettings
 
         ' Val returns 0 for non-numeric or empty text, so such input counts as a change and keeps
         ' Start server disabled.
-        If Math.Round(Val(txtPort.Text.ToString())) <> Options.TCPPort Then
+        If Math.Round(Val(txtPort.Text)) <> Options.TCPPort Then
             blnChanged = True
         End If
         If chkStartServerOnStartup.IsChecked <> Options.TCPStartServerOnStartup Then
@@ -39,7 +39,7 @@ Partial Public Class winTCPSettings
             blnChanged = True
         End If
 
-        cmdStartServer.IsEnabled = (Math.Round(Val(txtPort.Text.ToString())) >= 49152 And Math.Round(Val(txtPort.Text.ToString())) <= 65535) And cboIPAddress.SelectedIndex > 0 And Not Options.TCPServerStarted
+        cmdStartServer.IsEnabled = (Math.Round(Val(txtPort.Text)) >= 49152 And Math.Round(Val(txtPort.Text)) <= 65535) And cboIPAddress.SelectedIndex > 0 And Not Options.TCPServerStarted
         cmdOK.IsEnabled = blnChanged
     End Sub
 
@@ -69,7 +69,7 @@ Partial Public Class winTCPSettings
             End If
         End If
 
-        Options.TCPPort = CInt(Val(txtPort.Text.ToString()))
+        Options.TCPPort = CInt(Val(txtPort.Text))
         Options.TCPStartServerOnStartup = chkStartServerOnStartup.IsChecked.Value
         Options.TCPClearLogOnStartup = chkClearServerLogOnStartup.IsChecked.Value
     End Sub
@@ -116,7 +116,7 @@ Partial Public Class winTCPSettings
 
     Private Sub Port_LostFocus(sender As Object, e As RoutedEventArgs) Handles txtPort.LostFocus
         ' Non-numeric text reads as 0, so it is reset too.
-        If Math.Round(Val(txtPort.Text.ToString())) < 49152 Or Math.Round(Val(txtPort.Text.ToString())) > 65535 Then
+        If Math.Round(Val(txtPort.Text)) < 49152 Or Math.Round(Val(txtPort.Text)) > 65535 Then
             txtPort.Text = "60622"
         End If
     End Sub
