@@ -5,8 +5,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Markup
 Imports System.Windows.Threading
 Imports DirectShowLib
-Imports RALMEVAN.Converters
-Imports RALMEVAN.Models
 Imports Emgu.CV
 Imports Emgu.CV.CvEnum
 Imports Emgu.CV.Structure

@@ -7,7 +7,6 @@ Imports System.Text.Json.Serialization.Metadata
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Markup
-Imports RALMEVAN.FakeJetApp
 
 
 Partial Public Class MainWindow

@@ -241,7 +241,7 @@ Partial Public Class MainWindow
     Private Function CreateAveragesTable(Switcher As Boolean,
                                          Indentation As Integer) As String
 
-        Dim i, j As Integer
+        Dim j As Integer
         Dim R As String = Space(Indentation) & "<table id=""tableWith"
 
         ' Switcher picks the table id and prefixes popup ids with "t", so the two table variants

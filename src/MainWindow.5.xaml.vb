@@ -30,7 +30,6 @@ Partial Public Class MainWindow
         ' The loops below keep only the cells where iQuestion + i < 4, which
         ' gives 4 + 3 + 2 + 1 = 10 circles, one per bit of CurrYear.
         Dim MaxK As Integer = 4
-        Dim ix As Integer
         Dim IsInFrontMatter As Boolean = False
         Dim Tout As System.IO.StreamWriter = Nothing
         Dim LatexLine As String

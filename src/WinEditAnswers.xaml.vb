@@ -45,9 +45,7 @@ Public Class winEditAnswers
     End Function
 
     Private Sub ShowQuestionnaire(ID As Integer)
-        Dim I As Integer
         Dim Extension As String
-        Dim IDandSM As QuestionnaireContents
 
         ' Every extension is checked and a later match overwrites an earlier one, so .png wins
         ' over .jpg and .jpeg. With no file, the previous sheet stays loaded.
@@ -90,10 +88,8 @@ Public Class winEditAnswers
 
     Private Sub EditAnswers_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim ID As Integer
-        Dim IDandSM As QuestionnaireContents
         Dim P As Integer
         Dim ReselectID As Integer = -1
-        Dim T As New BitmapImage()
 
         If IsNothing(Tag) Then
             Beep()
