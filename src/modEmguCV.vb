@@ -464,24 +464,24 @@ Public Module modEmguCV
 
         Dim N As Integer = 0
         Dim V As Double() = New Double(2) {}
-        Dim BC, TL As Point
+        Dim BC, Centre As Point
 
         Dim X, Y As Integer
         Dim PageData As LaTeXdata = InitialiseLaTeXData()
 
-        ' Identify TL of the question's left square
-        TL = EmguFromLaTeX(SquareCentre(QuestionNumber, Answer, PageData))
-        ' The four refined corners are averaged, so TL holds the square's centre. All offsets
+        ' Identify the centre of the question's left square
+        Centre = EmguFromLaTeX(SquareCentre(QuestionNumber, Answer, PageData))
+        ' The four refined corners are averaged, so Centre holds the square's centre. All offsets
         ' below are pixels from that point, shifted 2 rows down.
-        TL = RefineSquareCorners(TL, R)
+        Centre = RefineSquareCorners(Centre, R)
 
         ' Compute grey values of cancel corners
         For Y = 37 To 62
             For X = 23 To 28
                 ' Each step samples one pixel on each side, so N ends at 2 × 26 × 6 = 312.
                 N += 2
-                V(0) += CInt(R.Data(TL.Y + Y + 2, TL.X - X, 0)) + R.Data(TL.Y + Y + 2, TL.X + X, 0)
-                If ShowDebug AndAlso (X + Y) Mod 2 = 0 Then R.Data(TL.Y + Y + 2, TL.X - X, 0) = 128 : R.Data(TL.Y + Y + 2, TL.X + X, 0) = 128
+                V(0) += CInt(R.Data(Centre.Y + Y + 2, Centre.X - X, 0)) + R.Data(Centre.Y + Y + 2, Centre.X + X, 0)
+                If ShowDebug AndAlso (X + Y) Mod 2 = 0 Then R.Data(Centre.Y + Y + 2, Centre.X - X, 0) = 128 : R.Data(Centre.Y + Y + 2, Centre.X + X, 0) = 128
             Next X
         Next Y
 
@@ -493,8 +493,8 @@ Public Module modEmguCV
         For Y = -19 To 19
             For X = -19 To 19
                 N += 1
-                V(1) += R.Data(TL.Y + Y + 2, TL.X + X, 0)
-                If ShowDebug AndAlso (X + Y) Mod 2 = 0 Then R.Data(TL.Y + Y + 2, TL.X + X, 0) = 128
+                V(1) += R.Data(Centre.Y + Y + 2, Centre.X + X, 0)
+                If ShowDebug AndAlso (X + Y) Mod 2 = 0 Then R.Data(Centre.Y + Y + 2, Centre.X + X, 0) = 128
             Next X
         Next Y
 
@@ -503,7 +503,7 @@ Public Module modEmguCV
         ' Compute grey values of answer's contour
         N = 0
         ' The V(2) disc is 48 px (4.8 mm) below the centre.
-        BC = TL + New Size(0, 48)
+        BC = Centre + New Size(0, 48)
 
         For Y = -7 To 7
             For X = -7 To 7
@@ -527,7 +527,7 @@ Public Module modEmguCV
     ''' <param name="V">The array of doubles to analise.</param>
     ''' <param name="ThresholdBlank">Initial value of threshold.</param>
     ''' <returns>The computed threshold.</returns>
-    Private Function GetThreshold(ByRef V() As Double, ThresholdBlank As Double, Optional ShowDebug As String = "") As Double
+    Private Function GetThreshold(ByRef V() As Double, ThresholdBlank As Double, Optional DebugLabel As String = "") As Double
 
         ' V is sorted in place, so the caller's array comes back in ascending order.
         Dim Delta(UBound(V) - 1) As Double, i As Integer, median As Double
@@ -917,8 +917,8 @@ Public Module modEmguCV
 
         ' 0) Define default size of fonts
         Dim FSz As Double = 1.0, TSz As Integer
-        Dim M1 As Integer, mu As MCvScalar
-        Dim Aw As String = D("ID not recognised.", -1)
+        Dim M1 As Integer, TextColour As MCvScalar
+        Dim IDText As String = D("ID not recognised.", -1)
 
         ' 1) Show colour corrections for old coordinates of square corners
         If ShowDebug AndAlso RefinementHalfSize > 0 AndAlso Not IsNothing(RVold) Then
@@ -957,7 +957,7 @@ Public Module modEmguCV
             Dim Sz As Size
 
             If String.IsNullOrEmpty(Message) Then
-                If ID > 0 Then Aw = D("ID:", -1) & " " & Format(ID, "000")
+                If ID > 0 Then IDText = D("ID:", -1) & " " & Format(ID, "000")
             Else
 
                 ' Determine optimal font size for the first line
@@ -975,10 +975,10 @@ Public Module modEmguCV
             End If
 
             FSz = 1.0
-            Sz = CvInvoke.GetTextSize(Aw, FontFace.HersheyPlain, FSz, CInt(3 * FSz / 2), 0)
+            Sz = CvInvoke.GetTextSize(IDText, FontFace.HersheyPlain, FSz, CInt(3 * FSz / 2), 0)
             Do While Sz.Width < 0.6 * Img.Width
                 FSz *= 1.1
-                Sz = CvInvoke.GetTextSize(Aw, FontFace.HersheyPlain, FSz, CInt(3 * FSz / 2), 0)
+                Sz = CvInvoke.GetTextSize(IDText, FontFace.HersheyPlain, FSz, CInt(3 * FSz / 2), 0)
             Loop
 
             TSz = Sz.Width \ 16
@@ -987,14 +987,14 @@ Public Module modEmguCV
             Img.ROI = New Rectangle(Conv.Width + M1 \ 2 - Sz.Width \ 2 - TSz, (Img.Height - Sz.Height) \ 2, Sz.Width + 2 * TSz, Sz.Height + TSz)
             ' The text is compared against the same translated string assigned at the start, so it
             ' matches only when the ID was not set.
-            If Aw = D("ID not recognised.", -1) Then
+            If IDText = D("ID not recognised.", -1) Then
                 Img.SetValue(New Bgr(0, 0, 255))
-                mu = New MCvScalar(0, 255, 255)
+                TextColour = New MCvScalar(0, 255, 255)
             Else
                 Img.SetValue(New Bgr(255, 0, 0))
-                mu = New MCvScalar(0, GridColour, 255 - GridColour)
+                TextColour = New MCvScalar(0, GridColour, 255 - GridColour)
             End If
-            CvInvoke.PutText(Img, Aw, New Point(TSz, Sz.Height + TSz \ 2), FontFace.HersheyPlain, FSz, mu, CInt(3 * FSz / 2), LineType.EightConnected, False)
+            CvInvoke.PutText(Img, IDText, New Point(TSz, Sz.Height + TSz \ 2), FontFace.HersheyPlain, FSz, TextColour, CInt(3 * FSz / 2), LineType.EightConnected, False)
 
             Img.ROI = Nothing
 
@@ -1046,13 +1046,13 @@ Public Module modEmguCV
         ' Prepare PowerHistogram's Matrix to filter camera's frames
         If Options.CameraFilterPowerHistogram > 0.0 And Options.CameraFilterPowerHistogram <> 1.0 Then
             For C As Integer = 0 To 255
-                Dim D As Double = C / 255.0
-                If D < 1 / 2 Then
+                Dim Level As Double = C / 255.0
+                If Level < 1 / 2 Then
                     ' This S-shaped curve is symmetric about mid-grey. For example, exponent 2
                     ' maps 64 to about 32.
-                    T_PowerHistogram(C, 0) = 255 / 2 * Pow(2 * D, Options.CameraFilterPowerHistogram)
+                    T_PowerHistogram(C, 0) = 255 / 2 * Pow(2 * Level, Options.CameraFilterPowerHistogram)
                 Else
-                    T_PowerHistogram(C, 0) = 255 - 255 / 2 * Pow(2 - 2 * D, Options.CameraFilterPowerHistogram)
+                    T_PowerHistogram(C, 0) = 255 - 255 / 2 * Pow(2 - 2 * Level, Options.CameraFilterPowerHistogram)
                 End If
             Next C
         End If
@@ -1071,7 +1071,7 @@ Public Module modEmguCV
         Dim RV As PointF()
         Dim Grey As New Image(Of Gray, Byte)(320,200)
         Dim T As Integer
-        Dim ai As String = ""
+        Dim Recipient As String = ""
         Dim Nf As Integer = 0
         Dim Prec As New Image(Of Gray, Byte)(0, 0)
         Dim Margins As New System.Windows.Size(0.2, 0.1414141414141414)
@@ -1121,10 +1121,10 @@ Public Module modEmguCV
                 End If
 
                 Using ImgDoG As Image(Of Gray, Byte) = DifferenceOfGaussians(Grey)
-                    Using Let1 As Image(Of Gray, Byte) = ImgDoG.Clone
+                    Using UnmaskedDoG As Image(Of Gray, Byte) = ImgDoG.Clone
 
                         ' The central area is blanked so that only the margin strips feed the line
-                        ' search. Let1 keeps the unmasked DoG for display.
+                        ' search. UnmaskedDoG keeps the unmasked DoG for display.
                         CvInvoke.Rectangle(ImgDoG, ImgROI, New MCvScalar(0), -1)
 
                         RV = HSLocateGridWithFrame(ImgDoG, Grey, Margins)
@@ -1139,7 +1139,7 @@ Public Module modEmguCV
                             Dim G As New Image(Of Gray, Byte)(1846, 2716, New Gray(63))
                             ' The colour runs from red at Nf = 1 to green at Nf = 5. For example,
                             ' Nf = 3 gives 128.
-                            HSShowImages(G, Let1 + Prec, T, Rotated, CInt(255 * (Nf - 1) / 4), D("Grid not found.", -1), Nothing, Title)
+                            HSShowImages(G, UnmaskedDoG + Prec, T, Rotated, CInt(255 * (Nf - 1) / 4), D("Grid not found.", -1), Nothing, Title)
 
                         Else
 
@@ -1154,7 +1154,7 @@ Public Module modEmguCV
                                 oldID = 0
                             End If
 
-                            HSShowImages(Grey, Let1 + Prec, T, Rotated, CInt(255 * (Nf - 1) / 4), "", New PointF() {RV(0), RV(1), RV(3), RV(2)}, Title, False, New PointF() {RV(4), RV(5), RV(7), RV(6)}, CInt(RV(8).X))
+                            HSShowImages(Grey, UnmaskedDoG + Prec, T, Rotated, CInt(255 * (Nf - 1) / 4), "", New PointF() {RV(0), RV(1), RV(3), RV(2)}, Title, False, New PointF() {RV(4), RV(5), RV(7), RV(6)}, CInt(RV(8).X))
 
                         End If
 
@@ -1173,13 +1173,13 @@ Public Module modEmguCV
                 If Nf = Frames4Ok Then
 
                     If IsNothing(Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student) Then
-                        ai = D("ID:", -1) & " " & Format(T, "000")
+                        Recipient = D("ID:", -1) & " " & Format(T, "000")
                     Else
-                        ai = D("questionnaire of ""$$$""", -1).Replace("$$$", Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student.FamilyName & ", " & Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student.GivenName)
+                        Recipient = D("questionnaire of ""$$$""", -1).Replace("$$$", Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student.FamilyName & ", " & Test.Contents(IndexOfQuestionnaireContent(T, Test)).Student.GivenName)
                     End If
 
                     ' Cancel resets the count, so scanning continues instead of importing.
-                    If MsgBox(D("Found $$$." & vbCrLf & "Import answers?", -1).Replace("$$$", ai), MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2, Title) = MsgBoxResult.Cancel Then Nf = 0
+                    If MsgBox(D("Found $$$." & vbCrLf & "Import answers?", -1).Replace("$$$", Recipient), MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2, Title) = MsgBoxResult.Cancel Then Nf = 0
 
                 End If
 
@@ -1201,7 +1201,7 @@ Public Module modEmguCV
             CvInvoke.Lut(Grey, T_Grey4bits, Grey)
             Grey.Not.Save($"{Options.PathCourse}ESCVtest {TestID}\ID{Format(T, "000")}.png")
             If Not (Test.Contents(IndexOfQuestionnaireContent(T, Test)).GivenAnswers = Aw) Then Test.Contents(IndexOfQuestionnaireContent(T, Test)).GivenAnswers = Aw
-            Return {D("Answers imported from camera for $$$.", -1).Replace("$$$", ai), Format(T, "")}
+            Return {D("Answers imported from camera for $$$.", -1).Replace("$$$", Recipient), Format(T, "")}
 
         Else
 
@@ -1284,8 +1284,8 @@ Public Module modEmguCV
                         CvInvoke.Line(Grey, New Point(Grey.Width - 1, Grey.Height - 1), New Point(0, Grey.Height - 1), New MCvScalar(255), 7)
                         CvInvoke.Line(Grey, New Point(0, Grey.Height - 1), New Point(0, 0), New MCvScalar(255), 7)
 
-                        Using Let0 As Image(Of Gray, Byte) = Grey.Clone.Not
-                            RV = HSLocateGridWithFrame(Let0, Grey, Margins)
+                        Using InvertedScan As Image(Of Gray, Byte) = Grey.Clone.Not
+                            RV = HSLocateGridWithFrame(InvertedScan, Grey, Margins)
 
                             If IsNothing(RV) Then
                                 T = 0
@@ -1391,9 +1391,9 @@ Public Module modEmguCV
         Dim h(255) As Integer
 
         ' Compute grey frequencies
-        For Y = 0 To R.Width - 1
-            For X = 0 To R.Height - 1
-                h(R.Data(X, Y, 0)) += 1
+        For Col = 0 To R.Width - 1
+            For Row = 0 To R.Height - 1
+                h(R.Data(Row, Col, 0)) += 1
             Next
         Next
 
@@ -1516,10 +1516,10 @@ Public Module modEmguCV
 
         Const Sz As Integer = 25
 
-        Dim DeltaCornerX As Integer
-        Dim DeltaCornerY As Integer
+        Dim CornerX As Integer
+        Dim CornerY As Integer
         Dim K As Integer = 0
-        Dim Sme As MCvTermCriteria = New MCvTermCriteria(42, 0.001)
+        Dim Criteria As MCvTermCriteria = New MCvTermCriteria(42, 0.001)
         ' This gives a CornerSubPix half-window of 10 px, that is a 21 × 21 search.
         Dim Size As Size = New Size(T_QuestionnaireIDBits, T_QuestionnaireIDBits)
 
@@ -1527,15 +1527,15 @@ Public Module modEmguCV
 
         ' Seeds are placed 25 px (half of the 5 mm square) from the centre in the order top-left,
         ' top-right, bottom-left, bottom-right.
-        For DeltaCornerY = C.Y - Sz To C.Y + Sz Step 2 * Sz
-            For DeltaCornerX = C.X - Sz To C.X + Sz Step 2 * Sz
-                Corners(K, 0) = DeltaCornerX
-                Corners(K, 1) = DeltaCornerY
+        For CornerY = C.Y - Sz To C.Y + Sz Step 2 * Sz
+            For CornerX = C.X - Sz To C.X + Sz Step 2 * Sz
+                Corners(K, 0) = CornerX
+                Corners(K, 1) = CornerY
                 K += 1
-            Next DeltaCornerX
-        Next DeltaCornerY
+            Next CornerX
+        Next CornerY
 
-        CvInvoke.CornerSubPix(Grey, Corners, Size, New Size(-1, -1), Sme)
+        CvInvoke.CornerSubPix(Grey, Corners, Size, New Size(-1, -1), Criteria)
 
         Return New Point(CInt((Corners(0, 0) + Corners(1, 0) + Corners(2, 0) + Corners(3, 0)) / 4), CInt((Corners(0, 1) + Corners(1, 1) + Corners(2, 1) + Corners(3, 1)) / 4))
 
@@ -1578,11 +1578,10 @@ Public Module modEmguCV
         Dim MinV As Double, MaxV As Double
         Dim i As Integer
         Dim SH As New Matrix(Of Byte)(256, 1)
-        Dim S As Image(Of Gray, Byte) = Grey
-        Dim C As New Point
-        Dim D As New Point
+        Dim MinLoc As New Point
+        Dim MaxLoc As New Point
 
-        CvInvoke.MinMaxLoc(S, MinV, MaxV, C, D)
+        CvInvoke.MinMaxLoc(Grey, MinV, MaxV, MinLoc, MaxLoc)
 
         For i = 0 To 255
             ' This is a linear stretch: the darkest value maps to 0 and the brightest to 255.
