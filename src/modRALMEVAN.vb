@@ -1266,14 +1266,14 @@ Public Module modRALMEVAN
     '
     Public Function UpdatesCheck() As String
         '
-        Dim version As String = "RALMEVAN v"
-        Dim releaseValue As Integer = 0
+        Dim VersionPrefix As String = "RALMEVAN v"
+        Dim PrefixPos As Integer = 0
         Dim foundValue As Integer = -1
         Try
             Dim sinfo As String = New System.Net.WebClient().DownloadString("https://www.software-updates.example/SoftwareUpdates.txt")
-            releaseValue = InStr(sinfo, version)
-            If releaseValue > 0 Then
-                sinfo = Mid(sinfo, releaseValue + Len(version))
+            PrefixPos = InStr(sinfo, VersionPrefix)
+            If PrefixPos > 0 Then
+                sinfo = Mid(sinfo, PrefixPos + Len(VersionPrefix))
                 foundValue = VersionStringToInteger(sinfo)
                 If foundValue > VersionStringToInteger(My.Application.Version) Then
                     Return D("[A new version of RALMEVAN (???) is available!]").Replace("???", VersionIntegerToString(foundValue))
