@@ -314,7 +314,7 @@ Partial Public Class MainWindow
                             Next
                             HTMLCourseContents &= Space(Pos + 4) & "<hr>" & vbNewLine
 
-                            Dim HasManual As Boolean
+                            Dim HasAnswersImage As Boolean
                             Dim sDescKey As String
                             Dim NumQuestionnaires As Integer
                             ' With names there is one questionnaire per student; otherwise the
@@ -338,7 +338,7 @@ Partial Public Class MainWindow
                                                       Or T.Contents(indx).ManualMark) _
                                         AndAlso File.Exists(sDirectory & "ID###.pdf".Replace("###", Format(i, "000"))) Then
                                     HTMLCourseContents &= Space(Pos + 4) & "<p>&nbsp;"
-                                    HasManual = False
+                                    HasAnswersImage = False
                                     ' Each image found becomes its own Answers link, and if none
                                     ' exists a single "]Answers[" placeholder follows. The space
                                     ' after the PDF entry separates questions from answers.
@@ -351,7 +351,7 @@ Partial Public Class MainWindow
                                         End If
                                         If File.Exists(sDirectory & TestFile) Then
                                             HTMLCourseContents &= "<a href=""" & Mid(sDirectory, Len(sDirectory) - 13, 13) & "/" & TestFile & """>[" & sDescKey & "]</a>"
-                                            If Not TestFile.EndsWith(".pdf") Then HasManual = True
+                                            If Not TestFile.EndsWith(".pdf") Then HasAnswersImage = True
                                         Else
                                             If TestFile.EndsWith(".pdf") Then HTMLCourseContents &= "]" & sDescKey & "["
                                         End If
@@ -359,7 +359,7 @@ Partial Public Class MainWindow
                                             HTMLCourseContents &= " "
                                         End If
                                     Next
-                                    If Not HasManual Then
+                                    If Not HasAnswersImage Then
                                         HTMLCourseContents &= "]" & D("Answers") & "["
                                     End If
                                     If T.UseNames Then
@@ -436,10 +436,10 @@ Partial Public Class MainWindow
         Dim FullIndexHTMLpath As String = GetHTMLindexPath()
         Dim Pos As Integer
         Dim CoursesStartProcessing As Integer = -1
-        Dim fEndOfCourse1 As Integer
-        Dim fEndOfCourse2 As Integer
+        Dim IndexNameStart As Integer
+        Dim IndexNameEnd As Integer
         Dim OldIndexHTML As String = ""
-        Dim front As String = ""
+        Dim NewIndexHTML As String = ""
 
         If String.IsNullOrEmpty(Options.PathCourse) Then
             SendStatusMessage(D("Please, set the course."), True, True)
@@ -526,16 +526,16 @@ Partial Public Class MainWindow
                         Line = Space(Pos) & rCourse & vbNewLine & Line
                     Next
                 End If
-                fEndOfCourse1 = InStr(Line, "<!-- RALMEVAN Index Name [")
-                If fEndOfCourse1 > 0 Then
-                    fEndOfCourse2 = InStr(Line, "] -->")
-                    If fEndOfCourse2 > fEndOfCourse1 + 26 Then
+                IndexNameStart = InStr(Line, "<!-- RALMEVAN Index Name [")
+                If IndexNameStart > 0 Then
+                    IndexNameEnd = InStr(Line, "] -->")
+                    If IndexNameEnd > IndexNameStart + 26 Then
                         ' The marker prefix is 26 characters long, so the name starts right after
                         ' "[". For "<!-- RALMEVAN Index Name [index.html] -->" at column 1, the name
                         ' starts at 27 and "] -->" is at 37, giving a length of 37 - 1 - 26 = 10.
                         ' An empty name leaves the option unchanged, and the marker line is
                         ' dropped either way.
-                        Options.HTMLindex = Mid(Line, fEndOfCourse1 + 26, fEndOfCourse2 - fEndOfCourse1 - 26)
+                        Options.HTMLindex = Mid(Line, IndexNameStart + 26, IndexNameEnd - IndexNameStart - 26)
                     End If
                     Line = ""
                 End If
@@ -556,11 +556,11 @@ Partial Public Class MainWindow
                     Line = Line.Replace("<!-- RALMEVAN Year -->", Test.Year.Replace("--", "&ndash;"))
                 End If
                 If Not String.IsNullOrEmpty(Line) And CoursesStartProcessing <= 0 Then
-                    front &= Line & vbNewLine
+                    NewIndexHTML &= Line & vbNewLine
                 End If
             End While
             Dim SW As StreamWriter = File.CreateText(FullIndexHTMLpath & Options.HTMLindex)
-            SW.Write(front)
+            SW.Write(NewIndexHTML)
             SW.Flush()
             SW.Close()
             ' The local index is written before the upload, and the function returns whatever

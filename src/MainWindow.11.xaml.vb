@@ -62,19 +62,19 @@ Partial Public Class MainWindow
         ' mescola una Lista con un minimo di operazioni che garantiscono
         ' un'alta probabilita' che tutte le parole cambino di posto
         Dim i As Integer
-        Dim RSR As Integer = 1 ' randomRecursiveSteps
+        Dim SwapCount As Integer = 1
         If MaxIndex < 0 Then MaxIndex = List.Count - 1
         ' An empty or one-element range, or out-of-bounds indexes, return with the list untouched.
         ' MaxIndex -1 means the last element.
         If MinIndex < 0 Or MaxIndex <= MinIndex Or MaxIndex >= List.Count Then Exit Sub
-        ' With two elements the ratio would be Log(0), which yields zero swaps, so RSR stays 1.
+        ' With two elements the ratio would be Log(0), which yields zero swaps, so SwapCount stays 1.
         If MaxIndex - MinIndex > 1 Then
             ' Each swap hits a given position with probability about 2/n, where n = MaxIndex -
-            ' MinIndex + 1. RSR is the smallest count with ((n - 2) / n) ^ RSR <= 0.0027. For n =
+            ' MinIndex + 1. SwapCount is the smallest count with ((n - 2) / n) ^ SwapCount <= 0.0027. For n =
             ' 10, Log(0.0027) / Log(0.8) = 26.5, so 27 swaps are made; for n = 3 it gives 6.
-            RSR = CInt(Math.Ceiling(Math.Log(0.0027) / Math.Log((MaxIndex - MinIndex - 1) / (MaxIndex - MinIndex + 1))))
+            SwapCount = CInt(Math.Ceiling(Math.Log(0.0027) / Math.Log((MaxIndex - MinIndex - 1) / (MaxIndex - MinIndex + 1))))
         End If
-        For i = 1 To RSR
+        For i = 1 To SwapCount
             ' Both indexes are drawn independently in MinIndex..MaxIndex; Rnd stays below 1, so
             ' Floor never reaches n. A swap that draws the same index twice changes nothing.
             Swap(List(CInt(Math.Floor((MaxIndex - MinIndex + 1) * Rnd())) + MinIndex), List(CInt(Math.Floor((MaxIndex - MinIndex + 1) * Rnd())) + MinIndex))
@@ -125,7 +125,7 @@ Partial Public Class MainWindow
     Public Function SearchQDB(CountAll As Boolean) As Integer
         Dim i, j As Integer
         Dim tStr As String
-        Dim tWGI As Integer
+        Dim SearchPos As Integer
         Dim Item As String = "", tQstr As String
         Dim ThisSearchCat As String = ""
         Dim Found As Boolean
@@ -158,20 +158,20 @@ Partial Public Class MainWindow
             DB_SearchQSorted = (From tPair In DB_SearchQ Order By tPair.Value Select tPair.Key).ToList
             mnuSearchQDB.Tag = -1
         End If
-        tWGI = Val(mnuSearchQDB.Tag) ' tWGI: index of select catecory
+        SearchPos = Val(mnuSearchQDB.Tag)
         ' Count is added before Mod because VB's Mod keeps the sign of the dividend. With no
         ' current item the loop visits every position; otherwise it visits Count - 1 positions
         ' and never returns to the cursor itself.
-        Dim LastI As Integer = If(tWGI = -1, DB_SearchQSorted.Count, DB_SearchQSorted.Count - 1)
+        Dim LastI As Integer = If(SearchPos = -1, DB_SearchQSorted.Count, DB_SearchQSorted.Count - 1)
         ' The cursor -1 means no current item. Forward then starts at index 0, and backward is set
         ' to Count so it starts at Count - 1. With Count 5: (5 - 1 + 1) Mod 5 = 0 and (5 + 5 - 1)
         ' Mod 5 = 4.
-        If tWGI = -1 And SearchQDBOpt.Backward Then tWGI = DB_SearchQSorted.Count
+        If SearchPos = -1 And SearchQDBOpt.Backward Then SearchPos = DB_SearchQSorted.Count
         For i = 1 To LastI
             If SearchQDBOpt.Backward Then
-                Item = DB_SearchQSorted(((DB_SearchQSorted.Count + tWGI - i) Mod DB_SearchQSorted.Count))
+                Item = DB_SearchQSorted(((DB_SearchQSorted.Count + SearchPos - i) Mod DB_SearchQSorted.Count))
             Else
-                Item = DB_SearchQSorted(((DB_SearchQSorted.Count + tWGI + i) Mod DB_SearchQSorted.Count))
+                Item = DB_SearchQSorted(((DB_SearchQSorted.Count + SearchPos + i) Mod DB_SearchQSorted.Count))
             End If
             ' A question deleted, cut or reloaded away since the candidates were gathered is
             ' skipped.
@@ -211,9 +211,9 @@ Partial Public Class MainWindow
                     tCounter += 1
                 Else
                     If SearchQDBOpt.Backward Then
-                        mnuSearchQDB.Tag = (DB_SearchQSorted.Count + tWGI - i) Mod DB_SearchQSorted.Count
+                        mnuSearchQDB.Tag = (DB_SearchQSorted.Count + SearchPos - i) Mod DB_SearchQSorted.Count
                     Else
-                        mnuSearchQDB.Tag = (DB_SearchQSorted.Count + tWGI + i) Mod DB_SearchQSorted.Count
+                        mnuSearchQDB.Tag = (DB_SearchQSorted.Count + SearchPos + i) Mod DB_SearchQSorted.Count
                     End If
                     Exit For
                 End If
@@ -229,21 +229,21 @@ Partial Public Class MainWindow
         SearchQDB = tCounter
     End Function
     Public Function SearchQTest(CountAll As Boolean) As Integer
-        Dim i, WGI, tCounter As Integer
+        Dim i, SearchPos, tCounter As Integer
         Dim tIndex As Integer
         Dim tQstr As String
         Dim Found As Boolean
         tCounter = 0
         Me.Cursor = Cursors.Wait
-        WGI = Val(mnuSearchQTest.Tag) ' WGI: index of select catecory
+        SearchPos = Val(mnuSearchQTest.Tag)
         ' Same cursor scheme as SearchQDB, kept in mnuSearchQTest.Tag over T_SelQs.
-        Dim LastI As Integer = If(WGI = -1, T_SelQs.Count, T_SelQs.Count - 1)
-        If WGI = -1 And SearchQInQOpt.Backward Then WGI = T_SelQs.Count
+        Dim LastI As Integer = If(SearchPos = -1, T_SelQs.Count, T_SelQs.Count - 1)
+        If SearchPos = -1 And SearchQInQOpt.Backward Then SearchPos = T_SelQs.Count
         For i = 1 To LastI
             If SearchQInQOpt.Backward Then
-                tIndex = ((T_SelQs.Count + WGI - i) Mod T_SelQs.Count)
+                tIndex = ((T_SelQs.Count + SearchPos - i) Mod T_SelQs.Count)
             Else
-                tIndex = ((T_SelQs.Count + WGI + i) Mod T_SelQs.Count)
+                tIndex = ((T_SelQs.Count + SearchPos + i) Mod T_SelQs.Count)
             End If
             tQstr = ""
             Select Case SearchQInQOpt.Where
@@ -277,9 +277,9 @@ Partial Public Class MainWindow
                     tCounter += 1
                 Else
                     If SearchQInQOpt.Backward Then
-                        mnuSearchQTest.Tag = (T_SelQs.Count + WGI - i) Mod T_SelQs.Count
+                        mnuSearchQTest.Tag = (T_SelQs.Count + SearchPos - i) Mod T_SelQs.Count
                     Else
-                        mnuSearchQTest.Tag = (T_SelQs.Count + WGI + i) Mod T_SelQs.Count
+                        mnuSearchQTest.Tag = (T_SelQs.Count + SearchPos + i) Mod T_SelQs.Count
                     End If
                     Exit For
                 End If
@@ -394,10 +394,10 @@ Partial Public Class MainWindow
         SaveText(My.Application.HomePath & "RALMEVAN.log", FormatStatusMessage(Message, IsRedAlert, True), ALStrings.A_VB(36), True)
     End Sub
     Private Sub SetAddToTestLabels()
-        Dim tFoundInTest As Integer = 0
+        Dim EnabledCount As Integer = 0
         For Each kvp As KeyValuePair(Of String, QuestionData) In DB_SelQs
             If kvp.Value.Enabled Then
-                tFoundInTest += 1
+                EnabledCount += 1
                 ' Enabled selections are added before the prune below.
                 If Not DB_SelCatsSubtree.Contains(kvp.Key) Then
                     DB_SelCatsSubtree.Add(kvp.Key)
@@ -407,8 +407,8 @@ Partial Public Class MainWindow
         mnuAddSelToTest.IsEnabled = DB_SelQs.Count > 0
         If mnuAddSelToTest.IsEnabled Then
             ' Menu headers turn line breaks into spaces; labels keep them.
-            mnuAddSelToTest.Header = D("Add active" & vbNewLine & "questions", -1).Replace(vbNewLine, " ") & " [" & Format(tFoundInTest, S_VB(28)) & "]"
-            lblAddSelToTest.Content = D("Add active" & vbNewLine & "questions", -1) & " [" & Format(tFoundInTest, S_VB(28)) & "]"
+            mnuAddSelToTest.Header = D("Add active" & vbNewLine & "questions", -1).Replace(vbNewLine, " ") & " [" & Format(EnabledCount, S_VB(28)) & "]"
+            lblAddSelToTest.Content = D("Add active" & vbNewLine & "questions", -1) & " [" & Format(EnabledCount, S_VB(28)) & "]"
         Else
             mnuAddSelToTest.Header = D("Add active" & vbNewLine & "questions", -1).Replace(vbNewLine, " ")
             lblAddSelToTest.Content = D("Add active" & vbNewLine & "questions", -1)

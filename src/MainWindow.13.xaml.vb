@@ -152,12 +152,12 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Assess_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles dgvAssess.MouseDown
-        Dim ClickedID As Integer = -1
+        Dim ClickedIndex As Integer = -1
 
         ' The Tag holds the selected questionnaire ID, or Nothing with no selection, in which case
-        ' ClickedID stays -1.
+        ' ClickedIndex stays -1.
         If Not IsNothing(dgvAssess.Tag) Then
-            ClickedID = IndexOfQuestionnaireContent(CInt(Val(dgvAssess.Tag)), Test)
+            ClickedIndex = IndexOfQuestionnaireContent(CInt(Val(dgvAssess.Tag)), Test)
         End If
 
         ' Popup items copy the header and state of their main-menu twins at each right click.
@@ -169,7 +169,7 @@ Partial Public Class MainWindow
             popShowWrapper.Header = mnuShowWrapper.Header
             popShowWrapper.IsEnabled = mnuShowWrapper.IsEnabled
 
-            popSelectedQuestionnaire.Header = FormatIDnNames(ClickedID)
+            popSelectedQuestionnaire.Header = FormatIDnNames(ClickedIndex)
             popShowPDF.Header = mnuShowPDF.Header
             popShowPDF.Visibility = If(mnuShowPDF.IsEnabled, Visibility.Visible, Visibility.Collapsed)
             popManualMark.Header = mnuManualMark.Header

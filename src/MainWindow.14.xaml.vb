@@ -94,8 +94,8 @@ Partial Public Class MainWindow
     'TEST TAB
     Private Sub CatTest_CellEditEnding(sender As Object, e As Object) Handles dgvCatTest.CellEditEnding, chkTestSameQsForEveryone.Checked, chkTestSameQsForEveryone.Unchecked
         Dim ColsWithNumQs As Boolean = False
-        Dim SingleQsTot As Double = 0
-        Dim HypTotQs, iColon As Integer
+        Dim ExpectedCommonQs As Double = 0
+        Dim TotalQs, SeparatorPos As Integer
         Dim CatList As String = ""
         Dim NumCats As Integer = 0
         For Each qC As QuestionsInCategory In Test.CategoryList
@@ -104,8 +104,8 @@ Partial Public Class MainWindow
             ' Used²/Total is the expected number of questions from this category that two
             ' questionnaires share when each draws Used of Total at random. For example, Used 5 of
             ' Total 10 adds 2.5; a category drawn in full adds all of its Used.
-            SingleQsTot += (qC.Used * qC.Used) / qC.Total
-            HypTotQs += qC.Used
+            ExpectedCommonQs += (qC.Used * qC.Used) / qC.Total
+            TotalQs += qC.Used
             ' And binds tighter than Or, so a category with exactly one question counts only once
             ' another category is already counted. For example, Used values 1, 1 give NumCats 1,
             ' and 3, 1 give 2.
@@ -113,9 +113,9 @@ Partial Public Class MainWindow
             If qC.Used > 0 Then
                 ' The text after the last " / " is the level when levels are not ignored. A second
                 ' distinct text sets ColsWithNumQs.
-                iColon = InStrRev(qC.CategoryWithLevel, " / ")
-                If iColon > 0 Then
-                    Dim Category As String = Mid(qC.CategoryWithLevel, iColon + 3)
+                SeparatorPos = InStrRev(qC.CategoryWithLevel, " / ")
+                If SeparatorPos > 0 Then
+                    Dim Category As String = Mid(qC.CategoryWithLevel, SeparatorPos + 3)
                     If Not ("|" & CatList).Contains("|" & Category & "|") Then
                         If Not String.IsNullOrEmpty(CatList) Then
                             ColsWithNumQs = True
@@ -125,19 +125,19 @@ Partial Public Class MainWindow
                 End If
             End If
         Next
-        If HypTotQs > 0 Then
+        If TotalQs > 0 Then
             ' Drawing the same questions for everyone, or drawing every category in full, makes
             ' all questions common.
-            If Test.SameQuestionsForEveryone Or SingleQsTot = HypTotQs Then
-                txtTestCommonQs.Text = "= " & Format(HypTotQs) & " [100%]"
+            If Test.SameQuestionsForEveryone Or ExpectedCommonQs = TotalQs Then
+                txtTestCommonQs.Text = "= " & Format(TotalQs) & " [100%]"
             Else
                 ' For example, 5 of 10 plus 3 of 3 gives 5.5 of 8, shown as "≈ 5.5 [68.8%]".
-                txtTestCommonQs.Text = "≈ " & Format(SingleQsTot, "0.0") & " [" & Format(100 * SingleQsTot / HypTotQs, "0.0") & "%]"
+                txtTestCommonQs.Text = "≈ " & Format(ExpectedCommonQs, "0.0") & " [" & Format(100 * ExpectedCommonQs / TotalQs, "0.0") & "%]"
             End If
         Else
             txtTestCommonQs.Text = ""
         End If
-        Test.NumberOfQuestions = HypTotQs
+        Test.NumberOfQuestions = TotalQs
         ' Setting the same object again would not refresh the bindings, so the context is cleared
         ' first to make them re-read Test.
         txtTestTotalQs.DataContext = Nothing
@@ -145,7 +145,7 @@ Partial Public Class MainWindow
         chkTestAssessLevel.IsEnabled = ColsWithNumQs And Not chkTestIgnoreLevels.IsChecked.Value
         chkTestKeepCategoriesSeparate.IsEnabled = NumCats > 1
         ' Sharing questions is only a choice when some category draws fewer than it holds.
-        chkTestSameQsForEveryone.IsEnabled = SingleQsTot < HypTotQs
+        chkTestSameQsForEveryone.IsEnabled = ExpectedCommonQs < TotalQs
     End Sub
     Private Sub CatTest_MouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles dgvCatTest.MouseDown
         If e.ChangedButton = Input.MouseButton.Right Then

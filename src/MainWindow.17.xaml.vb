@@ -12,7 +12,7 @@ Partial Public Class MainWindow
     Inherits System.Windows.Window
 
     Private Sub PreviewCreateQuestionnaire_Click(sender As Object, e As RoutedEventArgs) Handles mnuPreviewQuestionnaire.Click, mnuPreviewCompensatedQuestionnaire.Click, mnuCreateQuestionnaires.Click, cmdPreviewQuestionnaire.Click, cmdCreateQuestionnaires.Click, popPreviewCompensatedQuestionnaire.Click, popPreviewCompensatedQuestionnaireQs.Click
-        Dim i As Integer, f As Boolean = False, LastCategorySerialised As String, LevelFormat As String = GetLevelFormat(Test.Questions), QNumber As Integer = 0
+        Dim i As Integer, Confirmed As Boolean = False, LastCategorySerialised As String, LevelFormat As String = GetLevelFormat(Test.Questions), QNumber As Integer = 0
         Dim Total As Integer = Test.NumberOfQuestionnairesToBeCreated
         Dim Msg As String = CheckTestOptions()
         If Not Msg = "OK" Then
@@ -46,9 +46,9 @@ Partial Public Class MainWindow
             End If
             If Not String.IsNullOrEmpty(Msg) Then
                 If MsgBox(D("These categories are unused and will be eliminated:", -1) & vbCrLf & vbCrLf & Msg, MsgBoxStyle.OkCancel + MsgBoxStyle.Information + MsgBoxStyle.DefaultButton2, Title) = MsgBoxResult.Cancel Then GoTo Out
-                ' f records that the user already confirmed, so the later "Create ###
+                ' Confirmed records that the user already confirmed, so the later "Create ###
                 ' questionnaires?" prompt is skipped.
-                f = True
+                Confirmed = True
                 ' Both loops go backwards so RemoveAt does not shift indices not yet visited.
                 For i = Test.CategoryList.Count - 1 To 0 Step -1
                     If Test.CategoryList(i).Used = 0 Then
@@ -122,7 +122,7 @@ Partial Public Class MainWindow
                 GoTo Out
             End If
         End If
-        If Not f Then If MsgBox(D("Create ### questionnaires?", -1).Replace("###", Format(Test.NumberOfQuestionnairesToBeCreated)), MsgBoxStyle.OkCancel + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, Title) = MsgBoxResult.Cancel Then GoTo Out
+        If Not Confirmed Then If MsgBox(D("Create ### questionnaires?", -1).Replace("###", Format(Test.NumberOfQuestionnairesToBeCreated)), MsgBoxStyle.OkCancel + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, Title) = MsgBoxResult.Cancel Then GoTo Out
         ' Options whose controls are disabled are forced to fixed values before creating.
         If Not chkTestAssessLevel.IsEnabled Then Test.AssessLevel = False
         If Not chkTestKeepCategoriesSeparate.IsEnabled Then Test.KeepCategoriesSeparate = True : chkTestKeepCategoriesSeparate.IsChecked = True : RefreshTestBindings()
@@ -147,16 +147,16 @@ Partial Public Class MainWindow
             ' pattern.
             txtNumberOfQuestionnairesToBeCreated.Text = Format(Test.NumberOfQuestionnairesToBeCreated)
             ' Total counts withdrawn students as well. The loop skips them, so z stays a student
-            ' index plus one, IDs can have gaps, and Players counts only the questionnaires
+            ' index plus one, IDs can have gaps, and CreatedCount counts only the questionnaires
             ' created.
             Total = Test.Students.Count
         End If
-        Dim Players As Integer = 0
+        Dim CreatedCount As Integer = 0
         EnablerDisabler(False)
         For z = 1 To Total
             If Not (Test.UseNames) Or (Test.UseNames AndAlso Not Test.Students(z - 1).Withdrawn) Then
-                Players += 1
-                SendStatusMessage(D("Creating questionnaire ###...", -1).Replace("###", Format(Players) & "/" & Format(Test.NumberOfQuestionnairesToBeCreated)), False, False, False)
+                CreatedCount += 1
+                SendStatusMessage(D("Creating questionnaire ###...", -1).Replace("###", Format(CreatedCount) & "/" & Format(Test.NumberOfQuestionnairesToBeCreated)), False, False, False)
                 Test.Contents.Add(CreateQuestionnaireContents(z))
                 Msg = CreateQuestionnaire(z, Nothing, False)
                 If Msg = "OK" Then
@@ -239,9 +239,9 @@ Out0:   EnablerDisabler(True)
                 CreateMemento(m, t)
             Next
             SaveTestData(False)
-            SendStatusMessage(D("Questionnaires correctly created: ###.", -1).Replace("###", Format(Players)), False, True, False)
+            SendStatusMessage(D("Questionnaires correctly created: ###.", -1).Replace("###", Format(CreatedCount)), False, True, False)
             ' Once questionnaires exist, pasting test categories is disabled.
-            If Players > 0 Then mnuPasteTestCats.IsEnabled = False
+            If CreatedCount > 0 Then mnuPasteTestCats.IsEnabled = False
             If Not String.IsNullOrEmpty(m) Then MsgBox(m, vbInformation, Title)
         Else
             'azzero lo stato in cui sono stati creati i questionari

@@ -27,7 +27,7 @@ Partial Public Class MainWindow
     Private Sub PublishTest_Click(sender As Object, e As RoutedEventArgs) Handles cmdPublishTest.Click, mnuPublishTest.Click
         'Create the html file of the course, upload it on the ftp server and show the course to students
 
-        Dim Question As Integer, NumberOfAssessments As Integer, IndexOfQn As Integer
+        Dim QnNumber As Integer, NumberOfAssessments As Integer, IndexOfQn As Integer
 
         ' Sent counts every file uploaded, for the final status message.
         Dim Res As String, Sent As Integer = 0
@@ -129,9 +129,9 @@ Partial Public Class MainWindow
         End If
 
         'Find the questionnaires of the test and send them to the FTP when available
-        For Question = 1 To NumberOfAssessments
+        For QnNumber = 1 To NumberOfAssessments
             ' A negative index means the questionnaire has no content, and it is skipped.
-            IndexOfQn = IndexOfQuestionnaireContent(Question, Test)
+            IndexOfQn = IndexOfQuestionnaireContent(QnNumber, Test)
             ' A questionnaire is sent only if it has content and one of these holds: publishing is
             ' not limited to assessed ones, its given answers are as long as the number of
             ' questions, or it was marked by hand. Or evaluates every operand, but AndAlso only
@@ -141,11 +141,11 @@ Partial Public Class MainWindow
                 For Each Ext As String In {".pdf", ".png", ".jpg", ".jpeg"}
                     ' Files are named from the 3-digit number: questionnaire 7 gives ID007.pdf.
                     ' Every extension found is sent.
-                    If File.Exists(Options.PathCourse & "ESCVtest " & T_Label & "\ID" & Format(Question, "000") & Ext) Then
-                        SendStatusMessage(D("Sending file ""$$$""...", -1).Replace("$$$", "ID" & Format(Question, "000") & Ext), False, False, False)
-                        Res = FTPput(Options.PathCourse & "ESCVtest " & T_Label & "\ID" & Format(Question, "000") & Ext, Options.FTPESCVPath & DirectoryName(Options.PathCourse) & "/ESCVtest " & T_Label & "/ID" & Format(Question, "000") & Ext, True)
+                    If File.Exists(Options.PathCourse & "ESCVtest " & T_Label & "\ID" & Format(QnNumber, "000") & Ext) Then
+                        SendStatusMessage(D("Sending file ""$$$""...", -1).Replace("$$$", "ID" & Format(QnNumber, "000") & Ext), False, False, False)
+                        Res = FTPput(Options.PathCourse & "ESCVtest " & T_Label & "\ID" & Format(QnNumber, "000") & Ext, Options.FTPESCVPath & DirectoryName(Options.PathCourse) & "/ESCVtest " & T_Label & "/ID" & Format(QnNumber, "000") & Ext, True)
                         If Res <> "OK" Then
-                            SendStatusMessage(D("Error sending file ""$$$"": ", -1).Replace("$$$", "ID" & Format(Question, "000") & Ext) & Res, True, True, False)
+                            SendStatusMessage(D("Error sending file ""$$$"": ", -1).Replace("$$$", "ID" & Format(QnNumber, "000") & Ext) & Res, True, True, False)
                             Exit For
                         Else
                             Sent = Sent + 1

@@ -14,10 +14,10 @@ Partial Public Class MainWindow
     Inherits Window
 
     Private Sub RenameCatDB_Click(sender As Object, e As RoutedEventArgs) Handles mnuRenameCatDB.Click, popRenameCatDB.Click
-        Dim z As String, zU As String, ZAns As Integer, Coord As Point
+        Dim NewName As String, OldName As String, Depth As Integer, Coord As Point
         Coord = lstAnswersDB.TranslatePoint(New Point(0, 0), Nothing)
         If Not IsNothing(trvCatListDB.SelectedItem) Then
-            zU = DirectCast(trvCatListDB.SelectedItem, TreeViewItem).Header.ToString
+            OldName = DirectCast(trvCatListDB.SelectedItem, TreeViewItem).Header.ToString
             ' InputBox takes screen coordinates, so the window offset is added only in the normal
             ' state.
             If WindowState = WindowState.Normal Then
@@ -25,29 +25,29 @@ Partial Public Class MainWindow
                 Coord.Y += Top
             End If
             ' Any "/" typed by the user is stored as "|", so a category name never contains "/".
-            z = InputBox(D("New name (maximum ### characters):", -1).Replace("###", Format$(MaxCategoryLength, "")),
-                            D("Rename selected category", -1) & " - RALMEVAN by Welvetia Welnoria", zU,
+            NewName = InputBox(D("New name (maximum ### characters):", -1).Replace("###", Format$(MaxCategoryLength, "")),
+                            D("Rename selected category", -1) & " - RALMEVAN by Welvetia Welnoria", OldName,
                             Coord.X, Coord.Y).Replace("/", "|")
             ' InputBox returns an empty string on Cancel. Both Cancel and an unchanged name leave
             ' the data untouched and the save state as it was.
-            If String.IsNullOrEmpty(z) Or z = zU Then Exit Sub
-            If Len(z) > MaxCategoryLength Then
-                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format$(Len(z), "")).Replace("#M#", Format$(MaxCategoryLength, "")), True, True, False)
+            If String.IsNullOrEmpty(NewName) Or NewName = OldName Then Exit Sub
+            If Len(NewName) > MaxCategoryLength Then
+                SendStatusMessage(D("Category name too long: ### characters (maximum is #M#).", -1).Replace("###", Format$(Len(NewName), "")).Replace("#M#", Format$(MaxCategoryLength, "")), True, True, False)
                 Exit Sub
             End If
-            DirectCast(trvCatListDB.SelectedItem, TreeViewItem).Header = z
+            DirectCast(trvCatListDB.SelectedItem, TreeViewItem).Header = NewName
             For Each Q In ESCVbase
                 If Q.Value.Category.Count >= DB_LastSelectedCatList.Count Then
-                    For ZAns = 0 To DB_LastSelectedCatList.Count - 1
-                        If Q.Value.Category(ZAns) <> DB_LastSelectedCatList(ZAns) Then Exit For
+                    For Depth = 0 To DB_LastSelectedCatList.Count - 1
+                        If Q.Value.Category(Depth) <> DB_LastSelectedCatList(Depth) Then Exit For
                     Next
-                Else : ZAns = -1
+                Else : Depth = -1
                 End If
-                ' When the inner loop finishes without Exit For, VB leaves ZAns equal to Count, so
+                ' When the inner loop finishes without Exit For, VB leaves Depth equal to Count, so
                 ' this marks a full prefix match. Only the category level that was selected is
                 ' renamed. For example, with selection ["Math","Algebra"], the question
-                ' ["Math","Algebra","Linear"] becomes ["Math", z, "Linear"].
-                If ZAns = DB_LastSelectedCatList.Count Then Q.Value.Category(DB_LastSelectedCatList.Count - 1) = z
+                ' ["Math","Algebra","Linear"] becomes ["Math", NewName, "Linear"].
+                If Depth = DB_LastSelectedCatList.Count Then Q.Value.Category(DB_LastSelectedCatList.Count - 1) = NewName
             Next
             ' This marks the archive as changed so that SaveDB_Click will write it.
             mnuSaveDB.IsEnabled = True
@@ -63,8 +63,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub SaveRecords_Click(sender As Object, e As RoutedEventArgs) Handles mnuSaveRecords.Click, cmdSaveRecords.Click
-        Dim ZR As String, Zcomp As Integer, ZProgCourse As String,
-            ZFolder As String, ZDelimiters As Tuple(Of String, String, String),
+        Dim ZR As String, Zcomp As Integer, ZTestFolder As String,
+            ZFolder As String, ZRecordsChoices As Tuple(Of String, String, String),
             ZS As Integer = 0
         Dim ListOfStudents As New List(Of StudentData)
         Dim StListO As List(Of StudentData) = LoadStudents(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv")
@@ -90,11 +90,11 @@ Partial Public Class MainWindow
         ' ShowDialog returns a nullable Boolean. Nothing (closed without a result) counts as False
         ' here.
         If WR.ShowDialog Then
-            ZDelimiters = WR.ResultTuple
+            ZRecordsChoices = WR.ResultTuple
             For Each Stu In ListOfStudents
                 ZS += 1
                 SendStatusMessage(D("Collecting records (###/#T#: $$$)...", -1).Replace("$$$", Stu.FamilyName & ", " & Stu.GivenName).Replace("###", Format$(ZS, "")).Replace("#T#", Format$(ListOfStudents.Count, "")), False, False, False)
-                ZR = CreateRecords(Stu, ZDelimiters.Item1, ZDelimiters.Item2)
+                ZR = CreateRecords(Stu, ZRecordsChoices.Item1, ZRecordsChoices.Item2)
                 ' This is reset for each student, so a failure before the folder exists never
                 ' cleans the previous student's folder.
                 ZFolder = ""
@@ -110,7 +110,7 @@ Partial Public Class MainWindow
                         ZR = ""
                         ' Item3 is concatenated directly, so it must already end with a path
                         ' separator.
-                        ZFolder = ZDelimiters.Item3 & ReplaceForbiddenChars(D("Records of $$$", -1).Replace("$$$", Stu.FamilyName & ", " & Stu.GivenName), "-"c) & "\"
+                        ZFolder = ZRecordsChoices.Item3 & ReplaceForbiddenChars(D("Records of $$$", -1).Replace("$$$", Stu.FamilyName & ", " & Stu.GivenName), "-"c) & "\"
                         If Not IO.Directory.Exists(ZFolder) Then IO.Directory.CreateDirectory(ZFolder)
                         ' The folder is emptied first because File.Move throws when the target
                         ' exists, and so attachments from an earlier run do not linger.
@@ -130,22 +130,22 @@ Partial Public Class MainWindow
                         End Try
                         ' Temporary output is removed whether or not the moves succeeded.
                         FileCleaner(IO.Path.GetTempPath(), "ESCVrecords.*", False)
-                        For Each ZProgCourse In IO.Directory.EnumerateDirectories(Options.PathCourse, "ESCVtest ?.??")
-                            If Not ZProgCourse.EndsWith("\") Then ZProgCourse &= "\"
-                            If IO.File.Exists(ZProgCourse & "TestData.xml") Then
-                                Dim LoadedTestData As TestData = LoadAndConvertTestData(ZProgCourse & "TestData.xml", "OK")
+                        For Each ZTestFolder In IO.Directory.EnumerateDirectories(Options.PathCourse, "ESCVtest ?.??")
+                            If Not ZTestFolder.EndsWith("\") Then ZTestFolder &= "\"
+                            If IO.File.Exists(ZTestFolder & "TestData.xml") Then
+                                Dim LoadedTestData As TestData = LoadAndConvertTestData(ZTestFolder & "TestData.xml", "OK")
                                 For Each Q In LoadedTestData.Contents
                                     If LoadedTestData.UseNames AndAlso
                                         ActualFamilyName(Q.ID, LoadedTestData, "") = Stu.FamilyName AndAlso
                                         ActualGivenName(Q.ID, LoadedTestData, "") = Stu.GivenName AndAlso
                                         (Len(Q.GivenAnswers) = LoadedTestData.NumberOfQuestions Or Q.ManualMark) Then
-                                        If IO.File.Exists(ZProgCourse & "ID" & Format$(Q.ID, "000") & ".pdf") Then
+                                        If IO.File.Exists(ZTestFolder & "ID" & Format$(Q.ID, "000") & ".pdf") Then
                                             Dim tr As String = ""
                                             ' Scans used as ID get a suffix with the sheet number,
                                             ' so their file names differ from normal attachments.
                                             If Q.UseAsID > 0 Then tr = "-" & D("ID:", -1).Replace(":", "") & Format$(Q.ID, "000")
                                             Try
-                                                System.IO.File.Copy(ZProgCourse & "ID" & Format$(Q.ID, "000") & ".pdf", ZFolder & D("Attachment #.##.pdf", -1).Replace("#.##", Mid$(ZProgCourse, Len(ZProgCourse) - 4, 4) & tr))
+                                                System.IO.File.Copy(ZTestFolder & "ID" & Format$(Q.ID, "000") & ".pdf", ZFolder & D("Attachment #.##.pdf", -1).Replace("#.##", Mid$(ZTestFolder, Len(ZTestFolder) - 4, 4) & tr))
                                             Catch ex As Exception
                                                 SendStatusMessage(ex.Message, True, True, False)
                                             End Try

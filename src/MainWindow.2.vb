@@ -8,9 +8,9 @@ Partial Public Class MainWindow
     ''' Returns "OK" on success, otherwise the exception message.
     ''' </summary>
     Private Function CreateReport() As String
-        Dim SOld As String, FA As Boolean, Ind As Integer, S As String, cnt As Integer, MaxD As Integer
+        Dim SOld As String, FA As Boolean, Ind As Integer, S As String, cnt As Integer, ColumnCount As Integer
         Dim SW As StreamWriter = Nothing, SR As StreamReader = Nothing
-        Dim MinD As Integer = 1
+        Dim MaxColumnCount As Integer = 1
 
         Try
             SR = New StreamReader(Options.PathAssets & "Template.Report.LaTeX")
@@ -83,25 +83,25 @@ Partial Public Class MainWindow
                     If Test.MarksDistributionColumnsSpan <= 0 Or Test.MarksDistributionColumnsSpan > Test.MarkMax Then SOld = SOld & vbNewLine & D("Column span must be a positive number not greater than ###.", -1).Replace("###", FormatMark(Test.MarkMax, Test.MarksStep, "#"))
                     ' Number of columns, e.g. MarkMin 2, MarkMax 10, span 1.5: 8 / 1.5 = 5.33, so
                     ' 6 columns.
-                    If Test.MarksDistributionColumnsSpan > 0 Then MaxD = CInt(Math.Ceiling((Test.MarkMax - Test.MarkMin) / Test.MarksDistributionColumnsSpan))
-                    If MaxD > 40 Then SOld = SOld & vbNewLine & D("Too many columns: please, increase column span.", -1)
+                    If Test.MarksDistributionColumnsSpan > 0 Then ColumnCount = CInt(Math.Ceiling((Test.MarkMax - Test.MarkMin) / Test.MarksDistributionColumnsSpan))
+                    If ColumnCount > 40 Then SOld = SOld & vbNewLine & D("Too many columns: please, increase column span.", -1)
                     If String.IsNullOrEmpty(SOld) Then
-                        Dim MarkData(0 To MaxD - 1) As Integer
+                        Dim MarkData(0 To ColumnCount - 1) As Integer
                         cnt = 0
                         For Each Q As QuestionnaireContents In Test.Contents
                             If Len(Q.GivenAnswers) = Test.NumberOfQuestions Or Q.ManualMark Then
                                 cnt += 1
-                                For A = 1 To MaxD
+                                For A = 1 To ColumnCount
                                     ' Commas become periods because Val reads only a period as
                                     ' decimal separator. Column A covers [MarkMin+(A-1)*span,
                                     ' MarkMin+A*span). The last column also takes marks at or
                                     ' above its upper edge. Marks below MarkMin fall in no column.
-                                    If Val(Q.Mark.Replace(",", ".")) >= Test.MarkMin + (A - 1) * Test.MarksDistributionColumnsSpan And Val(Q.Mark.Replace(",", ".")) < Test.MarkMin + A * Test.MarksDistributionColumnsSpan Or A = MaxD And Val(Q.Mark.Replace(",", ".")) >= Test.MarkMin + MaxD * Test.MarksDistributionColumnsSpan Then
+                                    If Val(Q.Mark.Replace(",", ".")) >= Test.MarkMin + (A - 1) * Test.MarksDistributionColumnsSpan And Val(Q.Mark.Replace(",", ".")) < Test.MarkMin + A * Test.MarksDistributionColumnsSpan Or A = ColumnCount And Val(Q.Mark.Replace(",", ".")) >= Test.MarkMin + ColumnCount * Test.MarksDistributionColumnsSpan Then
                                         MarkData(A - 1) += 1
-                                        ' MinD ends as the largest column count. It starts at 1,
+                                        ' MaxColumnCount ends as the largest column count. It starts at 1,
                                         ' so an empty chart never divides by zero.
-                                        If MarkData(A - 1) > MinD Then
-                                            MinD = MarkData(A - 1)
+                                        If MarkData(A - 1) > MaxColumnCount Then
+                                            MaxColumnCount = MarkData(A - 1)
                                         End If
                                         Exit For
                                     End If
@@ -110,7 +110,7 @@ Partial Public Class MainWindow
                         Next
                         SOld = SOld & Space(Ind) & "\begin{tabular}{rl}" & vbNewLine
                         SOld = SOld & Space(Ind + 2) & "\multicolumn{2}{c}{" & D("Marks distribution", -1) & "}\\" & vbNewLine
-                        For A = 1 To MaxD
+                        For A = 1 To ColumnCount
                             ' Label decimals follow the span's digits. Str(0.25) is " .25": length
                             ' 4 minus position 2 gives "0.##". A whole span gives "0".
                             If InStr(Str(Test.MarksDistributionColumnsSpan), ".") > 0 Then S = "0." & StrDup(Len(Str(Test.MarksDistributionColumnsSpan)) - InStr(Str(Test.MarksDistributionColumnsSpan), "."), "#") Else S = "0"
@@ -149,7 +149,7 @@ Partial Public Class MainWindow
                             ' The largest column gets a 32em bar and the others scale to it, e.g.
                             ' 3 of 12 gives 8em. Commas become periods for locales that format
                             ' decimals with commas.
-                            SOld = SOld & "\framebox{\rule{" & Format(32 * MarkData(A - 1) / MinD, "0.###").Replace(",", ".") & "em}{0pt}" & Format(MarkData(A - 1), "")
+                            SOld = SOld & "\framebox{\rule{" & Format(32 * MarkData(A - 1) / MaxColumnCount, "0.###").Replace(",", ".") & "em}{0pt}" & Format(MarkData(A - 1), "")
                             If Options.ReportUseColours Then SOld = SOld & "}"
                             SOld = SOld & "}\\" & vbNewLine
                         Next
@@ -304,63 +304,63 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function CreateTestOptions(Indentation As Integer, IncludeDataForReport As Boolean, ByRef T As TestData) As String
 
-        Dim Title As String, EL As List(Of String), S As String, Idx As Integer, cnt As Integer
+        Dim Result As String, EL As List(Of String), S As String, Idx As Integer, cnt As Integer
 
-        Title = Space(Indentation) & "\begin{tabular}{rl}" & vbNewLine
+        Result = Space(Indentation) & "\begin{tabular}{rl}" & vbNewLine
         For Each Q As QuestionsInCategory In T.CategoryList
             S = AddLvl(Q.CategoryWithLevel)
             EL = FormatCategory(S, 80)
             ' A category that wraps onto several lines indents the continuation lines by 0.5in.
             ' Its count goes only on the last line.
             If EL.Count = 1 Then
-                Title = Title & Space(Indentation + 2) & "\multicolumn{1}{l}{" & S & "\dotfill:}&" & Format(Q.Used, "") & "\\" & vbNewLine
+                Result = Result & Space(Indentation + 2) & "\multicolumn{1}{l}{" & S & "\dotfill:}&" & Format(Q.Used, "") & "\\" & vbNewLine
             Else
                 For Idx = 0 To EL.Count - 1
-                    Title = Title & Space(Indentation + 2) & "\multicolumn{1}{l}{"
-                    If Idx > 0 Then Title = Title & "\hspace{0.5in}"
-                    Title = Title & EL(Idx)
+                    Result = Result & Space(Indentation + 2) & "\multicolumn{1}{l}{"
+                    If Idx > 0 Then Result = Result & "\hspace{0.5in}"
+                    Result = Result & EL(Idx)
                     If Idx < EL.Count - 1 Then
-                        Title = Title & "}\\" & vbNewLine
+                        Result = Result & "}\\" & vbNewLine
                     Else
-                        Title = Title & "\dotfill:}&" & Format(Q.Used, "") & "\\" & vbNewLine
+                        Result = Result & "\dotfill:}&" & Format(Q.Used, "") & "\\" & vbNewLine
                     End If
                 Next
             End If
         Next
-        Title = Title & Space(Indentation + 2) & "\hline" & vbNewLine
-        Title = Title & Space(Indentation + 2) & D("Total number of questions for each questionnaire:", -1) & "&" & Format(T.NumberOfQuestions, "") & "\\" & vbNewLine
-        Title = Title & Space(Indentation + 2) & D("Answers for each question:", -1) & "&"
+        Result = Result & Space(Indentation + 2) & "\hline" & vbNewLine
+        Result = Result & Space(Indentation + 2) & D("Total number of questions for each questionnaire:", -1) & "&" & Format(T.NumberOfQuestions, "") & "\\" & vbNewLine
+        Result = Result & Space(Indentation + 2) & D("Answers for each question:", -1) & "&"
         Select Case T.NumberOfAnswers
             Case 0
                 Idx = 0
                 For Each Q As QuestionData In T.Questions
                     If Q.Answers.Count > Idx Then Idx = Q.Answers.Count
                 Next
-                Title = Title & D("Up to ###", -1).ToLowerInvariant.Replace("###", Format(Idx, ""))
+                Result = Result & D("Up to ###", -1).ToLowerInvariant.Replace("###", Format(Idx, ""))
             Case Is < 0
-                Title = Title & D("Up to ###", -1).ToLowerInvariant.Replace("###", Format(Math.Abs(T.NumberOfAnswers), ""))
+                Result = Result & D("Up to ###", -1).ToLowerInvariant.Replace("###", Format(Math.Abs(T.NumberOfAnswers), ""))
             Case Else
-                Title = Title & Format(T.NumberOfAnswers, "")
+                Result = Result & Format(T.NumberOfAnswers, "")
         End Select
-        Title = Title & "\\" & vbNewLine
+        Result = Result & "\\" & vbNewLine
         If IncludeDataForReport Then
             cnt = 0
             For Each Q In T.Contents
                 If Len(Q.GivenAnswers) = T.NumberOfQuestions Or Q.ManualMark Then cnt += 1
             Next
-            Title = Title & Space(Indentation + 2) & D("Assessed questionnaires:", -1) & "&" & Format(cnt, "") & "/" & Format(T.NumberOfQuestionnairesToBeCreated, "") & "\\" & vbNewLine
+            Result = Result & Space(Indentation + 2) & D("Assessed questionnaires:", -1) & "&" & Format(cnt, "") & "/" & Format(T.NumberOfQuestionnairesToBeCreated, "") & "\\" & vbNewLine
         End If
-        Title = Title & Space(Indentation + 2) & "\hline" & vbNewLine & Space(Indentation + 2) & D("Assessment of difficulty levels:", -1) & "&"
-        If T.AssessLevel Then Title = Title & "\checkmark" Else Title = Title & "$\times$"
-        Title = Title & "\\" & vbNewLine & Space(Indentation + 2) & D("Keep categories separate", -1) & ":&"
-        If T.KeepCategoriesSeparate Then Title = Title & "\checkmark" Else Title = Title & "$\times$"
-        Title = Title & "\\" & vbNewLine
+        Result = Result & Space(Indentation + 2) & "\hline" & vbNewLine & Space(Indentation + 2) & D("Assessment of difficulty levels:", -1) & "&"
+        If T.AssessLevel Then Result = Result & "\checkmark" Else Result = Result & "$\times$"
+        Result = Result & "\\" & vbNewLine & Space(Indentation + 2) & D("Keep categories separate", -1) & ":&"
+        If T.KeepCategoriesSeparate Then Result = Result & "\checkmark" Else Result = Result & "$\times$"
+        Result = Result & "\\" & vbNewLine
         If IncludeDataForReport Then
-            Title = Title & Space(Indentation + 2) & D("Same questions for everyone", -1) & ":&"
+            Result = Result & Space(Indentation + 2) & D("Same questions for everyone", -1) & ":&"
             ' The last row has no "\\" so \end{tabular} follows directly.
-            If T.SameQuestionsForEveryone Then Title = Title & "\checkmark" & vbNewLine Else Title = Title & "$\times$" & vbNewLine
+            If T.SameQuestionsForEveryone Then Result = Result & "\checkmark" & vbNewLine Else Result = Result & "$\times$" & vbNewLine
         End If
-        Return Title & Space(Indentation) & "\end{tabular}"
+        Return Result & Space(Indentation) & "\end{tabular}"
     End Function
 
 End Class

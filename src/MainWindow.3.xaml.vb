@@ -15,15 +15,15 @@ Partial Public Class MainWindow
 
         Dim E As AveragesTableRow
         Dim i, j As Integer
-        Dim MaxValue As Double
+        Dim WeightSum As Double
         Dim ER As String = Space(5)
         Dim TestID As String
         Dim NewAverages() As Double
-        Dim BestScores As List(Of StudentData)
+        Dim Students As List(Of StudentData)
         Dim Values As List(Of Double)
         Dim Total As Double
 
-        BestScores = LoadStudents(Options.PathCourse &
+        Students = LoadStudents(Options.PathCourse &
                                    DirectoryName(Options.PathCourse) & ".csv")
 
         If ResetTestList Then
@@ -49,11 +49,11 @@ Partial Public Class MainWindow
         ' ==================
         Averages.Clear()
 
-        For i = 0 To BestScores.Count - 1
-            If BestScores.Item(i).Withdrawn = False Then
+        For i = 0 To Students.Count - 1
+            If Students.Item(i).Withdrawn = False Then
                 E = New AveragesTableRow With {
-                    .FamilyName = BestScores.Item(i).FamilyName,
-                    .GivenName = BestScores.Item(i).GivenName
+                    .FamilyName = Students.Item(i).FamilyName,
+                    .GivenName = Students.Item(i).GivenName
                 }
                 E.Marks.Add("")     ' Placeholder for the 'total average'
                 ' Add results to student's List ...
@@ -61,11 +61,11 @@ Partial Public Class MainWindow
                     Select Case Len(Columns.Item(j))
                         Case 2
                             E.Marks.Add(EvaluateTermAverage(Columns.Item(j),
-                                                            "." & BestScores.Item(i).FamilyName & "|" &
-                                                            BestScores.Item(i).GivenName))
+                                                            "." & Students.Item(i).FamilyName & "|" &
+                                                            Students.Item(i).GivenName))
                         Case 4
-                            TestID = Columns.Item(j) & "." & BestScores.Item(i).FamilyName & "|" &
-                                     BestScores.Item(i).GivenName
+                            TestID = Columns.Item(j) & "." & Students.Item(i).FamilyName & "|" &
+                                     Students.Item(i).GivenName
                             ' T_AvData is keyed both by column id, giving the weight, and by
                             ' column id plus ".Family|Given", giving one student's result.
                             If T_AvData.ContainsKey(TestID) Then
@@ -84,7 +84,7 @@ Partial Public Class MainWindow
 
         ' --- Evaluate average of every student ---
         For Each S As KeyValuePair(Of Integer, AveragesTableRow) In Averages
-            Total = 0 : MaxValue = 0
+            Total = 0 : WeightSum = 0
 
             ' Marks(j) belongs to Columns(j - 1), since index 0 holds the total. Empty or negative
             ' marks, and columns without a weight entry, add nothing to the sum or to the weights.
@@ -94,9 +94,9 @@ Partial Public Class MainWindow
                     Val(S.Value.Marks(j).Replace(",", ".")) >= 0 AndAlso
                     T_AvData.ContainsKey(Columns(j - 1)) Then
 
-                    ' MaxValue collects the weights, so the total is a weighted mean. With weights
+                    ' WeightSum collects the weights, so the total is a weighted mean. With weights
                     ' 2 and 1 and marks 3 and 6 it is (2*3 + 1*6) / 3 = 4.
-                    MaxValue += T_AvData(Columns(j - 1)).AvDouble
+                    WeightSum += T_AvData(Columns(j - 1)).AvDouble
                     Total += T_AvData(Columns(j - 1)).AvDouble *
                              Val(S.Value.Marks(j).Replace(",", "."))
                 End If
@@ -104,10 +104,10 @@ Partial Public Class MainWindow
 
             ' Assessment is -1 below MarkPass, 1 at or above it, and 0 when no weighted mark
             ' exists.
-            If MaxValue <> 0 Then
-                S.Value.Marks(0) = Format(Total / MaxValue, Options.AveragesFormat)
+            If WeightSum <> 0 Then
+                S.Value.Marks(0) = Format(Total / WeightSum, Options.AveragesFormat)
 
-                If Total / MaxValue < Test.MarkPass Then
+                If Total / WeightSum < Test.MarkPass Then
                     S.Value.Assessment = -1
                 Else
                     S.Value.Assessment = 1
@@ -139,7 +139,7 @@ Partial Public Class MainWindow
 
                 For Each S As KeyValuePair(Of Integer, AveragesTableRow) In Averages
                     ' Keys above 999 mark the three statistics rows, so only student rows feed the
-                    ' statistics. Student keys are BestScores positions plus one, which leaves
+                    ' statistics. Student keys are Students positions plus one, which leaves
                     ' gaps where students have withdrawn.
                     If S.Key <= 999 AndAlso
                             Not String.IsNullOrEmpty(S.Value.Marks(i)) Then
@@ -336,38 +336,38 @@ Partial Public Class MainWindow
     ''' Create Category list of questions in Test database
     ''' </summary>
     Private Function CreateCategoryListTest() As ObservableCollection(Of QuestionsInCategory)
-        Dim Level, CategoryString As String
-        Dim TestI, TestJ As Integer
+        Dim LevelFormat, CategoryString As String
+        Dim ResultIndex, CategoryListIndex As Integer
         Dim Result As New ObservableCollection(Of QuestionsInCategory)
         Dim Temp As ObservableCollection(Of QuestionsInCategory)
 
         ' -----------------------
         ' Collect category levels
-        Level = GetLevelFormat(Test.Questions)
+        LevelFormat = GetLevelFormat(Test.Questions)
         Temp = New ObservableCollection(Of QuestionsInCategory)
         ' -----------------------------
         ' Collect column and row totals
         For Each X As QuestionData In Test.Questions
             CategoryString = CategoryListSerialise(X.Category)
             If Not Test.IgnoreLevels Then
-                CategoryString &= " / " & Format(X.Level, Level)
+                CategoryString &= " / " & Format(X.Level, LevelFormat)
             End If
 
             ' The key includes the level unless levels are ignored, so one category with two
             ' levels gives two entries.
-            TestI = CategoryListIndexOf(CategoryString, Result)
-            TestJ = CategoryListIndexOf(CategoryString, Test.CategoryList)
+            ResultIndex = CategoryListIndexOf(CategoryString, Result)
+            CategoryListIndex = CategoryListIndexOf(CategoryString, Test.CategoryList)
 
-            If TestI >= 0 Then
-                Result(TestI).Total += 1
-                If TestJ >= 0 Then
-                    Result(TestI).Used = Test.CategoryList(TestJ).Used
+            If ResultIndex >= 0 Then
+                Result(ResultIndex).Total += 1
+                If CategoryListIndex >= 0 Then
+                    Result(ResultIndex).Used = Test.CategoryList(CategoryListIndex).Used
                 Else
-                    Result(TestI).Used = 0
+                    Result(ResultIndex).Used = 0
                 End If
             Else
-                If TestJ >= 0 Then
-                    Result.Add(New QuestionsInCategory(CategoryString, 1, Test.CategoryList(TestJ).Used))
+                If CategoryListIndex >= 0 Then
+                    Result.Add(New QuestionsInCategory(CategoryString, 1, Test.CategoryList(CategoryListIndex).Used))
                 Else
                     Result.Add(New QuestionsInCategory(CategoryString, 1, 0))
                 End If

@@ -398,7 +398,7 @@ Partial Public Class MainWindow
         Dim Allocated As Boolean
         Dim OFDLG As New OpenFileDialog
         Dim TermsData As New Dictionary(Of String, String)
-        Dim Lines() As String
+        Dim Fields() As String
         Dim FilePath As String
         Dim J As Integer
         Dim sTemp As String
@@ -409,13 +409,13 @@ Partial Public Class MainWindow
         Dim DataKey As String
 
         Dim Students As List(Of StudentData)
-        Dim SL0, SL1, SL2 As Integer
+        Dim WrongIDLines, WrongFieldCountLines, UnknownStudentLines As Integer
 
         ' Initialise variables.                                                                             '
         Students = LoadStudents(Options.PathCourse & DirectoryName(Options.PathCourse) & ".csv")
-        SL0 = 0
-        SL1 = 0
-        SL2 = 0
+        WrongIDLines = 0
+        WrongFieldCountLines = 0
+        UnknownStudentLines = 0
 
         ' Translate and show open file dialog.                                                              '
         OFDLG.Title = D("CSV file to be imported:", -1)
@@ -447,15 +447,15 @@ Partial Public Class MainWindow
                             If Not String.IsNullOrEmpty(sTemp.Replace(" ", "")) Then
 
                                 TotalLines = TotalLines + 1
-                                Lines = Split(sTemp, ";")
+                                Fields = Split(sTemp, ";")
 
                                 ' Trim each line field.
-                                For J = 0 To Lines.Count - 1
-                                    Lines(J) = Trim(Lines(J)).ToLowerInvariant
+                                For J = 0 To Fields.Count - 1
+                                    Fields(J) = Trim(Fields(J)).ToLowerInvariant
                                 Next
 
                                 ' Create data key.
-                                Select Case Lines.Count
+                                Select Case Fields.Count
                                     ' One field: the line's position picks the student, so the first
                                     ' non-blank line goes to student 1. Lines beyond the student count
                                     ' add to the wrong-ID total.
@@ -464,13 +464,13 @@ Partial Public Class MainWindow
                                         ' Line is made of one field (data only).
                                         ' Check if the line number is not out of bounds.
                                         If TotalLines < 1 Or TotalLines > Students.Count Then
-                                            SL0 = SL0 + 1
+                                            WrongIDLines = WrongIDLines + 1
                                         Else
                                             ' Add this record to the common dictionary.
                                             AveragesColumnsDictionary.Add(TotalLines, New AveragesColumn(
                                                 Students(TotalLines - 1).FamilyName,
                                                 Students(TotalLines - 1).GivenName,
-                                                FormatMark(Val(Lines(0)), Test.MarksStep, "0")))
+                                                FormatMark(Val(Fields(0)), Test.MarksStep, "0")))
                                         End If
 
                                     ' Two fields: the first is the 1-based student number. Numbers out
@@ -479,18 +479,18 @@ Partial Public Class MainWindow
                                     Case 2 ' Line has two fields: ID number and data.
 
                                         ' Check ID number.
-                                        If CInt(Val(Lines(0))) < 1 Or CInt(Val(Lines(0))) > Students.Count Then
-                                            SL0 = SL0 + 1
+                                        If CInt(Val(Fields(0))) < 1 Or CInt(Val(Fields(0))) > Students.Count Then
+                                            WrongIDLines = WrongIDLines + 1
                                         Else
                                             ' Check that the line number is not already present.
-                                            If AveragesColumnsDictionary.ContainsKey(CInt(Val(Lines(0)))) Then
-                                                SL0 = SL0 + 1
+                                            If AveragesColumnsDictionary.ContainsKey(CInt(Val(Fields(0)))) Then
+                                                WrongIDLines = WrongIDLines + 1
                                             Else
                                                 ' Add this record to the common dictionary.
-                                                AveragesColumnsDictionary.Add(CInt(Val(Lines(0))), New AveragesColumn(
-                                                    Students(CInt(Val(Lines(0))) - 1).FamilyName,
-                                                    Students(CInt(Val(Lines(0))) - 1).GivenName,
-                                                    FormatMark(Val(Lines(1)), Test.MarksStep, "0")))
+                                                AveragesColumnsDictionary.Add(CInt(Val(Fields(0))), New AveragesColumn(
+                                                    Students(CInt(Val(Fields(0))) - 1).FamilyName,
+                                                    Students(CInt(Val(Fields(0))) - 1).GivenName,
+                                                    FormatMark(Val(Fields(1)), Test.MarksStep, "0")))
                                             End If
                                         End If
 
@@ -502,13 +502,13 @@ Partial Public Class MainWindow
                                         ' Check name.
                                         Allocated = False
                                         For J = 0 To Students.Count - 1
-                                            If Students(J).FamilyName.ToLowerInvariant = Lines(0) And
-                                                Students(J).GivenName.ToLowerInvariant = Lines(1) And
+                                            If Students(J).FamilyName.ToLowerInvariant = Fields(0) And
+                                                Students(J).GivenName.ToLowerInvariant = Fields(1) And
                                                 Not Students(J).Withdrawn Then
 
                                                 ' Check if this line is already present.
                                                 If AveragesColumnsDictionary.ContainsKey(J + 1) Then
-                                                    SL0 = SL0 + 1
+                                                    WrongIDLines = WrongIDLines + 1
                                                     Exit For
                                                 End If
 
@@ -516,7 +516,7 @@ Partial Public Class MainWindow
                                                 AveragesColumnsDictionary.Add(J + 1,
                                                     New AveragesColumn(Students(J).FamilyName,
                                                     Students(J).GivenName,
-                                                    FormatMark(Val(Lines(2)), Test.MarksStep, "0")))
+                                                    FormatMark(Val(Fields(2)), Test.MarksStep, "0")))
                                                 Allocated = True
                                                 Exit For
 
@@ -525,13 +525,13 @@ Partial Public Class MainWindow
 
                                         ' Family name and given name not found?
                                         If Not Allocated Then
-                                            SL2 = SL2 + 1
+                                            UnknownStudentLines = UnknownStudentLines + 1
                                         End If
 
                                     Case Else
 
                                         ' Wrong number of fields.
-                                        SL1 = SL1 + 1
+                                        WrongFieldCountLines = WrongFieldCountLines + 1
 
                                 End Select
                             End If
@@ -550,9 +550,9 @@ Partial Public Class MainWindow
                     .Tag = AveragesColumnsDictionary}
 
                 ' Populate the column selector.
-                LACW.lblWrongID.Content = D("Lines with wrong ID number: ", -1) & SL0.ToString
-                LACW.lblWrongStudent.Content = D("Lines with unknown student name: ", -1) & SL2.ToString
-                LACW.lblWrongLines.Content = D("Lines with wrong number of fields: ", -1) & SL1.ToString
+                LACW.lblWrongID.Content = D("Lines with wrong ID number: ", -1) & WrongIDLines.ToString
+                LACW.lblWrongStudent.Content = D("Lines with unknown student name: ", -1) & UnknownStudentLines.ToString
+                LACW.lblWrongLines.Content = D("Lines with wrong number of fields: ", -1) & WrongFieldCountLines.ToString
 
                 ' Items that are not term headers are passed on. The first four characters become
                 ' the key and the text from the sixth character on becomes the label.
@@ -631,7 +631,7 @@ Partial Public Class MainWindow
     Private Sub ManualMark_Click(sender As Object, e As RoutedEventArgs) _
         Handles mnuManualMark.Click, popManualMark.Click
         ' Variables.                                                                                        '
-        Dim MarksStep As Double = Math.Round(Val(cboMarksDistributionColumnsSpan.Text.Replace(",", ".")), 3,
+        Dim ColumnsSpan As Double = Math.Round(Val(cboMarksDistributionColumnsSpan.Text.Replace(",", ".")), 3,
             MidpointRounding.AwayFromZero)
         Dim ManualMark As String = ""
         Dim SelectedIndex As Integer = dgvAssess.SelectedIndex
@@ -648,7 +648,7 @@ Partial Public Class MainWindow
         End If
 
         ' Compose the prompt.                                                                               '
-        If MarksStep <= 0 Or MarksStep > Test.MarkPass - Test.MarkEmpty Then MarksStep = 0
+        If ColumnsSpan <= 0 Or ColumnsSpan > Test.MarkPass - Test.MarkEmpty Then ColumnsSpan = 0
         ' The ID is padded to three digits, so 7 shows as "007".
         Prompt += Format(Test.Contents(QIndex).ID, "000")
         ' The field is prefilled only when the current mark was set by hand.
@@ -692,7 +692,7 @@ Partial Public Class MainWindow
             ' The bands use the raw entry, not the clamped mark. With pass 6 and step 0.5, an
             ' entry of 5.4 gives -2, 5.6 gives -1, and 6 or more gives 1. With step 0, every value
             ' below the pass mark gives -2.
-            If Val(MMarkResult) < Test.MarkPass - MarksStep Then
+            If Val(MMarkResult) < Test.MarkPass - ColumnsSpan Then
                 Test.Contents(QIndex).Assessment = -2
             ElseIf Val(MMarkResult) < Test.MarkPass Then
                 Test.Contents(QIndex).Assessment = -1

@@ -22,20 +22,20 @@ Partial Public Class MainWindow
         Dim n As Integer = AscW("A"c) - 1
         ' The ID becomes a 10-digit binary string, most significant bit first. For example, 5
         ' gives "0000000101". Ten bits hold up to 1023, so every accepted ID from 0 to 999 fits.
-        Dim CurrYear As String = Strings.Right(Strings.StrDup(10, "0") & Convert.ToString(QnID, 2), 10)
+        Dim IDBits As String = Strings.Right(Strings.StrDup(10, "0") & Convert.ToString(QnID, 2), 10)
         Dim P As Point
         Dim sOut As String
         Dim Cols2Here As Integer
         Dim NumOfCols As Integer
         ' The loops below keep only the cells where iQuestion + i < 4, which
-        ' gives 4 + 3 + 2 + 1 = 10 circles, one per bit of CurrYear.
+        ' gives 4 + 3 + 2 + 1 = 10 circles, one per bit of IDBits.
         Dim MaxK As Integer = 4
         Dim IsInFrontMatter As Boolean = False
         Dim Tout As System.IO.StreamWriter = Nothing
         Dim LatexLine As String
-        Dim LeTeX As LaTeXdata = InitialiseLaTeXData()
+        Dim PageData As LaTeXdata = InitialiseLaTeXData()
         Dim iQuestion, iAnswer, i As Integer
-        Dim FinalAnswer As String
+        Dim CircleFill As String
         Dim NumOfColumns As Integer
         Dim AlternativeFont As Boolean = False
         Dim IsCompensable As Boolean = False
@@ -265,15 +265,15 @@ Partial Public Class MainWindow
                                     ' (\circle*) and a 0 gives an empty one. The string is
                                     ' shortened by one character per circle, but never below one,
                                     ' so the tenth circle reads the last remaining bit.
-                                    If CurrYear.StartsWith("1") Then FinalAnswer = "*" Else FinalAnswer = ""
-                                    If Len(CurrYear) > 1 Then CurrYear = Mid(CurrYear, 2)
+                                    If IDBits.StartsWith("1") Then CircleFill = "*" Else CircleFill = ""
+                                    If Len(IDBits) > 1 Then IDBits = Mid(IDBits, 2)
                                     ' The ID circles form a triangle in the bottom-right corner of
                                     ' the frame, 3 units apart. x runs from 182.6 down to 173.6
                                     ' and y from 2 up to 11.
                                     LatexLine &= Space(Cols2Here + 2) &
                                                  "\put(" & Trim(Str(182.6 - 3 * iQuestion)) &
                                                  "," & Trim(Str(2 + 3 * i)) &
-                                                 "){\circle" & FinalAnswer & "{2.5}}" & vbCrLf
+                                                 "){\circle" & CircleFill & "{2.5}}" & vbCrLf
                                 End If
                             Next iQuestion
                         Next i
@@ -287,7 +287,7 @@ Partial Public Class MainWindow
                         End If
 
                         NumOfColumns = Test.NumberOfQuestions
-                        NumOfCols = LeTeX.QuestionsPerColumn
+                        NumOfCols = PageData.QuestionsPerColumn
 
                         ' Here NumOfColumns holds the question count. Stepping by
                         ' QuestionsPerColumn visits the first question of each column. For
@@ -296,7 +296,7 @@ Partial Public Class MainWindow
                         For iQuestion = 1 To NumOfColumns Step NumOfCols
                             LatexLine &= Space(Cols2Here + 2)
                             For iAnswer = 1 To Test.MaxNumberOfAnswers
-                                P = SquareCentre(iQuestion, iAnswer, LeTeX)
+                                P = SquareCentre(iQuestion, iAnswer, PageData)
                                 LatexLine &= "\put(" & Trim(Str(P.X)) & "," & Trim(Str(P.Y + 7.5)) &
                                              "){\ESCVc" & ChrW(n + iAnswer) & "}"
                             Next iAnswer
@@ -306,7 +306,7 @@ Partial Public Class MainWindow
                         ' Math.Sign makes this loop empty for ID 0, so the bank export gets no
                         ' numbered squares.
                         For iQuestion = 1 To Test.NumberOfQuestions * Math.Sign(QnID)
-                            P = SquareCentre(iQuestion, 0, LeTeX)
+                            P = SquareCentre(iQuestion, 0, PageData)
                             LatexLine &= Space(Cols2Here + 2) &
                                          "\ESCVqnumber{" & Trim(Str(P.X)) & "}{" & Trim(Str(P.Y)) & "}{" &
                                          Right("~" & iQuestion.ToString, 2) & ".}" & vbCrLf
@@ -314,7 +314,7 @@ Partial Public Class MainWindow
                             ' headers above use MaxNumberOfAnswers.
                             For iAnswer = 1 To TC.AnswersOrder(iQuestion - 1).Count
                                 'Insert the squares in the LaTeX file:
-                                P = SquareCentre(iQuestion, iAnswer, LeTeX)
+                                P = SquareCentre(iQuestion, iAnswer, PageData)
                                 ' The square has side 5 and is centred on P, with its letter in
                                 ' grey at the centre. The circle of diameter 2.5 is centred at P.Y
                                 ' − 4.75, so its top lies 1 unit below the square's lower edge at

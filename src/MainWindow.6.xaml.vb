@@ -70,8 +70,8 @@ Partial Public Class MainWindow
     Private Function CreateQuestionsStatistics(Indentation As Integer) As String
         Dim Lv, LvFormat As String
         Dim ACat As List(Of String)
-        Dim CatA As Char
-        Dim CatAi, QID, i, Count As Integer
+        Dim GivenAnswer As Char
+        Dim AnswerIndex, QID, i, Count As Integer
         Dim Sortie As String
         'key: question and category ID, value:
         'data(0) = number of times the question and category have been assessed (should correspond to the number of valid questionnaires)
@@ -109,33 +109,33 @@ Partial Public Class MainWindow
 
                     ' The character is taken at the question's position within this questionnaire,
                     ' not at its position in the test.
-                    CatA = CChar(Mid(QnC.GivenAnswers, QnC.QuestionsID.IndexOf(QuestionID) + 1, 1))
-                    Select Case CatA
+                    GivenAnswer = CChar(Mid(QnC.GivenAnswers, QnC.QuestionsID.IndexOf(QuestionID) + 1, 1))
+                    Select Case GivenAnswer
                         Case "0"c
-                            CatAi = -2
+                            AnswerIndex = -2
                         Case "_"c
-                            CatAi = -1
+                            AnswerIndex = -1
                         Case Else
-                            CatAi = AscW(CatA) - AscW("A"c)
+                            AnswerIndex = AscW(GivenAnswer) - AscW("A"c)
                             ' Characters below "A" count as blank answers.
-                            If CatAi < 0 Then CatAi = -1
+                            If AnswerIndex < 0 Then AnswerIndex = -1
                     End Select
 
-                    If CatAi >= 0 Then
+                    If AnswerIndex >= 0 Then
                         ' This turns the shown letter back into the original answer index. With
                         ' order "cab", a given "A" maps to "c", which is index 2 and goes to slot
                         ' 5.
-                        CatAi = AscW(Mid(QnC.AnswersOrder(QnC.QuestionsID.IndexOf(QuestionID)), CatAi + 1, 1)) _
+                        AnswerIndex = AscW(Mid(QnC.AnswersOrder(QnC.QuestionsID.IndexOf(QuestionID)), AnswerIndex + 1, 1)) _
                             - AscW("a"c)
                     End If
 
                     ' The list grows if the index is past the slots created at first use.
-                    If data(Lv)(QuestionID).Count <= CatAi + 3 Then
-                        For i = data(Lv)(QuestionID).Count To CatAi + 3
+                    If data(Lv)(QuestionID).Count <= AnswerIndex + 3 Then
+                        For i = data(Lv)(QuestionID).Count To AnswerIndex + 3
                             data(Lv)(QuestionID).Add(0)
                         Next
                     End If
-                    data(Lv)(QuestionID)(CatAi + 3) += 1
+                    data(Lv)(QuestionID)(AnswerIndex + 3) += 1
                 Next
             End If
         Next
@@ -194,7 +194,7 @@ Partial Public Class MainWindow
                     If Options.ReportUseColours Then Sortie &= "}"
                     Sortie &= "}\rule{0.5em}{0pt}"
                     If Options.ReportUseColours Then Sortie &= "\textcolor{red}{"
-                    ' Slot QID holds original answer QID-3, the reverse of the CatAi + 3 mapping.
+                    ' Slot QID holds original answer QID-3, the reverse of the AnswerIndex + 3 mapping.
                     Sortie &= Test.Questions(IndexOfQInListOfQD(Qn.Key, Test.Questions)).Answers(QID - 3).Replace("\%", "\RALMEVANPercent")
                     If Options.ReportUseColours Then Sortie &= "}"
                     Sortie &= "\\" & vbNewLine

@@ -257,15 +257,15 @@ Partial Public Class MainWindow
 
 	End Function
 
-	Private Function LoadStudents(ByRef CourseName As String) As List(Of StudentData)
+	Private Function LoadStudents(ByRef CsvPath As String) As List(Of StudentData)
 
-		If Not File.Exists(CourseName) Then Return New List(Of StudentData)
+		If Not File.Exists(CsvPath) Then Return New List(Of StudentData)
 
-		Dim Compensation As List(Of StudentData) = New List(Of StudentData)
+		Dim StudentList As List(Of StudentData) = New List(Of StudentData)
 		Dim NegativeCompensation As Boolean = False
 
 		Try
-			Using SR As New StreamReader(CourseName)
+			Using SR As New StreamReader(CsvPath)
 				Dim azSplit() As String
 				Dim ThisLine As String
 				Dim S As StudentData
@@ -301,7 +301,7 @@ Partial Public Class MainWindow
 								S.UseAlternativeFont = (S.Compensation > 0) Or NegativeCompensation
 							End If
 
-							Compensation.Add(S)
+							StudentList.Add(S)
 						End If
 					End If
 				End While
@@ -309,11 +309,11 @@ Partial Public Class MainWindow
 			End Using
 		Catch Ex As Exception
 			' On any read error the whole class list is discarded, not kept partially.
-			Compensation = New List(Of StudentData)
+			StudentList = New List(Of StudentData)
 			SendStatusMessage(D("Load students: ", -1) & Ex.Message, True, True, False)
 		End Try
 
-		Return Compensation
+		Return StudentList
 
 	End Function
 
@@ -531,7 +531,7 @@ Partial Public Class MainWindow
 	Private Sub PopulateTestList()
 
 		Dim i As Integer
-		Dim NotYetAssessed As Boolean
+		Dim IsAssessed As Boolean
 		Dim Average As Boolean = False
 
 		Me.mnuOpenAssessment.Items.Clear()
@@ -542,33 +542,33 @@ Partial Public Class MainWindow
 			Dim tmpString As String, TestLabel As String
 			Dim OpenMenuItem As MenuItem
 
-			For Each [Single] As String In Directory.EnumerateDirectories(Options.PathCourse, "ESCVtest ?.??")
+			For Each TestFolder As String In Directory.EnumerateDirectories(Options.PathCourse, "ESCVtest ?.??")
 
-				If Not [Single].EndsWith("\") Then [Single] &= "\"
-				If File.Exists([Single] & "TestData.xml") Then
-					Dim SR As StreamReader = File.OpenText([Single] & "TestData.xml")
+				If Not TestFolder.EndsWith("\") Then TestFolder &= "\"
+				If File.Exists(TestFolder & "TestData.xml") Then
+					Dim SR As StreamReader = File.OpenText(TestFolder & "TestData.xml")
 					tmpString = SR.ReadToEnd
 					SR.Close()
 					If ExtractField("QuestionnairesCreated", tmpString) = "true" Then
 						' The flag is True when QuestionnairesAssessed is "true", and the menu
 						' item is checked only when it is False. Averages become available once a
 						' test with this flag set also has UseNames set.
-						NotYetAssessed = (ExtractField("QuestionnairesAssessed", tmpString) = "true") : If NotYetAssessed Then Average = Average Or (ExtractField("UseNames", tmpString) = "true")
+						IsAssessed = (ExtractField("QuestionnairesAssessed", tmpString) = "true") : If IsAssessed Then Average = Average Or (ExtractField("UseNames", tmpString) = "true")
 						' The backslash appended above makes the four characters before it the
 						' "?.??" label, so "...\ESCVtest 1.03\" yields "1.03".
-						TestLabel = Trim(Mid([Single], Len([Single]) - 4, 4) & " " & ExtractField("Title", tmpString))
-						OpenMenuItem = New MenuItem With {.Header = ShortenString(TestLabel, 66), .IsChecked = Not NotYetAssessed, .IsEnabled = True}
+						TestLabel = Trim(Mid(TestFolder, Len(TestFolder) - 4, 4) & " " & ExtractField("Title", tmpString))
+						OpenMenuItem = New MenuItem With {.Header = ShortenString(TestLabel, 66), .IsChecked = Not IsAssessed, .IsEnabled = True}
 						' Inserting at index 0 shows the menu and the list in reverse enumeration
 						' order.
 						mnuOpenAssessment.Items.Insert(0, OpenMenuItem)
-						If File.Exists([Single] & "TestData.Android.json") Then
-							If NotYetAssessed Then
+						If File.Exists(TestFolder & "TestData.Android.json") Then
+							If IsAssessed Then
 								lstOpenAssessment.Items.Insert(0, New ListBoxItem With {.Background = New SolidColorBrush(Color.FromArgb(255, 255, 255, 160)), .Content = ShortenString(TestLabel, 66), .Foreground = Brushes.Black})
 							Else
 								lstOpenAssessment.Items.Insert(0, New ListBoxItem With {.Background = New SolidColorBrush(Color.FromArgb(255, 255, 208, 160)), .Content = ShortenString(TestLabel, 66), .Foreground = Brushes.Black})
 							End If
 						Else
-							If NotYetAssessed Then
+							If IsAssessed Then
 								lstOpenAssessment.Items.Insert(0, New ListBoxItem With {.Content = ShortenString(TestLabel, 66)})
 							Else
 								lstOpenAssessment.Items.Insert(0, New ListBoxItem With {.Background = New SolidColorBrush(Color.FromArgb(255, 255, 160, 160)), .Content = ShortenString(TestLabel, 66), .Foreground = Brushes.Black})

@@ -252,7 +252,7 @@ Partial Public Class MainWindow
 
     Public Sub RefreshDBBindingsAndInfo()
         'Updates the indexes of the SelectedQs:
-        Dim SelectedCategory As Integer = CInt(Val(CType(trvCatListDB.SelectedItem, TreeViewItem).Tag))
+        Dim CategoryQsCount As Integer = CInt(Val(CType(trvCatListDB.SelectedItem, TreeViewItem).Tag))
 
         For Each SQ In DB_SelQs
             CheckQuestion(SQ, ESCVbase)
@@ -262,10 +262,10 @@ Partial Public Class MainWindow
 
         ' The header shows one number when the selection count equals the Tag value, and
         ' "count/Tag" otherwise.
-        If DB_SelQs.Count = SelectedCategory Then
-            clmQuestionDB.Header = D("Questions", -1) & " [" & Format(SelectedCategory) & "]"
+        If DB_SelQs.Count = CategoryQsCount Then
+            clmQuestionDB.Header = D("Questions", -1) & " [" & Format(CategoryQsCount) & "]"
         Else
-            clmQuestionDB.Header = D("Questions", -1) & " [" & Format(DB_SelQs.Count) & "/" & Format(SelectedCategory) & "]"
+            clmQuestionDB.Header = D("Questions", -1) & " [" & Format(DB_SelQs.Count) & "/" & Format(CategoryQsCount) & "]"
         End If
 
     End Sub
@@ -326,27 +326,27 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub RefreshTCPSettingsHeader()
-        Dim OSinfo As String = D("TCP server settings", -1)
+        Dim HeaderText As String = D("TCP server settings", -1)
 
         If Options.TCPIPAddress <> "" Then
-            OSinfo &= " [" & Options.TCPIPAddress & ":" & Options.TCPPort.ToString & " "
+            HeaderText &= " [" & Options.TCPIPAddress & ":" & Options.TCPPort.ToString & " "
             If Options.TCPServerStarted Then
-                OSinfo &= "ON"
+                HeaderText &= "ON"
             Else
-                OSinfo &= "OFF"
+                HeaderText &= "OFF"
             End If
-            OSinfo &= "]..."
+            HeaderText &= "]..."
         Else
             If Options.TCPServerStarted Then
-                OSinfo &= " [ON]"
+                HeaderText &= " [ON]"
             End If
-            OSinfo &= "..."
+            HeaderText &= "..."
         End If
-        mnuTCPSettings.Header = OSinfo
+        mnuTCPSettings.Header = HeaderText
     End Sub
 
     Private Sub RefreshTestBindings() 'RALMEVAN Tab
-        Dim TProp As Boolean = T_Ready
+        Dim WasReady As Boolean = T_Ready
 
         ' T_Ready is cleared while bindings change and restored to its previous value afterwards,
         ' not forced to True.
@@ -414,7 +414,7 @@ Partial Public Class MainWindow
 
         ShowNotBindedTestData()
 
-        T_Ready = TProp
+        T_Ready = WasReady
     End Sub
 
     Public Sub RefreshTestInAvData()

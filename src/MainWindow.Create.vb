@@ -10,12 +10,12 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function CreateRecords(ByVal S As StudentData, ByVal Subject As String, ByVal Year As String) As String
         Dim Frase As String = ""
-        Dim ParenthesisPosition As Integer
+        Dim MarkerPos As Integer
         Dim UseParagraph As Boolean = False
         Dim Text As String
         Dim PosE As Integer
         Dim Suffix As String
-        Dim LineCount As Integer = 0
+        Dim TotalTests As Integer = 0
         Dim Paragraph As New List(Of String)
         Dim PathAnswers As String
         Dim Test As TestData
@@ -43,9 +43,9 @@ Partial Public Class MainWindow
                 ' InStr is 1-based, so subtracting 1 gives the indent width. The whole line is
                 ' rebuilt with forward slashes and no trailing slash, so anything after the macro
                 ' on that line is lost.
-                ParenthesisPosition = InStr(Text, "\newcommand{\RALMEVANPathAssets}") - 1
-                If ParenthesisPosition >= 0 Then
-                    Text = Space(ParenthesisPosition) & "\newcommand{\RALMEVANPathAssets}{" & Options.PathAssets.Replace("\", "/")
+                MarkerPos = InStr(Text, "\newcommand{\RALMEVANPathAssets}") - 1
+                If MarkerPos >= 0 Then
+                    Text = Space(MarkerPos) & "\newcommand{\RALMEVANPathAssets}{" & Options.PathAssets.Replace("\", "/")
                     If Text.EndsWith("/") Then
                         Text = Strings.Left(Text, Len(Text) - 1)
                     End If
@@ -68,19 +68,19 @@ Partial Public Class MainWindow
                             If File.Exists(TestDirectory & "TestData.xml") Then
                                 Test = LoadAndConvertTestData(TestDirectory & "TestData.xml", "OK")
 
-                                For Each Question As QuestionnaireContents In Test.Contents
+                                For Each Entry As QuestionnaireContents In Test.Contents
                                     ' Entries are matched by name, and only when the test uses
                                     ' names. Every matching entry, even a repeated one in the same
                                     ' test, adds one to the total and gets its own copy of the
                                     ' block.
-                                    If Test.UseNames AndAlso ActualFamilyName(Question.ID, Test, "") = S.FamilyName AndAlso ActualGivenName(Question.ID, Test, "") = S.GivenName Then
+                                    If Test.UseNames AndAlso ActualFamilyName(Entry.ID, Test, "") = S.FamilyName AndAlso ActualGivenName(Entry.ID, Test, "") = S.GivenName Then
                                         ' An entry counts as taken when it has one given answer
                                         ' per question or has been marked by hand.
-                                        IsSubmitted = (Len(Question.GivenAnswers) = Test.NumberOfQuestions) Or Question.ManualMark
+                                        IsSubmitted = (Len(Entry.GivenAnswers) = Test.NumberOfQuestions) Or Entry.ManualMark
                                         If IsSubmitted Then
                                             Submitted += 1
                                         End If
-                                        LineCount += 1
+                                        TotalTests += 1
 
                                         ' Reassigning DetailLine changes only the loop copy.
                                         ' Paragraph keeps the raw template lines and is expanded
@@ -101,8 +101,8 @@ Partial Public Class MainWindow
                                                 End If
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfCompensation}")
-                                            If ParenthesisPosition > 0 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{IfCompensation}")
+                                            If MarkerPos > 0 Then
                                                 If S.Compensation > 0 Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{IfCompensation}", "")
                                                 Else
@@ -110,37 +110,37 @@ Partial Public Class MainWindow
                                                     ' marker survives. The marker governs the rest of
                                                     ' its line, not the whole line. The same holds for
                                                     ' the three markers below.
-                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                    DetailLine = Strings.Left(DetailLine, MarkerPos - 1)
                                                 End If
                                             End If
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfNoCompensation}")
-                                            If ParenthesisPosition > 0 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{IfNoCompensation}")
+                                            If MarkerPos > 0 Then
                                                 If S.Compensation <= 0 Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{IfNoCompensation}", "")
                                                 Else
-                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                    DetailLine = Strings.Left(DetailLine, MarkerPos - 1)
                                                 End If
                                             End If
 
                                             '   IfNoDispensation
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfNoDispensation}")
-                                            If ParenthesisPosition > 0 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{IfNoDispensation}")
+                                            If MarkerPos > 0 Then
                                                 ' The dispensation markers test the entry's
                                                 ' ActualCompensation, not the student-level
                                                 ' Compensation used above.
-                                                If Question.ActualCompensation = 0 Then
+                                                If Entry.ActualCompensation = 0 Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{IfNoDispensation}", "")
                                                 Else
-                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                    DetailLine = Strings.Left(DetailLine, MarkerPos - 1)
                                                 End If
                                             End If
                                             '   IfDispensation
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfDispensation}")
-                                            If ParenthesisPosition > 0 Then
-                                                If Question.ActualCompensation > 0 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{IfDispensation}")
+                                            If MarkerPos > 0 Then
+                                                If Entry.ActualCompensation > 0 Then
                                                     DetailLine = DetailLine.Replace("\RALMEVAN{IfDispensation}", "")
                                                 Else
-                                                    DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                                    DetailLine = Strings.Left(DetailLine, MarkerPos - 1)
                                                 End If
                                             End If
 
@@ -161,34 +161,34 @@ Partial Public Class MainWindow
                                                 End If
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{IfUsedBy[")
-                                            If ParenthesisPosition >= 1 Then
-                                                PosE = InStr(ParenthesisPosition, DetailLine, "]}")
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{IfUsedBy[")
+                                            If MarkerPos >= 1 Then
+                                                PosE = InStr(MarkerPos, DetailLine, "]}")
                                                 ' 19 is the length of "\RALMEVAN{IfUsedBy[". For
                                                 ' "a\RALMEVAN{IfUsedBy[x]}b", position 2 and PosE 22
                                                 ' give "axb" when the entry is used as ID, and "ab"
                                                 ' otherwise. Without a closing "]}" the line is left
                                                 ' as it is, and only the first occurrence is
                                                 ' handled.
-                                                If PosE >= ParenthesisPosition + 19 Then
-                                                    If Question.UseAsID > 0 Then
-                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Mid(DetailLine, ParenthesisPosition + 19, PosE - ParenthesisPosition - 19) &
+                                                If PosE >= MarkerPos + 19 Then
+                                                    If Entry.UseAsID > 0 Then
+                                                        DetailLine = Strings.Left(DetailLine, MarkerPos - 1) & Mid(DetailLine, MarkerPos + 19, PosE - MarkerPos - 19) &
                                                                          Right(DetailLine, Len(DetailLine) - PosE - 1)
                                                     Else
-                                                        DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1) & Right(DetailLine, Len(DetailLine) - PosE - 1)
+                                                        DetailLine = Strings.Left(DetailLine, MarkerPos - 1) & Right(DetailLine, Len(DetailLine) - PosE - 1)
                                                     End If
                                                 End If
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{Assessments") - 1
-                                            If ParenthesisPosition >= 0 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{Assessments") - 1
+                                            If MarkerPos >= 0 Then
                                                 ' The flag is true when the marker found is
                                                 ' \RALMEVAN{AssessmentsAndStatistics}. The line is
                                                 ' replaced entirely by what CreateAssessment
                                                 ' returns, and the marker's 0-based offset is passed
                                                 ' along.
-                                                DetailLine = CreateAssessment(InStr(DetailLine, "\RALMEVAN{AssessmentsAndStatistics}") - 1 = ParenthesisPosition,
-                                                                    ParenthesisPosition, Test, Question)
+                                                DetailLine = CreateAssessment(InStr(DetailLine, "\RALMEVAN{AssessmentsAndStatistics}") - 1 = MarkerPos,
+                                                                    MarkerPos, Test, Entry)
                                             End If
 
                                             If DetailLine.Contains("\RALMEVAN{BeginTestDetails") Then
@@ -206,17 +206,17 @@ Partial Public Class MainWindow
                                                 DetailLine = DetailLine.Replace("\RALMEVAN{Course}", DirectoryName(Options.PathCourse))
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{PointsAndMarksSettings}") - 1
-                                            If ParenthesisPosition >= 0 Then
-                                                DetailLine = CreatePointsAndMarksSettings(ParenthesisPosition, Test, Question)
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{PointsAndMarksSettings}") - 1
+                                            If MarkerPos >= 0 Then
+                                                DetailLine = CreatePointsAndMarksSettings(MarkerPos, Test, Entry)
                                             End If
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{PointsToMarksGraph}") - 1
-                                            If ParenthesisPosition >= 0 Then
-                                                DetailLine = CreatePointsToMarksGraph(ParenthesisPosition, Test, Question)
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{PointsToMarksGraph}") - 1
+                                            If MarkerPos >= 0 Then
+                                                DetailLine = CreatePointsToMarksGraph(MarkerPos, Test, Entry)
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{StudentsAnswers[")
-                                            If ParenthesisPosition >= 1 Then
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{StudentsAnswers[")
+                                            If MarkerPos >= 1 Then
                                                 PathAnswers = ""
                                                 ' Scans are looked up as "ID" plus the three-digit
                                                 ' ID, so ID 7 gives "ID007.png". A .png file is
@@ -224,20 +224,20 @@ Partial Public Class MainWindow
                                                 ' The extension stays outside the quoted, braced
                                                 ' base name.
                                                 For Each Extension In {".png", ".jpg", ".jpeg"}
-                                                    If File.Exists(TestDirectory & "ID" & Format(Question.ID, "000") & Extension) Then
-                                                        PathAnswers = "{""" & TestDirectory.Replace("\", "/") & "ID" & Format(Question.ID, "000") & """}" & Extension
+                                                    If File.Exists(TestDirectory & "ID" & Format(Entry.ID, "000") & Extension) Then
+                                                        PathAnswers = "{""" & TestDirectory.Replace("\", "/") & "ID" & Format(Entry.ID, "000") & """}" & Extension
                                                         Exit For
                                                     End If
                                                 Next
                                                 If String.IsNullOrEmpty(DefaultSizeOfAnswersPicture) Then
-                                                    PosE = InStr(ParenthesisPosition, DetailLine, "]}")
+                                                    PosE = InStr(MarkerPos, DetailLine, "]}")
                                                     ' 26 is the length of "\RALMEVAN{StudentsAnswers[". The
                                                     ' width is taken once, from the first occurrence,
                                                     ' and kept for all later tests. The replacements
                                                     ' below match only markers that carry that same text
                                                     ' between the brackets.
-                                                    If PosE >= ParenthesisPosition + 26 Then
-                                                        DefaultSizeOfAnswersPicture = Mid(DetailLine, ParenthesisPosition + 26, PosE - ParenthesisPosition - 26)
+                                                    If PosE >= MarkerPos + 26 Then
+                                                        DefaultSizeOfAnswersPicture = Mid(DetailLine, MarkerPos + 26, PosE - MarkerPos - 26)
                                                     End If
                                                 End If
                                                 If String.IsNullOrEmpty(PathAnswers) Then
@@ -253,7 +253,7 @@ Partial Public Class MainWindow
                                             End If
 
                                             If DetailLine.Contains("\RALMEVAN{StudentsName}") Then
-                                                DetailLine = DetailLine.Replace("\RALMEVAN{StudentsName}", "\textbf{" & ActualFamilyName(Question.ID, Test, "$\rightarrow$") & "}, " & ActualGivenName(Question.ID, Test, D("N/A", -1)))
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{StudentsName}", "\textbf{" & ActualFamilyName(Entry.ID, Test, "$\rightarrow$") & "}, " & ActualGivenName(Entry.ID, Test, D("N/A", -1)))
                                             End If
 
                                             If DetailLine.Contains("\RALMEVAN{Subject}") Then
@@ -261,13 +261,13 @@ Partial Public Class MainWindow
                                             End If
 
                                             If DetailLine.Contains("\RALMEVAN{Dispensation}") Then
-                                                DetailLine = DetailLine.Replace("\RALMEVAN{Dispensation}", Format(Question.ActualCompensation, "") & " " & D("Points", -1))
+                                                DetailLine = DetailLine.Replace("\RALMEVAN{Dispensation}", Format(Entry.ActualCompensation, "") & " " & D("Points", -1))
                                             End If
 
                                             If DetailLine.Contains("\RALMEVAN{TestLabel}") Then
                                                 Suffix = ""
-                                                If Question.UseAsID > 0 Then
-                                                    Suffix = "-" & D("ID:", -1).Replace(":", "") & Format(Question.ID, "000")
+                                                If Entry.UseAsID > 0 Then
+                                                    Suffix = "-" & D("ID:", -1).Replace(":", "") & Format(Entry.ID, "000")
                                                 End If
                                                 ' The directory already ends in "\", so for
                                                 ' "...\ESCVtest 1.23\" the four characters before it
@@ -275,9 +275,9 @@ Partial Public Class MainWindow
                                                 DetailLine = DetailLine.Replace("\RALMEVAN{TestLabel}", Mid(TestDirectory, Len(TestDirectory) - 4, 4) & Suffix)
                                             End If
 
-                                            ParenthesisPosition = InStr(DetailLine, "\RALMEVAN{TestOptions}") - 1
-                                            If ParenthesisPosition >= 0 Then
-                                                DetailLine = CreateTestOptions(ParenthesisPosition, False, Test)
+                                            MarkerPos = InStr(DetailLine, "\RALMEVAN{TestOptions}") - 1
+                                            If MarkerPos >= 0 Then
+                                                DetailLine = CreateTestOptions(MarkerPos, False, Test)
                                             End If
                                             If DetailLine.Contains("\RALMEVAN{TestTitle}") Then
                                                 DetailLine = DetailLine.Replace("\RALMEVAN{TestTitle}", Test.Title)
@@ -293,9 +293,9 @@ Partial Public Class MainWindow
                                             ' Everything from the first "%" on is dropped as a
                                             ' LaTeX comment. Escaped percents were parked earlier
                                             ' and survive.
-                                            ParenthesisPosition = InStr(DetailLine, "%")
-                                            If ParenthesisPosition > 0 Then
-                                                DetailLine = Strings.Left(DetailLine, ParenthesisPosition - 1)
+                                            MarkerPos = InStr(DetailLine, "%")
+                                            If MarkerPos > 0 Then
+                                                DetailLine = Strings.Left(DetailLine, MarkerPos - 1)
                                             End If
                                             If Not String.IsNullOrEmpty(DetailLine) Then
                                                 Text = Text & DetailLine & vbCrLf
@@ -334,20 +334,20 @@ Partial Public Class MainWindow
                         End If
                     End If
 
-                    ParenthesisPosition = InStr(Text, "\RALMEVAN{IfCompensation}")
-                    If ParenthesisPosition > 0 Then
+                    MarkerPos = InStr(Text, "\RALMEVAN{IfCompensation}")
+                    If MarkerPos > 0 Then
                         If S.Compensation > 0 Then
                             Text = Text.Replace("\RALMEVAN{IfCompensation}", "")
                         Else
-                            Text = Strings.Left(Text, ParenthesisPosition - 1)
+                            Text = Strings.Left(Text, MarkerPos - 1)
                         End If
                     End If
-                    ParenthesisPosition = InStr(Text, "\RALMEVAN{IfNoCompensation}")
-                    If ParenthesisPosition > 0 Then
+                    MarkerPos = InStr(Text, "\RALMEVAN{IfNoCompensation}")
+                    If MarkerPos > 0 Then
                         If S.Compensation <= 0 Then
                             Text = Text.Replace("\RALMEVAN{IfNoCompensation}", "")
                         Else
-                            Text = Strings.Left(Text, ParenthesisPosition - 1)
+                            Text = Strings.Left(Text, MarkerPos - 1)
                         End If
                     End If
 
@@ -394,9 +394,9 @@ Partial Public Class MainWindow
                         Text = Text.Replace("\RALMEVAN{Year}", Year)
                     End If
 
-                    ParenthesisPosition = InStr(Text, "%")
-                    If ParenthesisPosition > 0 Then
-                        Text = Strings.Left(Text, ParenthesisPosition - 1)
+                    MarkerPos = InStr(Text, "%")
+                    If MarkerPos > 0 Then
+                        Text = Strings.Left(Text, MarkerPos - 1)
                     End If
 
                     If Not String.IsNullOrEmpty(Text) Then
@@ -406,7 +406,7 @@ Partial Public Class MainWindow
             Loop
             ' The counts are known only once the whole template has been read, so these markers
             ' are filled last. They may stand anywhere in the template, even before the block.
-            Frase = Frase.Replace("\RALMEVAN{TakenTests}", Format(Submitted, "")).Replace("\RALMEVAN{TotalTests}", Format(LineCount, ""))
+            Frase = Frase.Replace("\RALMEVAN{TakenTests}", Format(Submitted, "")).Replace("\RALMEVAN{TotalTests}", Format(TotalTests, ""))
 
             If UseParagraph Then
                 Template.Close()

@@ -13,7 +13,6 @@ Partial Public Class MainWindow
         Dim T_DistributionColSpanNumeric As Double
         Dim T_DistributionColumnsNumber As Integer
         Dim T_MarksDistribution(0) As Integer
-        Dim T_Removed As Integer = 0
 
         ' Nothing is recalculated until T_Ready is set.
         If T_Ready Then
@@ -111,7 +110,6 @@ Partial Public Class MainWindow
                                 ' Only papers that have all answers given, or a manual mark, are
                                 ' counted in the distribution.
                                 If Len(qC.GivenAnswers) = Test.NumberOfQuestions Or qC.ManualMark Then
-                                    T_Removed += 1
 
                                     For cI = 1 To T_DistributionColumnsNumber
 
@@ -181,10 +179,10 @@ Partial Public Class MainWindow
 
         Dim ImportedQ As Integer = 0
         Dim LaTeXQuestions() As String
-        Dim LineNo As Integer
+        Dim BlockNo As Integer
 
         Dim QDa As QuestionData
-        Dim QuestID As String
+        Dim Result As String
         Dim T_PrevSel As Integer = dgvQuestionsDB.SelectedIndex
         Dim T_QMod As New QuestionnaireContents() With {.ID = 0}
 
@@ -193,11 +191,11 @@ Partial Public Class MainWindow
         Next
 
         ' CreateQuestionnaire returns "OK" on success; any other value is the error text.
-        QuestID = CreateQuestionnaire(0, T_QMod, True)
+        Result = CreateQuestionnaire(0, T_QMod, True)
 
-        If Not QuestID = "OK" Then
+        If Not Result = "OK" Then
             SendStatusMessage(D("Error creating file ""$$$"": ", -1).Replace("$$$",
-                            IO.Path.GetTempPath & "RALMEVAN-ID000" & Options.LaTeXExtension) & QuestID, True, True, False)
+                            IO.Path.GetTempPath & "RALMEVAN-ID000" & Options.LaTeXExtension) & Result, True, True, False)
             Exit Sub
         End If
 
@@ -239,21 +237,21 @@ Partial Public Class MainWindow
                             ' The piece before the first marker is preamble, not a question.
                             LaTeXQuestions(0) = ""
 
-                            For LineNo = LaTeXQuestions.Count - 1 To 1 Step -1
-                                If LaTeXQuestions(LineNo).Contains("\RALMEVANEndQuestion") Then
+                            For BlockNo = LaTeXQuestions.Count - 1 To 1 Step -1
+                                If LaTeXQuestions(BlockNo).Contains("\RALMEVANEndQuestion") Then
                                     ' Only the text before \RALMEVANEndQuestion is kept. Blocks
                                     ' without it are blanked and skipped.
-                                    LaTeXQuestions(LineNo) = Trim(Strings.Left(LaTeXQuestions(LineNo), InStr(LaTeXQuestions(LineNo), "\RALMEVANEndQuestion") - 1))
+                                    LaTeXQuestions(BlockNo) = Trim(Strings.Left(LaTeXQuestions(BlockNo), InStr(LaTeXQuestions(BlockNo), "\RALMEVANEndQuestion") - 1))
 
                                     ' The first QIDLength characters of a block
                                     ' are its key. Blocks whose key is not already in ESCVbase are
                                     ' ignored, so edited files cannot add questions.
-                                    If ESCVbase.ContainsKey(Strings.Left(LaTeXQuestions(LineNo), QIDLength)) Then
-                                        QDa = QuestionDataFromLaTeX(LaTeXQuestions(LineNo))
+                                    If ESCVbase.ContainsKey(Strings.Left(LaTeXQuestions(BlockNo), QIDLength)) Then
+                                        QDa = QuestionDataFromLaTeX(LaTeXQuestions(BlockNo))
                                         ' The enabled state and the categories always come from
                                         ' the archive copy, not from the edited file. The
                                         ' categories are copied into a new list.
-                                        QDa.Enabled = ESCVbase(Strings.Left(LaTeXQuestions(LineNo), QIDLength)).Enabled
+                                        QDa.Enabled = ESCVbase(Strings.Left(LaTeXQuestions(BlockNo), QIDLength)).Enabled
                                         QDa.Category = New List(Of String)
 
                                         For Each Cat In ESCVbase(QDa.IDForSerialisation).Category
@@ -272,7 +270,7 @@ Partial Public Class MainWindow
 
                                     End If
                                 Else
-                                    LaTeXQuestions(LineNo) = ""
+                                    LaTeXQuestions(BlockNo) = ""
                                 End If
 
                             Next
