@@ -27,7 +27,7 @@ Public Class WinAddDB
         Private Const C_SameIDDifferentQ As Integer = 1
         Private Const C_SameIDSameQ As Integer = 2
         Private AddDB As New List(Of QuestionData)
-        Private f As String = "0"
+        Private LevelFormat As String = "0"
         Private Moved As New Point(0, 0)
         Private Qs As New ObservableCollection(Of QuestionMerger)
         Private QsMaster As New Dictionary(Of String, QuestionMerger)
@@ -35,13 +35,13 @@ Public Class WinAddDB
 #End Region
 
         ''' <summary>
-        ''' Joins the categories with " / " and appends the level formatted with f. For example,
-        ''' {"Math","Algebra"}, level 3 and f "00" give "Math / Algebra / 03". An empty list gives
+        ''' Joins the categories with " / " and appends the level formatted with LevelFormat. For example,
+        ''' {"Math","Algebra"}, level 3 and LevelFormat "00" give "Math / Algebra / 03". An empty list gives
         ''' "/ 03".
         ''' </summary>
         Private Function CategoryListSerialise(ByRef CatList As List(Of String),
                                                ByVal Level As Integer,
-                                               ByVal f As String) As String
+                                               ByVal LevelFormat As String) As String
 
             Dim Temp As String = ""
             For Each Cat As String In CatList
@@ -50,7 +50,7 @@ Public Class WinAddDB
             If String.IsNullOrEmpty(Temp) Then
                 Temp = "/ "
             End If
-            Temp &= Format(Level, f)
+            Temp &= Format(Level, LevelFormat)
 
             Return Temp
         End Function
@@ -91,8 +91,8 @@ Public Class WinAddDB
         Private Sub AddDB_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
             Dim NewCount As Integer = 0
-            Dim DeletedCount As Integer = 0
-            Dim ModifiedCount As Integer = 0
+            Dim ChangedCount As Integer = 0
+            Dim DuplicateCount As Integer = 0
             Dim Serializer As XmlSerializer
             Dim NewColumn As DataGridColumn
 
@@ -111,31 +111,31 @@ Public Class WinAddDB
                 End Using
             Catch ex As Exception
             End Try
-            ' f stays "0" when the archive is empty or unreadable. Both sides of the category
-            ' comparison in AddDB_MouseDown use the same f.
-            If AddDB.Count > 0 Then f = GetLevelFormat(AddDB)
+            ' LevelFormat stays "0" when the archive is empty or unreadable. Both sides of the category
+            ' comparison in AddDB_MouseDown use the same LevelFormat.
+            If AddDB.Count > 0 Then LevelFormat = GetLevelFormat(AddDB)
             ' Archive IDs must be unique, since QsMaster.Add throws on a repeated key.
-            For Each guestion In AddDB
-                If ESCVbase.ContainsKey(guestion.IDForSerialisation) Then
+            For Each ImportedQuestion In AddDB
+                If ESCVbase.ContainsKey(ImportedQuestion.IDForSerialisation) Then
                     ' Identical text under an existing ID is a duplicate and starts deactivated.
                     ' Changed and new questions start activated.
-                    If ESCVbase(guestion.IDForSerialisation).Question = guestion.Question Then
+                    If ESCVbase(ImportedQuestion.IDForSerialisation).Question = ImportedQuestion.Question Then
                         'ciò che viene dal DB è identico a quello che c'è già
-                        QsMaster.Add(guestion.IDForSerialisation, New QuestionMerger(False, CategoryListSerialise(guestion.Category, guestion.Level, f), C_SameIDSameQ, guestion.IDForSerialisation, guestion.Question))
+                        QsMaster.Add(ImportedQuestion.IDForSerialisation, New QuestionMerger(False, CategoryListSerialise(ImportedQuestion.Category, ImportedQuestion.Level, LevelFormat), C_SameIDSameQ, ImportedQuestion.IDForSerialisation, ImportedQuestion.Question))
                         ' This counter holds duplicates (same ID, same text) and feeds the
                         ' duplicate filter.
-                        ModifiedCount += 1
+                        DuplicateCount += 1
                     Else
                         'ciò che viene dal DB ha lo stesso ID, ma è cambiato rispetto a quello che c'è già
-                        QsMaster.Add(guestion.IDForSerialisation, New QuestionMerger(True, CategoryListSerialise(guestion.Category, guestion.Level, f), C_SameIDDifferentQ, guestion.IDForSerialisation, guestion.Question))
+                        QsMaster.Add(ImportedQuestion.IDForSerialisation, New QuestionMerger(True, CategoryListSerialise(ImportedQuestion.Category, ImportedQuestion.Level, LevelFormat), C_SameIDDifferentQ, ImportedQuestion.IDForSerialisation, ImportedQuestion.Question))
                         ' This counter holds changed questions (same ID, different text) and feeds
                         ' the modified filter.
-                        DeletedCount += 1
+                        ChangedCount += 1
 
                     End If
                 Else
                     'è una domanda nuova
-                    QsMaster.Add(guestion.IDForSerialisation, New QuestionMerger(True, CategoryListSerialise(guestion.Category, guestion.Level, f), C_OK, guestion.IDForSerialisation, guestion.Question))
+                    QsMaster.Add(ImportedQuestion.IDForSerialisation, New QuestionMerger(True, CategoryListSerialise(ImportedQuestion.Category, ImportedQuestion.Level, LevelFormat), C_OK, ImportedQuestion.IDForSerialisation, ImportedQuestion.Question))
                     NewCount += 1
                 End If
             Next
@@ -148,13 +148,13 @@ Public Class WinAddDB
                 chkShowOK.IsEnabled = False
                 chkShowOK.IsChecked = False
             End If
-            chkShowSameIDDifferentQ.Tag = Format(DeletedCount)
-            If DeletedCount = 0 Then
+            chkShowSameIDDifferentQ.Tag = Format(ChangedCount)
+            If ChangedCount = 0 Then
                 chkShowSameIDDifferentQ.IsEnabled = False
                 chkShowSameIDDifferentQ.IsChecked = False
             End If
-            chkShowSameIDSameQ.Tag = Format(ModifiedCount)
-            If ModifiedCount = 0 Then
+            chkShowSameIDSameQ.Tag = Format(DuplicateCount)
+            If DuplicateCount = 0 Then
                 chkShowSameIDSameQ.IsEnabled = False
                 chkShowSameIDSameQ.IsChecked = False
             End If
@@ -236,10 +236,10 @@ Public Class WinAddDB
                             Message = D("The same question already exists with the same identifier of the selected one.", -1) & vbCrLf
                         End If
                         Message &= D("In category/level: ", -1)
-                        If g.Category = CategoryListSerialise(ESCVbase(g.ID).Category, ESCVbase(g.ID).Level, f) Then
+                        If g.Category = CategoryListSerialise(ESCVbase(g.ID).Category, ESCVbase(g.ID).Level, LevelFormat) Then
                             Message &= D("same.", -1) & vbCrLf
                         Else
-                            Message &= """" & CategoryListSerialise(ESCVbase(g.ID).Category, ESCVbase(g.ID).Level, f) & """." & vbCrLf
+                            Message &= """" & CategoryListSerialise(ESCVbase(g.ID).Category, ESCVbase(g.ID).Level, LevelFormat) & """." & vbCrLf
                         End If
                         Message &= D("Right answer", -1) & ": "
                         ' Index 0 is the right answer, so any further answers are the wrong ones.
@@ -268,34 +268,34 @@ Public Class WinAddDB
         ''' </summary>
         Private Sub AddDB_SelectionChanged(ByVal sender As Object, ByVal e As Object) Handles dgvAddDB.SelectionChanged, dgvAddDB.CellEditEnding
 
-            Dim Count As Integer
-            Dim Selected As Integer = 0
+            Dim i As Integer
+            Dim ActiveCount As Integer = 0
             Dim Visible As Integer = 0
             If Ready Then
 
-                For Count = 0 To dgvAddDB.Items.Count - 1
-                    If dgvAddDB.SelectedItems.Count < 2 Or dgvAddDB.SelectedItems.Contains(dgvAddDB.Items(Count)) Then
-                        If CType(dgvAddDB.Items(Count), QuestionMerger).Activated Then
-                            Selected += 1
+                For i = 0 To dgvAddDB.Items.Count - 1
+                    If dgvAddDB.SelectedItems.Count < 2 Or dgvAddDB.SelectedItems.Contains(dgvAddDB.Items(i)) Then
+                        If CType(dgvAddDB.Items(i), QuestionMerger).Activated Then
+                            ActiveCount += 1
                         End If
                         Visible += 1
                     End If
                 Next
-                cmdActivateNone.IsEnabled = Selected > 0
+                cmdActivateNone.IsEnabled = ActiveCount > 0
                 If cmdActivateNone.IsEnabled Then
                     lblActivateNone.Content = D("Deactivate all", -1) & " [" & Format(Visible) & "]"
                 Else
                     lblActivateNone.Content = D("Deactivate all", -1)
                 End If
                 lblInvertActivation.Content = D("Invert", -1) & " [" & Format(Visible) & "]"
-                cmdActivateAll.IsEnabled = Selected < Visible
+                cmdActivateAll.IsEnabled = ActiveCount < Visible
                 If cmdActivateAll.IsEnabled Then
                     lblActivateAll.Content = D("Activate all", -1) & " [" & Format(Visible) & "]"
                 Else
                     lblActivateAll.Content = D("Activate all", -1)
                 End If
 
-                Selected = 0
+                ActiveCount = 0
                 'residuati su QsMaster gli attivati: espressi in numeri [«attivati»]
                 For Each quemer In Qs
                     QsMaster(quemer.ID).Activated = quemer.Activated
@@ -304,11 +304,11 @@ Public Class WinAddDB
                 ' filters.
                 For Each QM In QsMaster
                     If QM.Value.Activated Then
-                        Selected += 1
+                        ActiveCount += 1
                     End If
                 Next
-                cmdAddQs.IsEnabled = Selected > 0
-                lblAddQs.Content = D("Add active" & vbCrLf & "questions", -1).Replace(vbCrLf, " ") & " [" & Format(Selected) & "]"
+                cmdAddQs.IsEnabled = ActiveCount > 0
+                lblAddQs.Content = D("Add active" & vbCrLf & "questions", -1).Replace(vbCrLf, " ") & " [" & Format(ActiveCount) & "]"
 
             End If
         End Sub

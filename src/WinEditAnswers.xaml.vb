@@ -87,7 +87,7 @@ Public Class winEditAnswers
     End Sub
 
     Private Sub EditAnswers_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim ID As Integer
+        Dim i As Integer
         Dim P As Integer
         Dim ReselectID As Integer = -1
 
@@ -108,9 +108,9 @@ Public Class winEditAnswers
                 TC(TC.Count - 1).ID = Test.Contents(P).ID
                 TC(TC.Count - 1).GivenAnswers = Test.Contents(P).GivenAnswers
                 TC(TC.Count - 1).RightAnswers = Test.Contents(P).RightAnswers
-                For ID = 0 To Test.Contents(P).AnswersOrder.Count - 1
-                    TC(TC.Count - 1).AnswersOrder.Add(Test.Contents(P).AnswersOrder(ID))
-                Next ID
+                For i = 0 To Test.Contents(P).AnswersOrder.Count - 1
+                    TC(TC.Count - 1).AnswersOrder.Add(Test.Contents(P).AnswersOrder(i))
+                Next i
                 If Not IsNothing(Test.Contents(P).Student) Then
                     TC(TC.Count - 1).Student = New StudentData
                     TC(TC.Count - 1).Student.FamilyName = Test.Contents(P).Student.FamilyName
@@ -150,12 +150,12 @@ Public Class winEditAnswers
     Private Sub Answers_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles imgAnswers.MouseLeftButtonDown
         Dim I As Integer = -1
         Dim Q As Double
-        Dim Temp As Double = Double.MaxValue
+        Dim MinDistance As Double = Double.MaxValue
         Dim V As String
         Dim Y As Integer
         Dim Z As Integer
         Dim Pointed As Point = e.GetPosition(imgAnswers)
-        Dim D As Integer = -1
+        Dim Choice As Integer = -1
 
         If dgvQuestionnaires.SelectedIndex >= 0 Then
             ' Display pixels are scaled to sheet pixels, Y is flipped to a bottom origin, and the
@@ -168,25 +168,25 @@ Public Class winEditAnswers
             For Z = 1 To Len(TC(dgvQuestionnaires.SelectedIndex).RightAnswers)
                 For Y = 1 To TC(dgvQuestionnaires.SelectedIndex).AnswersOrder(Z - 1).Count
                     Q = Modulus(SquareCentre(Z, Y, PageData), Pointed)
-                    If Q < Temp Then
-                        Temp = Q
-                        D = Y
+                    If Q < MinDistance Then
+                        MinDistance = Q
+                        Choice = Y
                         I = Z
                     End If
                 Next Y
             Next Z
-            If I > 0 And D > 0 Then
-                Q = Modulus(SquareCentre(I, D, PageData), Pointed)
+            If I > 0 And Choice > 0 Then
+                Q = Modulus(SquareCentre(I, Choice, PageData), Pointed)
                 ' Within 5.625 units, the click toggles that choice: the same letter clears to
                 ' "_", and any other letter is replaced. Within 15 units of a first choice, the
                 ' answer is set to "0". Farther clicks change nothing.
                 If Q < 6.75 / 1.2 Then
-                    If Mid(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers, I, 1) = Mid(AnswerChars, D, 1) Then
+                    If Mid(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers, I, 1) = Mid(AnswerChars, Choice, 1) Then
                         V = "_"
                     Else
-                        V = Mid(AnswerChars, D, 1)
+                        V = Mid(AnswerChars, Choice, 1)
                     End If
-                ElseIf D = 1 And Q < 15 Then
+                ElseIf Choice = 1 And Q < 15 Then
                     V = "0"
                 Else
                     V = Mid(TC(dgvQuestionnaires.SelectedIndex).GivenAnswers, I, 1)
@@ -201,11 +201,11 @@ Public Class winEditAnswers
     End Sub
 
     Private Sub OK_Click(sender As Object, e As RoutedEventArgs) Handles cmdOK.Click
-        Dim ID As Integer
+        Dim i As Integer
 
-        For ID = 0 To TC.Count - 1
-            Test.Contents(IndexOfQuestionnaireContent(TC(ID).ID, Test)).GivenAnswers = TC(ID).GivenAnswers
-        Next ID
+        For i = 0 To TC.Count - 1
+            Test.Contents(IndexOfQuestionnaireContent(TC(i).ID, Test)).GivenAnswers = TC(i).GivenAnswers
+        Next i
         ' Disabled before DialogResult closes the window, so the closing prompt is skipped.
         cmdOK.IsEnabled = False
         DialogResult = True

@@ -13,7 +13,7 @@ Public Class winMergingMode
         lblCancel.Content = D("_Cancel")
     End Sub
 
-    Private Sub winUseAsID_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub MergingMode_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Translate()
         ' Stored modes -1, 0 and 1 map to indices 0 to 2. Out-of-range values show as the nearest
         ' end, for example 5 shows as index 2.

@@ -158,8 +158,8 @@ Public Class WinPrintQuestionnaires
     Private Sub MergeQuestionnaires_Click(sender As Object, e As RoutedEventArgs) Handles cmdMergeQuestionnaires.Click
         ' Unione questionari
 
-        Dim ImageToAdd As Boolean = False, PathsToMerge As String = ""
-        Dim PDFFile As String, StartTime As Date = Now, Retry As Integer = 0
+        Dim BlankPageNeeded As Boolean = False, PathsToMerge As String = ""
+        Dim PDFFile As String, StartTime As Date = Now, MergedCount As Integer = 0
 
         If PDFtk = "" OrElse Not File.Exists(PDFtk) Then
             MsgBox(D("""PDFtk"" not found." & vbCrLf & "Please, download ""PDFtk Server"" from www.pdflabs.com and install it, making sure not to rename its destination location and to check the option ""Add application directory to your environmental path"". Then restart RALMEVAN.", -1), MsgBoxStyle.Information, "RALMEVAN by Welvetia Welnoria")
@@ -175,10 +175,10 @@ Public Class WinPrintQuestionnaires
                 PDFFile = Options.PathCourse & "ESCVtest " & Tag & "\ID" & Format(Contents.ID, "000") & ".pdf"
                 ' The blank page goes before a file when the previous one had an odd page count,
                 ' so every questionnaire in the merged PDF starts on an odd page.
-                If ImageToAdd Then PathsToMerge &= " """ & Options.PathAssets & "Images\EmptyPage.pdf"""
+                If BlankPageNeeded Then PathsToMerge &= " """ & Options.PathAssets & "Images\EmptyPage.pdf"""
                 PathsToMerge &= " """ & PDFFile & """"
-                ImageToAdd = PDFPagesOdd(PDFFile)
-                Retry += 1
+                BlankPageNeeded = PDFPagesOdd(PDFFile)
+                MergedCount += 1
             End If
         Next
 
@@ -193,7 +193,7 @@ Public Class WinPrintQuestionnaires
                 Proc.Start()
                 ' The wait allows 5 seconds plus one second for every three files. For example, 12
                 ' files allow 9 seconds. After that the process is killed.
-                Do While DateDiff(DateInterval.Second, StartTime, Now) < 5 + Retry / 3 And Not Proc.HasExited
+                Do While DateDiff(DateInterval.Second, StartTime, Now) < 5 + MergedCount / 3 And Not Proc.HasExited
                     System.Threading.Thread.Sleep(149)
                     Try
                         ' Messages are pumped between checks while waiting. Any exception from
@@ -211,7 +211,7 @@ Public Class WinPrintQuestionnaires
             End Using
 
             ResultString = D("### questionnaires merged into the file ""$$$"".", -1).
-                            Replace("###", Format(Retry, "")).
+                            Replace("###", Format(MergedCount, "")).
                             Replace("$$$", Options.PathCourse & "ESCVtest " & Tag & "\" & DirectoryName(Options.PathCourse) & " - Test " & Tag & ".pdf")
             Process.Start(Options.PathCourse & "ESCVtest " & Tag & "\" & DirectoryName(Options.PathCourse) & " - Test " & Tag & ".pdf")
         Catch MyException As Exception

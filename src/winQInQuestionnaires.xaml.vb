@@ -45,12 +45,12 @@ Public Class winQInQuestionnaires
 
         Translate()
 
-        For Each fName As QuestionnaireContents In Test.Contents
-            sOutput = Format(fName.ID, "000")
+        For Each Questionnaire As QuestionnaireContents In Test.Contents
+            sOutput = Format(Questionnaire.ID, "000")
             If Test.UseNames Then
-                sOutput &= " (" & ActualFamilyName(fName.ID, Test, "→")
-                If Not String.IsNullOrEmpty(ActualGivenName(fName.ID, Test, "")) Then _
-                  sOutput &= ", " & ActualGivenName(fName.ID, Test, "")
+                sOutput &= " (" & ActualFamilyName(Questionnaire.ID, Test, "→")
+                If Not String.IsNullOrEmpty(ActualGivenName(Questionnaire.ID, Test, "")) Then _
+                  sOutput &= ", " & ActualGivenName(Questionnaire.ID, Test, "")
                 sOutput &= ")"
             End If
             cboID.Items.Add(sOutput)

@@ -28,7 +28,7 @@ Partial Public Class winUseAsID
 
     Private Sub winUseAsID_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 
-        Dim qIndex2 As Integer, qID2 As Integer = -1
+        Dim qIndex2 As Integer, PreselectIndex As Integer = -1
 
         ' Tag must be an index into Test.Contents whose Student is set, since Translate
         ' dereferences it.
@@ -41,11 +41,11 @@ Partial Public Class winUseAsID
             If modRALMEVAN.Test.Contents(qIndex2).ID <> modRALMEVAN.Test.Contents(qIndex).ID AndAlso IsNothing(modRALMEVAN.Test.Contents(qIndex2).Student) = False _
              AndAlso modRALMEVAN.Test.Contents(qIndex2).Student.FamilyName <> "" AndAlso modRALMEVAN.Test.Contents(qIndex2).Student.GivenName <> "" Then
                 cboUseAsID.Items.Add(modRALMEVAN.Test.Contents(qIndex2).Student.FamilyName & ", " & modRALMEVAN.Test.Contents(qIndex2).Student.GivenName)
-                If modRALMEVAN.Test.Contents(qIndex2).ID = modRALMEVAN.Test.Contents(qIndex).UseAsID Then qID2 = cboUseAsID.Items.Count - 1
+                If modRALMEVAN.Test.Contents(qIndex2).ID = modRALMEVAN.Test.Contents(qIndex).UseAsID Then PreselectIndex = cboUseAsID.Items.Count - 1
             End If
         Next
-        If qID2 < 0 AndAlso cboUseAsID.Items.Count > 0 Then qID2 = 0
-        If qID2 >= 0 Then cboUseAsID.SelectedIndex = qID2
+        If PreselectIndex < 0 AndAlso cboUseAsID.Items.Count > 0 Then PreselectIndex = 0
+        If PreselectIndex >= 0 Then cboUseAsID.SelectedIndex = PreselectIndex
         cmdCancel.Focus()
 
     End Sub
