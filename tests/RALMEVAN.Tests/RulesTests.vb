@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Xml.Serialization
 
 ''' <summary>
-''' The rules that the jobs rest on. Format and FormatMark follow the current culture, so these
+''' The rules that the program rests on. Format and FormatMark follow the current culture, so these
 ''' tests run with the invariant one; the program's Test and the culture are put back after each.
 ''' </summary>
 <Collection("Program")>
