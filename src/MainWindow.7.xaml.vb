@@ -126,11 +126,11 @@ Partial Public Class MainWindow
 
     Private Function CreateWrapper() As String
         Try
-            Const A_V As String = "\newcommand{\RALMEVANPathAssets}"
-            Const A_N As String = "\newcommand{\RALMEVANPathAssets}{"
-            Const A_B As String = "}"
+            Const PathAssetsCommand As String = "\newcommand{\RALMEVANPathAssets}"
+            Const PathAssetsCommandOpen As String = "\newcommand{\RALMEVANPathAssets}{"
+            Const PathAssetsCommandClose As String = "}"
             Const Subject As String = "\RALMEVAN{Subject}"
-            Const NumberOfColumns As String = "\RALMEVAN{MarksList"
+            Const MarksList As String = "\RALMEVAN{MarksList"
             Const Version As String = "\RALMEVAN{Version}"
             Const MarksListWithAbsentees As String = "\RALMEVAN{MarksListWithAbsentees}"
             Const Year As String = "\RALMEVAN{Year}"
@@ -160,16 +160,16 @@ Partial Public Class MainWindow
                             ' definition of \RALMEVAN.
                             CS = ""
                         End If
-                        i = InStr(CS, A_V) - 1
+                        i = InStr(CS, PathAssetsCommand) - 1
                         If i >= 0 Then
                             ' The whole line is rewritten to define the assets path with forward slashes
                             ' and no trailing slash, keeping its original indentation.
-                            CS = Space(i) & A_N & Options.PathAssets.Replace("\", "/")
+                            CS = Space(i) & PathAssetsCommandOpen & Options.PathAssets.Replace("\", "/")
 
                             If CS.EndsWith("/") Then
                                 CS = Strings.Left(CS, Len(CS) - 1)
                             End If
-                            CS &= A_B
+                            CS &= PathAssetsCommandClose
                         End If
                         If CS.Contains(EN & "}") Then
                             ' A line tagged EN is kept only when L is 0 and one tagged IT only when L is
@@ -194,7 +194,7 @@ Partial Public Class MainWindow
                             CS = CS.Replace(RALMEVAN_CourseName, DirectoryName(Options.PathCourse))
                         End If
 
-                        i = InStr(CS, NumberOfColumns) - 1
+                        i = InStr(CS, MarksList) - 1
                         If i >= 0 Then
                             ' The whole line is replaced. The flag is true when the first MarksList
                             ' placeholder is the WithAbsentees one, because "\RALMEVAN{MarksList" is a prefix
