@@ -264,8 +264,7 @@ Partial Public Class MainWindow
                 I += 1
             End If
         Next QC
-        ' Skipped when the clipboard could not be read, so that earlier message stays visible.
-        If Not ColorClipboard Then SendStatusMessage(D("Questions pasted: ###.", -1).Replace("###", Format(I)), (I = 0), False, False)
+        SendStatusMessage(D("Questions pasted: ###.", -1).Replace("###", Format(I)), (I = 0), False, False)
         ' Every question is checked again, including those already in the test, since the new ones
         ' can affect them.
         For Each QD As QuestionData In Test.Questions
