@@ -196,8 +196,6 @@ Partial Public Class MainWindow
                 ' Lines that became empty, such as dropped language lines, are not written.
                 If Not String.IsNullOrEmpty(SOld) Then SW.WriteLine(SOld.Replace("RALMEVAN-EmptyLine", "").Replace("\RALMEVANPercent", "\%"))
             End While
-            SR.Close()
-            SW.Close()
             Return "OK"
         Catch ex As Exception
             Beep()

@@ -305,7 +305,6 @@ Partial Public Class MainWindow
 						End If
 					End If
 				End While
-				SR.Close()
 			End Using
 		Catch Ex As Exception
 			' On any read error the whole class list is discarded, not kept partially.
