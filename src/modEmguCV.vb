@@ -1482,8 +1482,9 @@ Public Module modEmguCV
 
             ' Draw answer rectangle
             TL.Y = Below.Height - TL.Y - 1
-            ' After flipping Y to a top origin, the negated height keeps the box on the same rows.
-            WZ.Height = -WZ.Height
+            ' After flipping Y to a top origin, the box starts its height above that row, so it
+            ' keeps the same rows (a negative height would be an empty rectangle).
+            TL.Y -= WZ.Height - 1
             CvInvoke.Rectangle(Below, New Rectangle(TL, WZ), Colour, 11, LineType.AntiAlias)
 
         Next R

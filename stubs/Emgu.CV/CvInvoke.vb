@@ -116,12 +116,12 @@ Namespace Emgu.CV
         End Sub
 
         ''' <summary>
-        ''' As in Emgu, the corners are (x, y) and (x + width, y + height), both drawn, so a negative
-        ''' height draws upwards.
+        ''' As in Emgu, the rectangle is drawn through OpenCV's Rect form: it covers x to x + width - 1
+        ''' and y to y + height - 1, and one with no width or height (or a negative one) is not drawn.
         ''' </summary>
         Public Shared Sub Rectangle(img As IInputOutputArray, rect As System.Drawing.Rectangle, color As MCvScalar, thickness As Integer, Optional type As LineType = LineType.EightConnected)
             Using l = Lk(img)
-                OCV.Cv2.Rectangle(l.Mat, New OCV.Point(rect.X, rect.Y), New OCV.Point(rect.X + rect.Width, rect.Y + rect.Height), color.ToScalar(), thickness, CType(type, OCV.LineTypes))
+                OCV.Cv2.Rectangle(l.Mat, New OCV.Rect(rect.X, rect.Y, rect.Width, rect.Height), color.ToScalar(), thickness, CType(type, OCV.LineTypes))
             End Using
         End Sub
 

@@ -127,6 +127,25 @@ Public Class AnswerSheetTests
         Assert.Equal("B_D0E", Answers)
     End Sub
 
+    ''' <summary>
+    ''' The answers' sheets window (WinEditAnswers) shows the stored sheet through PrepareOutputFrame,
+    ''' each given answer in a box: a right one in green.
+    ''' </summary>
+    <SkippableFact>
+    Public Sub TheShownSheetBoxesTheGivenAnswer()
+        Skip.IfNot(OpenCvLoads(), "OpenCvSharp's native library does not load here")
+        SetTest()
+        Dim PageData As modEmguCV.LaTeXdata = InitialiseLaTeXData()
+        Dim QC As QuestionnaireContents = Test.Contents(1)
+        QC.GivenAnswers = "B" : QC.RightAnswers = "B"
+
+        Dim Shown As Image(Of Bgr, Byte) = PrepareOutputFrame(New Image(Of Bgr, Byte)(1846, 2716), QC, PageData)
+
+        ' The box's left side, half way up the row of question 1, answer B.
+        Dim B As System.Windows.Point = SquareCentre(1, 2, PageData)
+        Assert.Equal(255, Shown.Data(Shown.Height - 1 - CInt(10 * B.Y), CInt(10 * B.X) - 30, 1))
+    End Sub
+
     <SkippableFact>
     Public Sub ScanWithoutTheFrameFindsNoGrid()
         Skip.IfNot(OpenCvLoads(), "OpenCvSharp's native library does not load here")
