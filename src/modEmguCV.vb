@@ -1585,8 +1585,9 @@ Public Module modEmguCV
         CvInvoke.MinMaxLoc(Grey, MinV, MaxV, MinLoc, MaxLoc)
 
         For i = 0 To 255
-            ' This is a linear stretch: the darkest value maps to 0 and the brightest to 255.
-            SH(i, 0) = Max(0.0, Min((i - MinV) * 255.0 / (MaxV - MinV), 255.0))
+            ' This is a linear stretch: the darkest value maps to 0 and the brightest to 255. A
+            ' uniform frame (no range) maps to 0.
+            SH(i, 0) = Max(0.0, Min((i - MinV) * 255.0 / Max(MaxV - MinV, 1.0), 255.0))
         Next
 
         CvInvoke.Lut(Grey, SH, Grey)

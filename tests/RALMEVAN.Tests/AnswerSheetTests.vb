@@ -146,6 +146,19 @@ Public Class AnswerSheetTests
         Assert.Equal(255, Shown.Data(Shown.Height - 1 - CInt(10 * B.Y), CInt(10 * B.X) - 30, 1))
     End Sub
 
+    ''' <summary>
+    ''' LoadFrame's histogram stretch of a camera frame, on a uniform one as a covered lens gives.
+    ''' </summary>
+    <SkippableFact>
+    Public Sub AUniformCameraFrameIsStretched()
+        Skip.IfNot(OpenCvLoads(), "OpenCvSharp's native library does not load here")
+        Dim Args As Object() = {New Image(Of Gray, Byte)(320, 200, New Gray(40))}
+
+        Run("StretchHistogram", Args)
+
+        Assert.Equal(0, CType(Args(0), Image(Of Gray, Byte)).Data(0, 0, 0))
+    End Sub
+
     <SkippableFact>
     Public Sub ScanWithoutTheFrameFindsNoGrid()
         Skip.IfNot(OpenCvLoads(), "OpenCvSharp's native library does not load here")
