@@ -1113,9 +1113,9 @@ Public Module modEmguCV
                     Rotated = True
                 End If
 
-                If Prec.Size = New Size(0, 0) Then
+                If Prec.Size <> Grey.Size Then
                     Prec = New Image(Of Gray, Byte)(Grey.Width, Grey.Height, New Gray(0))
-                    ' The mask and ImgROI are built once, from the first frame's size.
+                    ' The mask and ImgROI are built again whenever the frame's size changes.
                     ImgROI = New Rectangle(CInt(Margins.Width * Prec.Width), CInt(Margins.Height * Prec.Height), CInt((1.0 - 2 * Margins.Width) * Prec.Width), CInt((1.0 - 2 * Margins.Height) * Prec.Height))
                     CvInvoke.Rectangle(Prec, ImgROI, New MCvScalar(31), -1)
                 End If
