@@ -358,7 +358,7 @@ Partial Public Class MainWindow
         If String.IsNullOrEmpty(Options.PathHTMLEditor) Then
             SendStatusMessage(D("Please, select an HTML editor.", -1), True, True, False)
         Else
-            Process.Start(Options.PathHTMLEditor, Options.PathAssets + "Template.Averages.html")
+            Process.Start(Options.PathHTMLEditor, """" + Options.PathAssets + "Template.Averages.html""")
         End If
 
     End Sub
@@ -367,7 +367,7 @@ Partial Public Class MainWindow
         If String.IsNullOrEmpty(Options.PathHTMLEditor) Then
             SendStatusMessage(D("Please, select an HTML editor.", -1), True, True, False)
         Else
-            Process.Start(Options.PathHTMLEditor, Options.PathAssets + "Template.Course.html")
+            Process.Start(Options.PathHTMLEditor, """" + Options.PathAssets + "Template.Course.html""")
         End If
 
     End Sub
@@ -376,7 +376,7 @@ Partial Public Class MainWindow
         If String.IsNullOrEmpty(Options.PathHTMLEditor) Then
             SendStatusMessage(D("Please, select an HTML editor.", -1), True, True, False)
         Else
-            Process.Start(Options.PathHTMLEditor, Options.PathAssets + "Template.index.html")
+            Process.Start(Options.PathHTMLEditor, """" + Options.PathAssets + "Template.index.html""")
         End If
 
     End Sub
