@@ -416,7 +416,7 @@ Partial Public Class MainWindow
             SW.Close()
             Return "OK"
         Catch ex As Exception
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
             Return ex.Message
         End Try
     End Function
