@@ -780,7 +780,7 @@ Public Module modRALMEVAN
                     Data = Nothing
                     i = NetworkStream.Read(Bytes, 0, Bytes.Length)
                     While i <> 0
-                        Data = Encoding.ASCII.GetString(Bytes, 0, i)
+                        Data = Encoding.UTF8.GetString(Bytes, 0, i)
                         HomePath = GetHTMLindexPath()
                         If Data <> vbCrLf And HomePath <> "" AndAlso Directory.Exists(HomePath) = True Then
                             SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Command received: """ & Data & """.", False, True), "", True)
@@ -868,7 +868,7 @@ Public Module modRALMEVAN
                                         Response = "Error: unknown command."
                                 End Select
                                 If Response <> "" Then
-                                    Dim ResponseToBeSent As Byte() = System.Text.Encoding.ASCII.GetBytes(Response & vbCrLf)
+                                    Dim ResponseToBeSent As Byte() = System.Text.Encoding.UTF8.GetBytes(Response & vbCrLf)
                                     NetworkStream.Write(ResponseToBeSent, 0, ResponseToBeSent.Length)
                                     SaveText(My.Application.HomePath & "ESCVserver.log", FormatStatusMessage("Bytes sent: " & ResponseToBeSent.Length.ToString & ".", False, True), "", True)
                                     TCPClient.Client.Disconnect(False)

@@ -23,7 +23,7 @@ Public Class ServerTests
                 Using Client As New TcpClient("127.0.0.1", Options.TCPPort)
                     Client.ReceiveTimeout = 10000
                     Dim S As NetworkStream = Client.GetStream()
-                    S.Write(Encoding.ASCII.GetBytes(Request), 0, Request.Length)
+                    S.Write(Encoding.UTF8.GetBytes(Request), 0, Encoding.UTF8.GetByteCount(Request))
                     Using M As New MemoryStream
                         S.CopyTo(M)
                         Return M.ToArray
@@ -38,21 +38,21 @@ Public Class ServerTests
     End Function
 
     Private Shared Function AskText(Request As String) As String
-        Return Encoding.ASCII.GetString(Ask(Request))
+        Return Encoding.UTF8.GetString(Ask(Request))
     End Function
 
     <Fact>
     Public Sub ESCVserverServesTheHTMLRootToTheDevice()
         Dim Saved As String() = {Options.TCPIPAddress, Options.TCPPort.ToString, Options.PathCourse}
         Dim Base As String = Program.Home & "Server" & Guid.NewGuid.ToString("N") & "\"
-        Dim TestFolder As String = Base & "Root\Algebra\ESCVtest 1.01\"
+        Dim TestFolder As String = Base & "Root\Attività\ESCVtest 1.01\"
         Directory.CreateDirectory(TestFolder)
         Directory.CreateDirectory(Base & "Root\NotACourse")
-        File.WriteAllText(Base & "Root\Algebra\Algebra.csv", "")
-        File.WriteAllText(Base & "Root\Algebra\Averages.html", "<p>Averages</p>")
+        File.WriteAllText(Base & "Root\Attività\Attività.csv", "")
+        File.WriteAllText(Base & "Root\Attività\Averages.html", "<p>Averages</p>")
         File.WriteAllText(Base & "Averages.html", "<p>Outside the root</p>")
         File.WriteAllText(TestFolder & "TestData.json", "{""id"":""1.01""}")
-        File.WriteAllText(TestFolder & "TestData.xml", "<TestData><Title>Fractions</Title></TestData>")
+        File.WriteAllText(TestFolder & "TestData.xml", "<TestData><Title>Frazioni, perché</Title></TestData>")
         Dim Png As Byte() = {137, 80, 78, 71, 13, 10, 26, 10, 0, 255}
         File.WriteAllBytes(TestFolder & "ID001.png", Png)
         Try
@@ -61,22 +61,22 @@ Public Class ServerTests
             Options.TCPPort = CType(Free.LocalEndpoint, IPEndPoint).Port
             Free.Stop()
             Options.TCPIPAddress = "127.0.0.1"
-            Options.PathCourse = Base & "Root\Algebra\"
+            Options.PathCourse = Base & "Root\Attività\"
             ' As StartTCPServer does: a background thread, so the endless server does not keep the run alive.
             Dim Server As New Thread(AddressOf modRALMEVAN.ESCVserver) With {.IsBackground = True}
             Server.Start()
 
             Assert.Equal("ESCVserver@127.0.0.1:" & Options.TCPPort & vbCrLf, AskText("info"))
             ' Mono joins the listed folders to the root's "\" with a "/", which the name keeps here.
-            Assert.Equal("Algebra" & vbCrLf, AskText("ls").TrimStart("/"c))
-            Assert.Equal("ESCVtest 1.01" & vbCrLf, AskText("ls Algebra"))
-            Assert.Equal("ID001.png" & vbCrLf, AskText("ls Algebra\ESCVtest 1.01"))
-            Assert.Equal("{""id"":""1.01""}" & vbCrLf, AskText("gettestdata Algebra\ESCVtest 1.01"))
-            Assert.Equal("Fractions" & vbCrLf, AskText("gettesttitle Algebra\ESCVtest 1.01"))
-            Assert.Equal("<p>Averages</p>" & vbCrLf, AskText("getaverages Algebra"))
-            Assert.Equal(Png, Ask("getimage Algebra\ESCVtest 1.01\ID001.png"))
+            Assert.Equal("Attività" & vbCrLf, AskText("ls").TrimStart("/"c))
+            Assert.Equal("ESCVtest 1.01" & vbCrLf, AskText("ls Attività"))
+            Assert.Equal("ID001.png" & vbCrLf, AskText("ls Attività\ESCVtest 1.01"))
+            Assert.Equal("{""id"":""1.01""}" & vbCrLf, AskText("gettestdata Attività\ESCVtest 1.01"))
+            Assert.Equal("Frazioni, perché" & vbCrLf, AskText("gettesttitle Attività\ESCVtest 1.01"))
+            Assert.Equal("<p>Averages</p>" & vbCrLf, AskText("getaverages Attività"))
+            Assert.Equal(Png, Ask("getimage Attività\ESCVtest 1.01\ID001.png"))
 
-            Assert.Equal("Error: unknown command." & vbCrLf, AskText("put Algebra"))
+            Assert.Equal("Error: unknown command." & vbCrLf, AskText("put Attività"))
             Assert.Equal("Error: no Averages.html in ""..""." & vbCrLf, AskText("getaverages .."))
         Finally
             Options.TCPIPAddress = Saved(0)
