@@ -1481,10 +1481,9 @@ Public Module modEmguCV
             End If
 
             ' Draw answer rectangle
-            TL.Y = Below.Height - TL.Y - 1
-            ' After flipping Y to a top origin, the box starts its height above that row, so it
-            ' keeps the same rows (a negative height would be an empty rectangle).
-            TL.Y -= WZ.Height - 1
+            ' Flipped to a top origin, the box starts at the flip of its last row and keeps its
+            ' positive height, so it stays on the same rows (a negative height is an empty rectangle).
+            TL.Y = Below.Height - TL.Y - WZ.Height
             CvInvoke.Rectangle(Below, New Rectangle(TL, WZ), Colour, 11, LineType.AntiAlias)
 
         Next R

@@ -23,7 +23,8 @@ Public Class ServerTests
                 Using Client As New TcpClient("127.0.0.1", Options.TCPPort)
                     Client.ReceiveTimeout = 10000
                     Dim S As NetworkStream = Client.GetStream()
-                    S.Write(Encoding.UTF8.GetBytes(Request), 0, Encoding.UTF8.GetByteCount(Request))
+                    Dim Bytes As Byte() = Encoding.UTF8.GetBytes(Request)
+                    S.Write(Bytes, 0, Bytes.Length)
                     Using M As New MemoryStream
                         S.CopyTo(M)
                         Return M.ToArray
